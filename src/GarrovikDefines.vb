@@ -18,6 +18,12 @@ Public Enum enProductType
     SMART_NEO_V2 = 11
     SMART_NEO_PRO_V2 = 12
     LOGICDRIVE2_0 = 13
+    NSG3000 = 14
+    FLEXY = 15
+    [REM] = 16
+    REP = 17
+    REW = 18
+    ALL = 19
 
     '257-768 for hardware products
     Flex_C = &H101                                  '257
@@ -55,6 +61,20 @@ Public Enum enProductType
     'SIMPLICITYFRAMECONTROL BLE module
     SIMPLICITYFRAMECONTROL_BLE_MODULE = &H406                 '1030 for bluetooth control
 
+    'LIN actuator units (LSU) and hand switch units (HSU)
+    AHB921110100AA = &H407                          '1031
+    AHB931110100AA = &H408                          '1032
+    AHB931110100AB = &H409                          '1033
+    AHB931110100AC = &H40A                          '1034
+    ALS951110101AC = &H40B                          '1035
+    ALS961110101AC = &H40C                          '1036
+    ALS1041110101AC = &H40D                         '1037
+    AHB014110101AA_HSUFL = &H40E                    '1038
+    AHB014110101AB_HSUFL = &H40F                    '1039
+    AHB014110101AA_HSU4FL = &H410                   '1040
+    PROD_TYPE_LOGICLINK = &H411                     '1041
+    PROD_TYPE_BLE_HUB_NF = &H412                    '1042
+
     '1281-1536 allocated for KS(Kleinspannung)
     LOGICDRIVE_PWR_SUPPLY = &H501
 
@@ -74,8 +94,10 @@ End Enum
 
 ''' <summary>
 ''' No member is 0, so an unassigned variable of this type holds 0, which matches no platform.
+''' Unknown is -1, so it comes last when the members are listed in value order.
 ''' </summary>
 Public Enum enTargetPlatformType
+    Unknown = -1
     '1-98 for hardware platform
     STM32 = 1
     FM4 = 2
@@ -83,6 +105,12 @@ Public Enum enTargetPlatformType
     STM8 = 4
     FM3 = 5
     NRF51 = 6
+    RL78 = 7
+    TLE987 = 8
+    CYPRESS = 9
+    GIGADEVICE32 = 10
+    RENESAS_RL78 = 11
+    RENESAS_STM32 = 12
     '99-128 reserved for hardware platform
     '999 for uncertain platform data
     RENESAS = 999

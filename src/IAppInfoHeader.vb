@@ -8,13 +8,16 @@ Public Interface IAppInfoHeader
 #Region "Properties"
   ReadOnly Property AppInfoID() As enAPPINFO_ID
   ReadOnly Property Endian() As enEndian
-  Function isProductTypeSupported(ByVal oProductType As Communication.enProductType) As Boolean
-  Function isProductVariantSupported(ByVal oProductType As Communication.enProductType, ByVal oProductVariant As Communication.enInternalProductVariant) As Boolean
-  Function isDeviceSupported(ByVal oDeviceType As Communication.Communication.EnumDevice, ByVal oProductType As Communication.enProductType) As Boolean
+  Function isProductTypeSupported(ByVal oProductType As enProductType) As Boolean
+  Function isProductVariantSupported(ByVal oProductType As enProductType, ByVal oProductVariant As Communication.enInternalProductVariant) As Boolean
+  Function isDeviceSupported(ByVal oDeviceType As Communication.Communication.EnumDevice, ByVal oProductType As enProductType) As Boolean
 
   Property TargetPlatform() As enTargetPlatformType
   ReadOnly Property MCUType() As enMCUType
   ReadOnly Property MCUGroup() As enMCUGroup
+  ReadOnly Property SupportedProductInfoList() As List(Of clsAppInfoHeaderAbstract.clsProductInfoTableEntry)
+  ReadOnly Property FlashBlockOrganization() As List(Of clsAppInfoHeaderAbstract.SFlashBlockOrganization)
+  ReadOnly Property ProductLine() As enProductLine
 #End Region
 
   ''' <summary>

@@ -541,7 +541,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
     ''' the same product type is searched, and the variant is compared as an Integer against the
     ''' enum value. With no match the result is False.
     ''' </summary>
-    Public Overridable Function isProductVariantSupported(ByVal oProductType As Communication.enProductType, ByVal oProductVariant As Communication.enInternalProductVariant) As Boolean Implements IAppInfoHeader.isProductVariantSupported
+    Public Overridable Function isProductVariantSupported(ByVal oProductType As enProductType, ByVal oProductVariant As Communication.enInternalProductVariant) As Boolean Implements IAppInfoHeader.isProductVariantSupported
 
         Select Case oProductType
             Case enProductType.ALL '00000000b
@@ -720,7 +720,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
         End Get
     End Property
 
-    Friend Property ProductLine As enProductLine
+    Friend Property ProductLine As enProductLine Implements IAppInfoHeader.ProductLine
         Get
             Return Me.oProductLine
         End Get
@@ -982,7 +982,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
         End Set
     End Property
 
-    Friend Property SupportedProductInfoList As List(Of clsProductInfoTableEntry)
+    Friend Property SupportedProductInfoList As List(Of clsProductInfoTableEntry) Implements IAppInfoHeader.SupportedProductInfoList
         Get
             Return lstSupportedProductInfoList
         End Get
@@ -1044,7 +1044,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
     End Property
 
     'Blocks:
-    Friend Property FlashBlockOrganization As List(Of SFlashBlockOrganization) = New List(Of SFlashBlockOrganization)
+    Friend Property FlashBlockOrganization As List(Of SFlashBlockOrganization) = New List(Of SFlashBlockOrganization) Implements IAppInfoHeader.FlashBlockOrganization
     ''' <summary>
     ''' Nothing gives a default structure whose CRCBlocks is Nothing, so IsValid is False until a
     ''' parser fills it.

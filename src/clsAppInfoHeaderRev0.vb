@@ -187,7 +187,7 @@ Public Class clsAppInfoHeaderNotImplemented
     End Get
   End Property
 
-  Property ProductLine As enProductLine
+  Property ProductLine As enProductLine Implements IAppInfoHeader.ProductLine
 
   Property FirmwareType As enFirmwareType
 
@@ -344,7 +344,7 @@ Public Class clsAppInfoHeaderNotImplemented
     End Set
   End Property
 
-  Property SupportedProductInfoList As List(Of clsAppInfoHeaderAbstract.clsProductInfoTableEntry)
+  Property SupportedProductInfoList As List(Of clsAppInfoHeaderAbstract.clsProductInfoTableEntry) Implements IAppInfoHeader.SupportedProductInfoList
     Get
       Return New List(Of clsAppInfoHeaderAbstract.clsProductInfoTableEntry)
     End Get
@@ -390,7 +390,7 @@ Public Class clsAppInfoHeaderNotImplemented
 
   Property ListOfChangedFiles As List(Of String)
 
-  Property FlashBlockOrganization As List(Of clsAppInfoHeaderAbstract.SFlashBlockOrganization)
+  Property FlashBlockOrganization As List(Of clsAppInfoHeaderAbstract.SFlashBlockOrganization) Implements IAppInfoHeader.FlashBlockOrganization
     Get
       Return New List(Of clsAppInfoHeaderAbstract.SFlashBlockOrganization)()
     End Get
@@ -537,7 +537,7 @@ Public Class clsAppInfoHeaderRev0
       ' call, so parsing twice does not add a second entry.
       Dim oProductInfoItem As New clsProductInfoTableEntry()
       oProductInfoItem.ProductName = DeviceOrFirmwareName
-      oProductInfoItem.ProductType = Communication.enProductType.UNKNOWN
+      oProductInfoItem.ProductType = enProductType.UNKNOWN
       oProductInfoItem.MinKnownHWRev = -1
       oProductInfoItem.MaxKnownHWRev = -1
       SupportedProductInfoList.Add(oProductInfoItem)

@@ -102,7 +102,7 @@ Public Class clsAppInfoHeaderRev1
       Me.BuildTimeString = Me.getBuildTime(iPointer2BuildTime)
 
       'Read out ProductType
-      Dim oProductType As enProductType = Communication.enProductType.UNKNOWN
+      Dim oProductType As enProductType = enProductType.UNKNOWN
       ' The pointer at index 3, after the magic number and the extra byte, leads to the
       ' product/build type field.
       iProductTypeAddress = CInt(clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + (3 * iOffsetIf2Pointers) + 3 * Me.PointerLength, Me.PointerLength, bCalculateInLittleEndian, False))

@@ -248,7 +248,7 @@ Public Class clsAppInfoHeaderRev2
                                  False)
         ' Only the low nibble of the second byte is kept as bits 8-11 of the 12-bit ID. For
         ' example, bytes &H34,&H12 give &H234.
-        oReturnValue.ProductType = CType(((FlashImageData(intActualTableEntryPointer + 1) And &HF) << 8) + FlashImageData(intActualTableEntryPointer), GarroVik.Communication.enProductType)
+        oReturnValue.ProductType = CType(((FlashImageData(intActualTableEntryPointer + 1) And &HF) << 8) + FlashImageData(intActualTableEntryPointer), enProductType)
         oReturnValue.ProductName = getName(intProductNamePointer, 32)
         oReturnValue.MaxKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intActualTableEntryPointer + 2 + PointerLength, 1, False, False)
 

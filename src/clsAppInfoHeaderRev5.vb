@@ -3,6 +3,7 @@
 #End Region ' Imports
 
 Option Strict On
+Imports GarroVik.FlashTool.clsFlashToolTools
 
 ''' <summary>
 ''' Parser for revision 5 of the application info header. It overrides the parse to walk the
@@ -444,7 +445,7 @@ Public Class clsAppInfoHeaderRev5
 
         ' Little-endian order is used here regardless of bBigEndian. Example: bytes 0x34, 0xF2
         ' give (0x2 << 8) + 0x34 = 0x234. The upper nibble of the second byte is dropped.
-        oProductInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer + 1) And 15) << 8) + FlashImageData(iActualTableEntryPointer), GarroVik.Communication.enProductType)
+        oProductInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer + 1) And 15) << 8) + FlashImageData(iActualTableEntryPointer), enProductType)
 
         oProductInfoTableEntry.MinKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2, 1, bBigEndian, False)
         oProductInfoTableEntry.MaxKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 1, 1, bBigEndian, False)

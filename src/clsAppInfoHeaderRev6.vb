@@ -658,9 +658,9 @@ Public Class clsAppInfoHeaderRev6
             ' The 12-bit type is the low nibble of the high byte plus the low byte; the top 4 bits
             ' are dropped. Example: big-endian bytes &HA1 &H23 give &H123, and little-endian bytes
             ' &H23 &HA1 give the same.
-            getProductTypeInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer) And &HF) << 8) + FlashImageData(iActualTableEntryPointer + 1), Communication.enProductType)
+            getProductTypeInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer) And &HF) << 8) + FlashImageData(iActualTableEntryPointer + 1), enProductType)
         Else
-            getProductTypeInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer + 1) And &HF) << 8) + FlashImageData(iActualTableEntryPointer), Communication.enProductType)
+            getProductTypeInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer + 1) And &HF) << 8) + FlashImageData(iActualTableEntryPointer), enProductType)
         End If
 
         ' Get the latest known HW revision and the latest compatible known HW revision

@@ -18,12 +18,6 @@ Public Enum enFirmwareType
     PWRSUPPLY_PLATFORM = &HC1 '= &HC0 + 1 -> equals Power Control Interface (HS) AND Electronic Rollator finally FINBUS AND LUCIA
 End Enum
 
-Public Enum enCASType
-    UNKNOWN = 0
-    OFFICECAS__MOTORCONTROLBOX_RS485 = 1
-    LOGICDRIVE_CAN = 2
-End Enum
-
 Public Enum enMCUType
     UNKNOWN = 0
     'Setup Mulitplier for MCU Types to avoid enum conflict with Firmware Type:
@@ -34,11 +28,15 @@ Public Enum enMCUType
 
     'independent of firmware platform and usually unique 
     RENESAS_R8C_TINY = 1 'Miniature products from Renesas (are standalone in flash tool/base class derived)
+    RENESAS_RL78 = 2
 
     STM32F10X = &H21
     SPANSION_CYPRESS_FM3 = &H22
     SPANSION_CYPRESS_FM4 = &H23
     NRF51 = &H24
+    INFINEON_TLE = &H25
+    CYPRESS_PSOC4 = &H26
+    GIGADEVICE32 = &H27
 
     PIC18 = &H41
     STM8 = &H42
@@ -147,25 +145,4 @@ Public Enum enMCUModel
     NRF51822_XXAA = &HB00 '2816
     NRF51822_XXAB = &HB01 '2817
     NRF51822_XXAC = &HB02 '2818
-End Enum
-
-Public Enum enBuildType
-    UNKNOWN = 0
-    DEBUG = 1
-    RELEASE = 2
-End Enum
-
-Public Enum enAPPINFO_ID
-    'its the version of the structure, the bytes are composed differently depending on the version
-    UNKNOWN = -1
-    ''' <summary>
-    ''' UNKNOWN is -1 here, so 0 is a real layout, unlike the other enums in this file where 0 means
-    ''' unknown.
-    ''' </summary>
-    Rev0 = 0
-    Rev1 = 1
-    Rev2 = 2
-    Rev3 = 3
-    Rev4 = 4
-    Rev5 = 5
 End Enum

@@ -130,6 +130,7 @@ Public Class clsIntelHexFileParser
         FlashData.FirstStartAddress = Int32.MaxValue
         FlashData.LastAddress = 0
         FilePath = "embedded"
+        Me.FlashDataBlocks = New clsFlashData() {}
         Try
             'Create a StringReader for the given StringBuilder
             Dim srHexData As New StringReader(strHexData)

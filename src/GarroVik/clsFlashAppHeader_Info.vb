@@ -531,7 +531,7 @@ Namespace Global.GarroVik
             ''' </summary>
             ''' <returns></returns>
             ''' <remarks></remarks>
-            Friend Function GetBootloaderType() As Communication.Communication.EnumBootloader
+            Friend Overloads Function GetBootloaderType() As Communication.Communication.EnumBootloader
 
                 Return Me.GetBootloaderType(Me.AppInfoHeader.MCUType)
 

@@ -1,17 +1,20 @@
 Option Strict On
 ''' <summary>
 ''' OK is 0 and every failure is negative, so a sign check detects any error. Codes are grouped in
-''' ranges: bootloader -31 to -40, device -74 to -79, image and record lines -100 to -114, general
-''' image -180s.
+''' ranges: communication -16 to -19, bootloader -31 to -40, device -74 to -79, image and record lines
+''' -100 to -114, general image -180s. A corrected spelling shares the value of the old one.
 ''' </summary>
-Public Enum enFlashToolErrors
+Public Enum enCommunicationErrors
     OK = 0
 
     COMPORT_ERROR = -16
     CB_COMMUNICATION_ERROR = -17
+    FLASHING_COMMUNICATION_ERROR = -18
+    BOOTLOADER_COMMUNICATION_ERROR = -19
 
     'bootloader errors
     BOOTLOADER_CMD_NOT_SUPPORTED = -31
+    BOOTLOADER_CONNECT_ERROR = -32
     BOOTLOADER_CMDERASEPAGE_ERROR = -33
     BOOTLOADER_CMDWRITEEEPROM_ERROR = -34
     BOOTLOADER_CMDBLINF_ERROR = -35
@@ -23,9 +26,12 @@ Public Enum enFlashToolErrors
 
     'device errors
     UNKNOWN_DEVICE_TYPE = -74
+    NO_DEVICE_DETECTED_ERROR = -75
     CONTROLBOX_TYPE_NOT_SUPPORTED = -76
     BOOTLOADER_NOT_SUPPORTED = -77
+    FLASHING_INV_DEVICE_COUNT_ERROR = -78
     COMMUNICATION_OR_ADDRESS_CONFICT_ERROR = -79
+    COMMUNICATION_OR_ADDRESS_CONFLICT_ERROR = COMMUNICATION_OR_ADDRESS_CONFICT_ERROR
 
     'hex file image errors
     HEXFILE_INCOMPATIBLE_ERROR = -100 'plattform mismacht with device
@@ -45,8 +51,11 @@ Public Enum enFlashToolErrors
     FLASHIMAGE_READ_ERROR = -182
     FLASHIMAGE_NOT_LOADED_ERROR = -183
     FLASHIMAGE_INCOMBATIBLE_ERROR = -184
+    FLASHIMAGE_INCOMPATIBLE_ERROR = FLASHIMAGE_INCOMBATIBLE_ERROR
     FLASHIMAGE_NOTFOUND_ERROR = -185
     FLASHING_GENERAL_ERROR = -186
+    IMAGEFILE_READ_ERROR = -187
+    FLASHER_GENERAL_ERROR = -188
 
     GENERAL_ERROR = -255
 End Enum

@@ -1,0 +1,19 @@
+''' <summary>
+''' Reads the image file named on the command line and prints the result code and the parser's
+''' report.
+''' </summary>
+Module Program
+
+   Function Main(args As String()) As Integer
+      If args.Length < 1 Then
+         Console.WriteLine("usage: GarroVikFlashTool.Example.exe <image file>")
+         Return 2
+      End If
+      Dim oParser As IHexFileParser = New clsIntelHexFileParser()
+      Dim eResult As enCommunicationErrors = oParser.readHexFile(args(0))
+      Console.WriteLine("Result: " & eResult.ToString())
+      Console.WriteLine(oParser.ToString())
+      Return If(eResult = enCommunicationErrors.OK, 0, 1)
+   End Function
+
+End Module
