@@ -1,6 +1,7 @@
 ''' <summary>
-''' Reads the image file named on the command line and prints the result code and the parser's
-''' report.
+''' Reads the image file named on the command line with the parser its extension names (.hex Intel
+''' HEX, .jos JOS container, .cyacd Cypress, .tea encrypted TEA, .bin LOGIClink) and prints the
+''' result code and the parser's report.
 ''' </summary>
 Module Program
 
@@ -9,7 +10,14 @@ Module Program
          Console.WriteLine("usage: GarroVikFlashTool.Example.exe <image file>")
          Return 2
       End If
-      Dim oParser As IHexFileParser = New clsIntelHexFileParser()
+      Dim oParser As IHexFileParser
+      Select Case Path.GetExtension(args(0)).ToLowerInvariant()
+         Case ".jos" : oParser = New clsJosFileParser()
+         Case ".cyacd" : oParser = New clsCypressParser()
+         Case ".tea" : oParser = New clsTeaHexFileParser()
+         Case ".bin" : oParser = New clsLOGIClinkHexFileParser()
+         Case Else : oParser = New clsIntelHexFileParser()
+      End Select
       Dim eResult As enCommunicationErrors = oParser.readHexFile(args(0))
       Console.WriteLine("Result: " & eResult.ToString())
       Console.WriteLine(oParser.ToString())

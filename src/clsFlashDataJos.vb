@@ -39,12 +39,12 @@ Public Class clsFlashDataJos : Inherits clsFlashDataAbstract
     ''' <param name="flashImageData">Bootloader Daten (für App-Header, Key-Id, Master-ECU-ID, Appl.-Software-ID, Checksumme, SW-Versionen)</param>
     ''' <remarks>Konstruktor wird bei der Übergabe von ZIP-Files (Bootloader Updater) verwendet.</remarks>
     Private Sub New(ByVal flashImageData As FlashImageContainerFile.FlashImageData)
-        ' Only the first element of cg is used. Any further entries are ignored.
-        Me.New(flashImageData.cg(0).Type, _
-               flashImageData.cg(0).Format, _
-               flashImageData.cg(0).ImageBinary, _
-               flashImageData.cg(0).AddressStart, _
-               flashImageData.cg(0).AddressEnd, _
+        ' Only the first element of FlashImageData is used. Any further entries are ignored.
+        Me.New(flashImageData.FlashImageData(0).Type, _
+               flashImageData.FlashImageData(0).Format, _
+               flashImageData.FlashImageData(0).ImageBinary, _
+               flashImageData.FlashImageData(0).AddressStart, _
+               flashImageData.FlashImageData(0).AddressEnd, _
                Nothing, _
                flashImageData.AppHeader.AppHeaderParser)
     End Sub

@@ -161,13 +161,11 @@ Public Class clsJosFileParser
         Try
             flashImageContainerFile = New FlashImageContainerFile()
 
-            ' This path fills only the container and FilePath; FlashData is not built.
-            ' BootloaderOnly and getSupportedDeviceClasses therefore see whatever FlashData
-            ' already held. FilePath changes only on success.
-            If LoadRawFile(strPath, flashImageContainerFile) Then
+            ' The file's text goes through readHexData, which fills the container and builds
+            ' FlashData. FilePath changes only on success.
+            Result = readHexData(File.ReadAllText(strPath), bIgnoreAppHeaderCheck)
+            If Result = enCommunicationErrors.OK Then
                 FilePath = strPath
-            Else
-                Result = enCommunicationErrors.FLASHIMAGE_PARSING_ERROR
             End If
 
         Catch ex As Exception

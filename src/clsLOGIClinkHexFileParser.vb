@@ -174,7 +174,7 @@ Public Class clsLOGIClinkHexFileParser
     ''' </summary>
     Public Property LOGIClinkAppHeader() As SLOGIClinkAppHeader = New SLOGIClinkAppHeader
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IHexFileParser.ToString
         Dim STR_FileInfo As String = ""
         Try
             STR_FileInfo += "File Type:" & vbTab & "Encrypted LOGIClink BIN Image file (not verified/CRC)" & vbCrLf & vbCrLf

@@ -104,7 +104,7 @@ Public Class clsTeaHexFileParser
         Return result
     End Function
 
-    Public Overrides Function ToString() As String
+    Public Overrides Function ToString() As String Implements IHexFileParser.ToString
         Dim STR_FileInfo As String = ""
         Try
             STR_FileInfo += "File Type:" & vbTab & "Encrypted TEA Image file (not verified/CRC)" & vbCrLf & vbCrLf
