@@ -1,3 +1,6 @@
+' The parsers keep record addresses in Shared fields, so tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Image texts and builders shared by the tests.
 ''' </summary>
