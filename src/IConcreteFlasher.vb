@@ -13,5 +13,6 @@ Public Interface IConcreteFlasher
 #Region "Properties"
   Property BootloaderUpdater() As Boolean
   Property MulticastFlashing() As Boolean
+  ReadOnly Property SupportedBootloader() As List(Of Communication.Communication.EnumBootloader)
 #End Region
 End Interface

@@ -14,6 +14,7 @@ Public Interface IHexFileParser
 #Region "Properties"
   Property FlashData() As clsFlashDataAbstract
   ReadOnly Property AppInfoHeader() As IAppInfoHeader
+  ReadOnly Property FilePath() As String
   Function getSupportedDeviceClasses() As Communication.Communication.EnumDeviceClass
 #End Region
   'NEW MULTIDEVICE ----------------------------------------------------------------------

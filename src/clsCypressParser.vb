@@ -27,7 +27,7 @@ Public Class clsCypressParser
 
     Public Property FlashData As clsFlashDataAbstract Implements IHexFileParser.FlashData
     Friend Property FlashDataBlocks As clsFlashDataAbstract()
-    Protected Property FilePath As String
+    Protected Property FilePath As String Implements IHexFileParser.FilePath
     Public Property CypressFlashImage As List(Of SCypressDataLine)
 
 

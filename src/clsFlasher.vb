@@ -226,13 +226,14 @@ LBLEND:
       If Not bComPortIsOpen Then Return enCommunicationErrors.COMPORT_ERROR
       If oResult <> enCommunicationErrors.OK Then GoTo LBLEND
 
-      ' LINdrive, USB_CAN1, USB_CDC and ETH_TCP all share the LIN flasher. Any other port type
-      ' gives FLASHER_GENERAL_ERROR.
+      ' LINdrive, USB_CAN1, USB_CDC, ETH_TCP and the four serial LIN port types all share the LIN
+      ' flasher. Any other port type gives FLASHER_GENERAL_ERROR.
       Select Case oComm.SerialPort.PortType
          Case IPortWrapper.EPortType.SERIAL : oFlasher = New clsFlasherCOM
          Case IPortWrapper.EPortType.PEAK : oFlasher = New clsFlasherCAN
          Case IPortWrapper.EPortType.LOGIClink : oFlasher = New clsFlasherLOGIClink
          Case IPortWrapper.EPortType.LINdrive_7PINlin, IPortWrapper.EPortType.USB_CAN1, IPortWrapper.EPortType.USB_CDC, IPortWrapper.EPortType.ETH_TCP : oFlasher = New clsFlasherLIN
+         Case IPortWrapper.EPortType.USB_BM_SERIAL, IPortWrapper.EPortType.USB_HID_OVER_SERIAL, IPortWrapper.EPortType.USB_HID_SERIAL_MC2, IPortWrapper.EPortType.UART : oFlasher = New clsFlasherLIN
          Case Else : oResult = enCommunicationErrors.FLASHER_GENERAL_ERROR
       End Select
       If oFlasher Is Nothing Then GoTo LBLEND
@@ -249,6 +250,7 @@ LBLEND:
       oFlasher.DeviceCountUpdate = Me.DeviceCountUpdate
       oFlasher.BootloaderUpdater = Me.BootloaderUpdater
       oFlasher.MulticastFlashing = Me.MulticastFlashing
+      oFlasher.SIMPLICITYframe_Adapter_BETA_LEGACY_SUPPORT = Me.SIMPLICITYframe_Adapter_BETA_LEGACY_SUPPORT
       oResult = oFlasher.flashFirmware(oLimitToDeviceClass)
 
 LBLEND:

@@ -16,7 +16,7 @@ Partial Class clsFlasherLIN
     ''' <summary>
     ''' Flashes every matching device in turn and returns the first error, or OK.
     ''' </summary>
-    Private Function flashFirmware(ByVal bReentrant As Boolean, ByVal oLimitToDeviceClass As Communication.Communication.EnumDeviceClass) As enCommunicationErrors
+    Private Overloads Function flashFirmware(ByVal bReentrant As Boolean, ByVal oLimitToDeviceClass As Communication.Communication.EnumDeviceClass) As enCommunicationErrors
 
         Dim oResultCBControl As New GarroVik.Communication.SCommunicationError(0)
         Dim oError As enCommunicationErrors = enCommunicationErrors.OK

@@ -96,7 +96,7 @@ Public Class clsIntelHexFileParser
     Friend Property FlashDataBlocks() As clsFlashDataAbstract()
 
     'Defines the file path
-    Protected Property FilePath As String
+    Protected Property FilePath As String Implements IHexFileParser.FilePath
 
 #End Region
 

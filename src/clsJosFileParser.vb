@@ -15,7 +15,7 @@ Public Class clsJosFileParser
     ''' </summary>
     Private flashImageContainerFile As FlashImageContainerFile
 
-    Protected Property FilePath As String = ""
+    Protected Property FilePath As String = "" Implements IHexFileParser.FilePath
 
     Public ReadOnly Property FlashContainerFile As FlashImageContainerFile
         Get

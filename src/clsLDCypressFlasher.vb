@@ -118,7 +118,7 @@ Public Class clsLDCypressFlasher
         End Get
     End Property
 
-    Friend ReadOnly Property SupportedBootloader() As List(Of Communication.Communication.EnumBootloader)
+    Friend ReadOnly Property SupportedBootloader() As List(Of Communication.Communication.EnumBootloader) Implements IConcreteFlasher.SupportedBootloader
         Get
             Return lstSupportedBootloader
         End Get

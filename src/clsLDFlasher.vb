@@ -1,5 +1,6 @@
 Imports Garrovik.Global.Bootloader_TalkerDef
 Imports Garrovik.Communication
+Imports Garrovik.Communication.Communication
 
 ''' <summary>
 ''' Drives one unit's bootloader through the flash sequence. Every write step casts the bootloader
@@ -8,10 +9,10 @@ Imports Garrovik.Communication
 ''' </summary>
 Friend Class clsLDFlasher
         Implements IConcreteFlasher
-    Protected oFlashData As clsFlashData
+    Protected oFlashData As clsFlashDataAbstract
     Protected oBootloader As Communication.IBootloader
     Protected oBootloaderInfo As Communication.IBootloader.StructBootloaderInfo
-    Protected lstSupportedBootloader As New List(Of Communication.EnumBootloader)
+    Protected lstSupportedBootloader As New List(Of Communication.Communication.EnumBootloader)
     ''' <summary>
     ''' 16-byte pattern written over the protection codes. CopyTo in writeIDCodeKillPage needs it to
     ''' fit inside one page, starting at the computed offset.
@@ -22,18 +23,18 @@ Friend Class clsLDFlasher
     ''' and an offset within that page.
     ''' </summary>
     Private iIDCodesStartAddress_LDFirmware As Integer = &HFFDF
-    Friend Sub New(ByVal oLDBootloader As UnknownBootloader, oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader As UnknownBootloader, oParsedFlashData As clsFlashDataAbstract)
         oBootloader = oLDBootloader
         oFlashData = oParsedFlashData
         initSupportedBootloader()
     End Sub
-    Friend Sub New(ByVal oLDBootloader As UnknownLDBootloader, oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader As UnknownLDBootloader, oParsedFlashData As clsFlashDataAbstract)
         oBootloader = oLDBootloader
         oFlashData = oParsedFlashData
         initSupportedBootloader()
     End Sub
 
-    Friend Sub New(ByVal oLDBootloader As IBootloader, oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader As IBootloader, oParsedFlashData As clsFlashDataAbstract)
         oBootloader = oLDBootloader
         oFlashData = oParsedFlashData
         initSupportedBootloader()
@@ -63,11 +64,11 @@ Friend Class clsLDFlasher
     End Sub
     
     
-    Friend Property FlashData As clsFlashData
+    Friend Property FlashData As clsFlashDataAbstract
         Get
             Return oFlashData
         End Get
-        Set(value As clsFlashData)
+        Set(value As clsFlashDataAbstract)
             oFlashData = value
         End Set
     End Property
@@ -80,7 +81,7 @@ Friend Class clsLDFlasher
             Try
                 Dim enFW_Endian As Communication.IBootloader.enEndian = 0
 
-                Select Case FlashData.AppInfoHeader.Endian
+                Select Case FlashData.AppHeaderInfoParser.AppInfoHeader.Endian
                     Case IAppInfoHeader.enEndian.BigEndian
                         enFW_Endian = Communication.IBootloader.enEndian.BigEndian
                     Case IAppInfoHeader.enEndian.LittleEndian
@@ -97,7 +98,7 @@ Friend Class clsLDFlasher
 
     End Property
 
-    Friend ReadOnly Property SupportedBootloader As List(Of Communication.EnumBootloader)
+    Friend ReadOnly Property SupportedBootloader As List(Of Communication.Communication.EnumBootloader) Implements IConcreteFlasher.SupportedBootloader
         Get
             Return lstSupportedBootloader
         End Get
@@ -121,18 +122,30 @@ Friend Class clsLDFlasher
     End Property
 
 
+    Friend Property BootloaderUpdater As Boolean Implements IConcreteFlasher.BootloaderUpdater
+
+    Friend Property MulticastFlashing As Boolean Implements IConcreteFlasher.MulticastFlashing
+
+    Friend Function flashRam() As enCommunicationErrors Implements IConcreteFlasher.flashRam
+        Return enCommunicationErrors.BOOTLOADER_CMD_NOT_SUPPORTED
+    End Function
+
+    Friend Function flashAlternativeFirmware() As enCommunicationErrors Implements IConcreteFlasher.flashAlternativeFirmware
+        Return enCommunicationErrors.BOOTLOADER_CMD_NOT_SUPPORTED
+    End Function
+
     ''' <summary>
     ''' Overwrites the unit's protection codes with a single page write. The page buffer and the
     ''' target page are both sized from the page size that readBootloaderData stores in
     ''' oBootloaderInfo.
     ''' </summary>
-    Friend Function killIDCodes() As enFlashToolErrors Implements IConcreteFlasher.killIDCodes
-        killIDCodes = enFlashToolErrors.OK
+    Friend Function killIDCodes() As enCommunicationErrors Implements IConcreteFlasher.killIDCodes
+        killIDCodes = enCommunicationErrors.OK
 
         'LDBL V1.1.0 and LDBL V1.5.1
         connect()
 
-        If killIDCodes <> enFlashToolErrors.OK Then
+        If killIDCodes <> enCommunicationErrors.OK Then
             'Not connected to a LDBL V1.1.0 or a LDBL V1.5.1
             'Disconnect from device
             disconnect()
@@ -145,7 +158,7 @@ Friend Class clsLDFlasher
             ' buffer and locates the target page.
             killIDCodes = readBootloaderData()
         Catch ex As Exception
-            killIDCodes = enFlashToolErrors.GENERAL_ERROR
+            killIDCodes = enCommunicationErrors.GENERAL_ERROR
         End Try
         ' Processes pending window messages so the form stays responsive between blocking steps.
         ' Other UI events can also run at this point.
@@ -155,7 +168,7 @@ Friend Class clsLDFlasher
         Try
             killIDCodes = writeIDCodeKillPage()
         Catch ex As Exception
-            killIDCodes = enFlashToolErrors.GENERAL_ERROR
+            killIDCodes = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
 
@@ -166,15 +179,15 @@ Friend Class clsLDFlasher
     ''' later write uses. The header is written after the pages, and ready is sent last. A failed
     ''' step disconnects and returns its own error code; exceptions map to GENERAL_ERROR.
     ''' </summary>
-    Friend Overridable Function flashFirmware() As enFlashToolErrors Implements IConcreteFlasher.flashFirmware
+    Friend Overridable Function flashFirmware() As enCommunicationErrors Implements IConcreteFlasher.flashFirmware
         Dim T1, T2 As DateTime
-        flashFirmware = enFlashToolErrors.OK
+        flashFirmware = enCommunicationErrors.OK
 
         T1 = DateTime.Now
         connect()
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             'Not connected to a LDBL V1.1.0 or a LDBL V1.5.1
             'Disconnect from device
             disconnect()
@@ -185,11 +198,11 @@ Friend Class clsLDFlasher
             'Read Bootloader data - BLINF Command
             flashFirmware = readBootloaderData()
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -198,11 +211,11 @@ Friend Class clsLDFlasher
         Try
             flashFirmware = writeResetVectors()
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -211,11 +224,11 @@ Friend Class clsLDFlasher
         Try
             flashFirmware = writePages()
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -224,11 +237,11 @@ Friend Class clsLDFlasher
         Try
             flashFirmware = writeAppHeader()
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -237,24 +250,24 @@ Friend Class clsLDFlasher
         Try
             flashFirmware = sendReady()
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
     End Function
 
-    Protected Function connect() As enFlashToolErrors
-        connect = enFlashToolErrors.OK
+    Protected Function connect() As enCommunicationErrors
+        connect = enCommunicationErrors.OK
 
         Try
             ' Any negative return counts as a communication failure; zero and positive values are
             ' success.
             If oBootloader.Connect() < 0 Then
-                connect = enFlashToolErrors.CB_COMMUNICATION_ERROR
+                connect = enCommunicationErrors.CB_COMMUNICATION_ERROR
             End If
 
         Catch ex As Exception
-            connect = enFlashToolErrors.CB_COMMUNICATION_ERROR
+            connect = enCommunicationErrors.CB_COMMUNICATION_ERROR
         End Try
 
     End Function
@@ -269,9 +282,9 @@ Friend Class clsLDFlasher
         End Try
     End Sub
 
-    Protected Function readBootloaderData() As enFlashToolErrors
+    Protected Function readBootloaderData() As enCommunicationErrors
         'initialize return value
-        readBootloaderData = enFlashToolErrors.OK
+        readBootloaderData = enCommunicationErrors.OK
 
         'Initialize array for structure connection
         oBootloaderInfo = New IBootloader.StructBootloaderInfo
@@ -279,7 +292,7 @@ Friend Class clsLDFlasher
         'Read Bootlaoder-data
         If oBootloader.GetBootloaderInfo(oBootloaderInfo) < 0 Then
             ' On a negative return FlashData.PageSize is left unchanged.
-            Return enFlashToolErrors.BOOTLOADER_CMDBLINF_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR
         End If
 
         'Read Bootlaoder-data - successfully
@@ -292,16 +305,16 @@ Friend Class clsLDFlasher
     ''' <summary>
     ''' Same as the overload above, with iTimeout passed through to GetBootloaderInfo.
     ''' </summary>
-    Protected Function readBootloaderData(ByVal iTimeout As Integer) As enFlashToolErrors
+    Protected Function readBootloaderData(ByVal iTimeout As Integer) As enCommunicationErrors
         'initialize return value
-        readBootloaderData = enFlashToolErrors.OK
+        readBootloaderData = enCommunicationErrors.OK
 
         'Initialize array for structure connection
         oBootloaderInfo = New IBootloader.StructBootloaderInfo
 
         'Read Bootlaoder-data
         If oBootloader.GetBootloaderInfo(oBootloaderInfo, iTimeout) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDBLINF_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR
         End If
 
         'Read Bootlaoder-data - successfully
@@ -311,9 +324,9 @@ Friend Class clsLDFlasher
 
     End Function
 
-    Protected Function writeIDCodeKillPage() As enFlashToolErrors
+    Protected Function writeIDCodeKillPage() As enCommunicationErrors
         'initialize return value
-        writeIDCodeKillPage = enFlashToolErrors.OK
+        writeIDCodeKillPage = enCommunicationErrors.OK
 
         Dim bl As UnknownLDBootloader = DirectCast(oBootloader, UnknownLDBootloader)
 
@@ -338,86 +351,86 @@ Friend Class clsLDFlasher
 
         'Write ID-Kill-Page
         If (CType(oBootloader, UnknownLDBootloader).WriteSinglePage(bData, Endian, oBootloaderInfo, writeAddress) < 0) Then
-            Return enFlashToolErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
 
     End Function
 
-    Protected Function writeResetVectors() As enFlashToolErrors
+    Protected Function writeResetVectors() As enCommunicationErrors
         'Write Reset-Vectors
-        writeResetVectors = enFlashToolErrors.OK
+        writeResetVectors = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).WriteResetVector(FlashData.FlashImageData, Endian, FlashData.ResetVector_StartAddressInByteArray, oBootloaderInfo) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDBLWRITERESETV_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDBLWRITERESETV_ERROR
         End If
     End Function
 
-    Protected Overridable Function writeResetVectors(ByVal iTimeout As Integer) As enFlashToolErrors
+    Protected Overridable Function writeResetVectors(ByVal iTimeout As Integer) As enCommunicationErrors
         'Write Reset-Vectors
-        writeResetVectors = enFlashToolErrors.OK
+        writeResetVectors = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).WriteResetVector(FlashData.FlashImageData, iTimeout, Endian, FlashData.ResetVector_StartAddressInByteArray, oBootloaderInfo) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDBLWRITERESETV_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDBLWRITERESETV_ERROR
         End If
     End Function
 
-    Protected Function writePages() As enFlashToolErrors
+    Protected Function writePages() As enCommunicationErrors
         'Write Page  
-        writePages = enFlashToolErrors.OK
+        writePages = enCommunicationErrors.OK
 
         ' The length counts both ends: first 0 and last &H3FF give 1024 bytes.
         If CType(oBootloader, UnknownLDBootloader).WritePages(FlashData.FlashImageData, Endian, oBootloaderInfo, FlashData.ResetVector_StartAddressInByteArray, FlashData.ResetVector_DataLength, FlashData.AppHeader_StartAddressInByteArray, FlashData.AppHeader_DataLength, FlashData.ExcludeFlashDataAddressRanges, FlashData.FirstAddressInByteArray4WritePage, FlashData.LastAddressInByteArray - FlashData.FirstAddressInByteArray4WritePage + 1) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
 
     End Function
 
-    Protected Overridable Function writePages(ByVal iTimeout As Integer) As enFlashToolErrors
+    Protected Overridable Function writePages(ByVal iTimeout As Integer) As enCommunicationErrors
         'Write Page  
-        writePages = enFlashToolErrors.OK
+        writePages = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).WritePages(FlashData.FlashImageData, iTimeout, Endian, oBootloaderInfo, FlashData.ResetVector_StartAddressInByteArray, FlashData.ResetVector_DataLength, FlashData.AppHeader_StartAddressInByteArray, FlashData.AppHeader_DataLength, FlashData.ExcludeFlashDataAddressRanges, FlashData.FirstAddressInByteArray4WritePage, FlashData.LastAddressInByteArray - FlashData.FirstAddressInByteArray4WritePage + 1) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
 
     End Function
 
-    Protected Function writeAppHeader() As enFlashToolErrors
+    Protected Function writeAppHeader() As enCommunicationErrors
         'Writes AppInfo-Header
-        writeAppHeader = enFlashToolErrors.OK
+        writeAppHeader = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).WriteAppHeader(FlashData.FlashImageData, Endian, oBootloaderInfo, FlashData.AppHeader_StartAddressInByteArray) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDBLWRITEAPPHDR_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDBLWRITEAPPHDR_ERROR
         End If
     End Function
 
-    Protected Overridable Function writeAppHeader(ByVal iTimeout As Integer) As enFlashToolErrors
+    Protected Overridable Function writeAppHeader(ByVal iTimeout As Integer) As enCommunicationErrors
         'Writes AppInfo-Header
-        writeAppHeader = enFlashToolErrors.OK
+        writeAppHeader = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).WriteAppHeader(FlashData.FlashImageData, iTimeout, Endian, oBootloaderInfo, FlashData.AppHeader_StartAddressInByteArray) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDBLWRITEAPPHDR_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDBLWRITEAPPHDR_ERROR
         End If
     End Function
 
-    Protected Function sendReady() As enFlashToolErrors
+    Protected Function sendReady() As enCommunicationErrors
 
         'Send ready command
-        sendReady = enFlashToolErrors.OK
+        sendReady = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).SendReadyCommand() < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDREADY_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDREADY_ERROR
         End If
 
     End Function
 
-    Protected Function sendReady(ByVal iTimeout As Integer) As enFlashToolErrors
+    Protected Function sendReady(ByVal iTimeout As Integer) As enCommunicationErrors
 
         'Send ready command
-        sendReady = enFlashToolErrors.OK
+        sendReady = enCommunicationErrors.OK
 
         If CType(oBootloader, UnknownLDBootloader).SendReadyCommand(iTimeout) < 0 Then
-            Return enFlashToolErrors.BOOTLOADER_CMDREADY_ERROR
+            Return enCommunicationErrors.BOOTLOADER_CMDREADY_ERROR
         End If
     End Function
 

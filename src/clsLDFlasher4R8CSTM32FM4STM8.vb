@@ -9,7 +9,7 @@ Imports Garrovik.Communication
 Friend Class clsLDFlasher4R8CSTM32FM4STM8
     Implements IConcreteFlasher
 
-    Private oFlashData As clsFlashData
+    Private oFlashData As clsFlashDataAbstract
 
 
     Private oBootloader As IBootloader
@@ -30,7 +30,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' </summary>
     ''' <param name="oLDBootloader4R8CSTM32FM4STM8">The bootloader.</param>
     ''' <param name="oParsedFlashData">The flash data.</param>
-    Friend Sub New(ByVal oLDBootloader4R8CSTM32FM4STM8 As LDBootloader4R8CSTM32FM4STM8, ByVal oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader4R8CSTM32FM4STM8 As LDBootloader4R8CSTM32FM4STM8, ByVal oParsedFlashData As clsFlashDataAbstract)
         oBootloader = oLDBootloader4R8CSTM32FM4STM8
 
         oFlashData = oParsedFlashData
@@ -42,7 +42,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' Another implementation makes them throw InvalidCastException, which the calling step reports
     ''' as GENERAL_ERROR.
     ''' </summary>
-    Friend Sub New(ByVal oLDBootloader4R8CSTM32FM4STM8 As IBootloader, ByVal oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader4R8CSTM32FM4STM8 As IBootloader, ByVal oParsedFlashData As clsFlashDataAbstract)
         oBootloader = oLDBootloader4R8CSTM32FM4STM8
 
         oFlashData = oParsedFlashData
@@ -70,11 +70,11 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         lstSupportedBootloader.Add(Communication.Communication.EnumBootloader.LD4R8CSTM32FM4STM8_USB)
     End Sub
 
-    Friend Property FlashData() As clsFlashData Implements IConcreteFlasher.FlashData
+    Friend Property FlashData() As clsFlashDataAbstract
         Get
             Return oFlashData
         End Get
-        Set(ByVal value As clsFlashData)
+        Set(ByVal value As clsFlashDataAbstract)
             oFlashData = value
         End Set
     End Property
@@ -90,7 +90,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
             Try
                 ' If FlashData or its AppInfoHeader throws, Error is returned rather than an
                 ' exception reaching the bootloader calls.
-                Select Case FlashData.AppInfoHeader.Endian
+                Select Case FlashData.AppHeaderInfoParser.AppInfoHeader.Endian
                     Case IAppInfoHeader.enEndian.BigEndian
                         Return IBootloader.enEndian.BigEndian
                     Case IAppInfoHeader.enEndian.LittleEndian
@@ -108,7 +108,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         End Get
     End Property
 
-    Friend Property Bootloader() As IBootloader Implements IConcreteFlasher.Bootloader
+    Friend Property Bootloader() As IBootloader
         Get
             Return oBootloader
         End Get
@@ -123,14 +123,26 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         End Set
     End Property
 
-    Friend Function doKillIDCodes() As enFlashToolErrors Implements IConcreteFlasher.doKillIDCodes
+    Friend Property BootloaderUpdater() As Boolean Implements IConcreteFlasher.BootloaderUpdater
+
+    Friend Property MulticastFlashing() As Boolean Implements IConcreteFlasher.MulticastFlashing
+
+    Friend Function flashRam() As enCommunicationErrors Implements IConcreteFlasher.flashRam
+        Return enCommunicationErrors.BOOTLOADER_CMD_NOT_SUPPORTED
+    End Function
+
+    Friend Function flashAlternativeFirmware() As enCommunicationErrors Implements IConcreteFlasher.flashAlternativeFirmware
+        Return enCommunicationErrors.BOOTLOADER_CMD_NOT_SUPPORTED
+    End Function
+
+    Friend Function killIDCodes() As enCommunicationErrors Implements IConcreteFlasher.killIDCodes
         Dim iCommand As Integer
-        Dim iResult As enFlashToolErrors = enFlashToolErrors.OK
+        Dim iResult As enCommunicationErrors = enCommunicationErrors.OK
         iCommand = 0
 
         '(1) Connect
         iResult = connect()
-        If (iResult <> enFlashToolErrors.OK) Then
+        If (iResult <> enCommunicationErrors.OK) Then
             disconnect()
             Return iResult
         End If
@@ -139,7 +151,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Try
             iResult = readBootloaderData() 'fiind ca nu stim daca avem asa ceva in ofdProgramFile.FileName
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         ' Lets the Windows Forms message loop handle pending messages between the blocking
         ' bootloader steps.
@@ -151,7 +163,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
             ' having run first.
             iResult = writeIDCodeKillPage()
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         Windows.Forms.Application.DoEvents()
 
@@ -165,9 +177,9 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' The order is fixed: connect, read page size into FlashData, reset vectors, pages, app
     ''' header, then ready. Every later step depends on the page size from step 2.
     ''' </summary>
-    Friend Function doFlashFirmware() As enFlashToolErrors Implements IConcreteFlasher.doFlashFirmware
+    Friend Function flashFirmware() As enCommunicationErrors Implements IConcreteFlasher.flashFirmware
         Dim iCommand As Integer
-        Dim iResult As enFlashToolErrors = enFlashToolErrors.OK
+        Dim iResult As enCommunicationErrors = enCommunicationErrors.OK
         iCommand = 0
         Dim tStart As DateTime = DateTime.Now
 
@@ -179,7 +191,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
 
         ' A failing step disconnects and returns its own error code. After a successful sendReady
         ' the connection is not closed here.
-        If (iResult <> enFlashToolErrors.OK) Then
+        If (iResult <> enCommunicationErrors.OK) Then
             disconnect()
             Return iResult
         End If
@@ -188,13 +200,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Try
             iResult = readBootloaderData() 'fiind ca nu stim daca avem asa ceva in ofdProgramFile.FileName
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         Windows.Forms.Application.DoEvents()
 
         tStart = DateTime.Now
 
-        If (iResult <> enFlashToolErrors.OK) Then
+        If (iResult <> enCommunicationErrors.OK) Then
             disconnect()
             Return iResult
         End If
@@ -203,13 +215,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Try
             iResult = writeResetVectors() 'Only For 8C
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         Windows.Forms.Application.DoEvents()
 
         tStart = DateTime.Now
 
-        If (iResult <> enFlashToolErrors.OK) Then
+        If (iResult <> enCommunicationErrors.OK) Then
             disconnect()
             Return iResult
         End If
@@ -218,13 +230,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Try
             iResult = writePages()
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         Windows.Forms.Application.DoEvents()
 
         tStart = DateTime.Now
 
-        If (iResult <> enFlashToolErrors.OK) Then
+        If (iResult <> enCommunicationErrors.OK) Then
             disconnect()
             Return iResult
         End If
@@ -233,13 +245,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Try
             iResult = writeAppHeader()
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         Windows.Forms.Application.DoEvents()
 
         tStart = DateTime.Now
 
-        If (iResult <> enFlashToolErrors.OK) Then
+        If (iResult <> enCommunicationErrors.OK) Then
             disconnect()
             Return iResult
         End If
@@ -248,7 +260,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Try
             iResult = sendReady()
         Catch ex As Exception
-            iResult = enFlashToolErrors.GENERAL_ERROR
+            iResult = enCommunicationErrors.GENERAL_ERROR
         End Try
         Windows.Forms.Application.DoEvents()
 
@@ -261,19 +273,19 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' (1) Connect
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function connect() As enFlashToolErrors
+    Private Function connect() As enCommunicationErrors
         Dim iResult As Integer = 0
-        Dim eReturn As enFlashToolErrors = enFlashToolErrors.OK
+        Dim eReturn As enCommunicationErrors = enCommunicationErrors.OK
 
         Try
             iResult = oBootloader.Connect()
             ' A negative return from Connect counts as failure, the same as an exception.
             If (iResult < 0) Then
-                eReturn = enFlashToolErrors.CB_COMMUNICATION_ERROR
+                eReturn = enCommunicationErrors.CB_COMMUNICATION_ERROR
             End If
 
         Catch e As Exception
-            eReturn = enFlashToolErrors.CB_COMMUNICATION_ERROR
+            eReturn = enCommunicationErrors.CB_COMMUNICATION_ERROR
         End Try
 
         Return eReturn
@@ -296,14 +308,14 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' (*) Read bootloader data
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function readBootloaderData() As enFlashToolErrors
-        Dim eReturn As enFlashToolErrors = enFlashToolErrors.OK
+    Private Function readBootloaderData() As enCommunicationErrors
+        Dim eReturn As enCommunicationErrors = enCommunicationErrors.OK
         oBootloaderInfo = New IBootloader.StructBootloaderInfo
 
         ' SpecificBootloaderInfo must be SLDBootloaderInfo. Any other type throws
         ' InvalidCastException, which the caller maps to GENERAL_ERROR.
         If (oBootloader.GetBootloaderInfo(oBootloaderInfo) < 0) Then
-            eReturn = enFlashToolErrors.BOOTLOADER_CMDBLINF_ERROR
+            eReturn = enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR
         Else
             'Here we should save the Bootloaderinfo in the FlashData
             FlashData.PageSize = DirectCast(oBootloaderInfo.SpecificBootloaderInfo, LDBootloader4R8CSTM32FM4STM8.SLDBootloaderInfo).PageSize()
@@ -316,8 +328,8 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Private Function writeIDCodeKillPage() As enFlashToolErrors
-        Dim iResult As enFlashToolErrors = enFlashToolErrors.OK
+    Private Function writeIDCodeKillPage() As enCommunicationErrors
+        Dim iResult As enCommunicationErrors = enCommunicationErrors.OK
         Dim btarFlash As Byte()
 
         Dim oMyBootloader As LDBootloader4R8CSTM32FM4STM8 = DirectCast(oBootloader, LDBootloader4R8CSTM32FM4STM8)
@@ -339,13 +351,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         For x = 0 To btarFlash.Length - 1
             btarFlash(x) = &HFF
         Next
-        ' CopyTo throws if the offset plus 16 exceeds the page size. doKillIDCodes then reports
+        ' CopyTo throws if the offset plus 16 exceeds the page size. killIDCodes then reports
         ' GENERAL_ERROR.
         btarKillIDCodes_LDFirmware.CopyTo(btarFlash, iStartAddress)
 
         '=== Write Page ===
         If (oMyBootloader.WriteSinglePage(btarFlash, Endian, oBootloaderInfo, iStartPageAddress) < 0) Then
-            iResult = enFlashToolErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
+            iResult = enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
         Return iResult
     End Function
@@ -354,12 +366,12 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' (2) Bootloader Command BLWriteResetVector
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function writeResetVectors() As enFlashToolErrors
-        Dim eReturn As enFlashToolErrors = enFlashToolErrors.OK
+    Private Function writeResetVectors() As enCommunicationErrors
+        Dim eReturn As enCommunicationErrors = enCommunicationErrors.OK
         If (DirectCast(oBootloader, LDBootloader4R8CSTM32FM4STM8).WriteResetVector(FlashData.FlashImageData, Endian,
                                            FlashData.ResetVector_StartAddressInByteArray, oBootloaderInfo) < 0) Then
 
-            eReturn = enFlashToolErrors.BOOTLOADER_CMDBLWRITERESETV_ERROR
+            eReturn = enCommunicationErrors.BOOTLOADER_CMDBLWRITERESETV_ERROR
         End If
         Return eReturn
     End Function
@@ -368,8 +380,8 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' (3) Bootloader Command WritePage
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function writePages() As enFlashToolErrors
-        Dim eReturn As enFlashToolErrors = enFlashToolErrors.OK
+    Private Function writePages() As enCommunicationErrors
+        Dim eReturn As enCommunicationErrors = enCommunicationErrors.OK
 
         ' The reset-vector and app-header ranges are passed along. Both regions are written by
         ' their own commands in separate steps.
@@ -379,7 +391,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
                                     FlashData.AppHeader_DataLength, FlashData.ExcludeFlashDataAddressRanges,
                                     FlashData.FirstAddressInByteArray4WritePage, FlashData.LastAddressInByteArray - FlashData.FirstAddressInByteArray4WritePage + 1) < 0 Then
 
-            eReturn = enFlashToolErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
+            eReturn = enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
         Return eReturn
     End Function
@@ -388,12 +400,12 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' (3) Bootloader Command BLWriteAppHeader
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function writeAppHeader() As enFlashToolErrors
-        Dim eReturn As enFlashToolErrors = enFlashToolErrors.OK
+    Private Function writeAppHeader() As enCommunicationErrors
+        Dim eReturn As enCommunicationErrors = enCommunicationErrors.OK
         If DirectCast(oBootloader, LDBootloader4R8CSTM32FM4STM8).WriteAppHeader(FlashData.FlashImageData, Endian,
                                         oBootloaderInfo, FlashData.AppHeader_StartAddressInByteArray) < 0 Then
 
-            eReturn = enFlashToolErrors.BOOTLOADER_CMDBLWRITEAPPHDR_ERROR
+            eReturn = enCommunicationErrors.BOOTLOADER_CMDBLWRITEAPPHDR_ERROR
         End If
         Return eReturn
     End Function
@@ -402,11 +414,11 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
     ''' (1) Bootloader Command Ready
     ''' </summary>
     ''' <remarks></remarks>
-    Private Function sendReady() As enFlashToolErrors
-        Dim eReturn As enFlashToolErrors = enFlashToolErrors.OK
+    Private Function sendReady() As enCommunicationErrors
+        Dim eReturn As enCommunicationErrors = enCommunicationErrors.OK
 
         If (DirectCast(oBootloader, LDBootloader4R8CSTM32FM4STM8).SendReadyCommand < 0) Then
-            eReturn = enFlashToolErrors.BOOTLOADER_CMDREADY_ERROR
+            eReturn = enCommunicationErrors.BOOTLOADER_CMDREADY_ERROR
         End If
         Return eReturn
     End Function

@@ -15,15 +15,15 @@ Friend Class clsLDFlasherForAdapter
     Private Const WRITEFLASHPAGE_TIMEOUT_GENERAL As Integer = 200
     Private Const BOOTLOADER_COMMAND_TIMEOUT_COMMAND_READY As Integer = 5000
 
-    Friend Sub New(ByVal oLDBootloader As UnknownBootloader, oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader As UnknownBootloader, oParsedFlashData As clsFlashDataAbstract)
         MyBase.New(oLDBootloader, oParsedFlashData)
     End Sub
 
-    Friend Sub New(ByVal oLDBootloader As UnknownLDBootloader, oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader As UnknownLDBootloader, oParsedFlashData As clsFlashDataAbstract)
         MyBase.New(oLDBootloader, oParsedFlashData)
     End Sub
 
-    Friend Sub New(ByVal oLDBootloader As Communication.IBootloader, oParsedFlashData As clsFlashData)
+    Friend Sub New(ByVal oLDBootloader As Communication.IBootloader, oParsedFlashData As clsFlashDataAbstract)
         MyBase.New(oLDBootloader, oParsedFlashData)
     End Sub
 
@@ -35,9 +35,9 @@ Friend Class clsLDFlasherForAdapter
     ''' from the base constructor, before this class's constructor body.
     ''' </summary>
     Protected Overrides Sub initSupportedBootloader()
-        lstSupportedBootloader = New List(Of Communication.EnumBootloader)
+        lstSupportedBootloader = New List(Of Communication.Communication.EnumBootloader)
 
-        lstSupportedBootloader.Add(Communication.EnumBootloader.LogicLinkAdapter)
+        lstSupportedBootloader.Add(Communication.Communication.EnumBootloader.LogicLinkAdapter)
 
     End Sub
 
@@ -46,16 +46,16 @@ Friend Class clsLDFlasherForAdapter
     ''' BOOTLOADER_COMMAND_TIMEOUT_COMMAND_READY. Reset vectors go through the overload without a
     ''' timeout. A failed step disconnects and returns that step's error.
     ''' </summary>
-    Friend Overrides Function flashFirmware() As enFlashToolErrors
+    Friend Overrides Function flashFirmware() As enCommunicationErrors
         Dim T1, T2 As DateTime
-        flashFirmware = enFlashToolErrors.OK
+        flashFirmware = enCommunicationErrors.OK
 
         'LDBL V1.1.0 and LDBL V1.5.1
         T1 = DateTime.Now
         connect()
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             'Not connected to a LDBL V1.1.0 or a LDBL V1.5.1
             'Disconnect from device
             disconnect()
@@ -66,11 +66,11 @@ Friend Class clsLDFlasherForAdapter
         Try
             flashFirmware = readBootloaderData(WRITEFLASHPAGE_TIMEOUT_GENERAL)
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -79,11 +79,11 @@ Friend Class clsLDFlasherForAdapter
         Try
             flashFirmware = writeResetVectors()
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -92,11 +92,11 @@ Friend Class clsLDFlasherForAdapter
         Try
             flashFirmware = writePages(WRITEFLASHPAGE_TIMEOUT_GENERAL)
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -105,11 +105,11 @@ Friend Class clsLDFlasherForAdapter
         Try
             flashFirmware = writeAppHeader(WRITEFLASHPAGE_TIMEOUT_GENERAL)
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now
-        If flashFirmware <> enFlashToolErrors.OK Then
+        If flashFirmware <> enCommunicationErrors.OK Then
             disconnect()
             Exit Function
         End If
@@ -118,7 +118,7 @@ Friend Class clsLDFlasherForAdapter
         Try
             flashFirmware = sendReady(BOOTLOADER_COMMAND_TIMEOUT_COMMAND_READY)
         Catch ex As Exception
-            flashFirmware = enFlashToolErrors.GENERAL_ERROR
+            flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try
         Application.DoEvents()
         T2 = DateTime.Now

@@ -200,7 +200,7 @@ Public Class clsLDSFlasher : Implements IConcreteFlasher
         End Get
     End Property
 
-    Friend ReadOnly Property SupportedBootloader() As List(Of EnumBootloader)
+    Friend ReadOnly Property SupportedBootloader() As List(Of EnumBootloader) Implements IConcreteFlasher.SupportedBootloader
         Get
             Return Me.lstSupportedBootloader
         End Get

@@ -82,7 +82,7 @@ Public Class clsLOGIClinkFlasher : Implements IConcreteFlasher
         Return enCommunicationErrors.BOOTLOADER_CMD_NOT_SUPPORTED
     End Function
 
-    Public ReadOnly Property SupportedBootloader() As List(Of EnumBootloader)
+    Public ReadOnly Property SupportedBootloader() As List(Of EnumBootloader) Implements IConcreteFlasher.SupportedBootloader
         Get
             Return Me.lstSupportedBootloader
         End Get

@@ -42,7 +42,7 @@ Public Class clsLOGIClinkHexFileParser
 
     Public Property FlashData() As clsFlashDataAbstract = New clsFlashData(Communication.Communication.EnumBootloader.LOGIClink) Implements IHexFileParser.FlashData
 
-    Protected Property FilePath As String = ""
+    Protected Property FilePath As String = "" Implements IHexFileParser.FilePath
 
 
     Public Function getSupportedDeviceClasses() As Communication.Communication.EnumDeviceClass Implements IHexFileParser.getSupportedDeviceClasses

@@ -57,7 +57,7 @@ Friend Class clsPICFlasher
         lstSupportedBootloader.Add(GarroVik.Communication.Communication.EnumBootloader.PICBootloader)
     End Sub
 
-    Friend ReadOnly Property SupportedBootloader() As System.Collections.Generic.List(Of GarroVik.Communication.Communication.EnumBootloader)
+    Friend ReadOnly Property SupportedBootloader() As System.Collections.Generic.List(Of GarroVik.Communication.Communication.EnumBootloader) Implements IConcreteFlasher.SupportedBootloader
         Get
             Return lstSupportedBootloader
         End Get

@@ -83,6 +83,8 @@ Public MustInherit Class clsSubFlasher
         End Set
     End Property
 
+    Friend Property SIMPLICITYframe_Adapter_BETA_LEGACY_SUPPORT As Boolean
+
     Public Property MulticastFlashing As Boolean
         Get
             Return _MulticastFlashing

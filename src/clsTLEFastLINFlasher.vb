@@ -92,7 +92,7 @@ Public Class clsTLEFastLINFlasher
         End Get
     End Property
 
-    Friend ReadOnly Property SupportedBootloader() As System.Collections.Generic.List(Of GarroVik.Communication.Communication.EnumBootloader)
+    Friend ReadOnly Property SupportedBootloader() As System.Collections.Generic.List(Of GarroVik.Communication.Communication.EnumBootloader) Implements IConcreteFlasher.SupportedBootloader
         Get
             Return lstSupportedBootloader
         End Get

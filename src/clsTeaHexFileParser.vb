@@ -35,7 +35,7 @@ Public Class clsTeaHexFileParser
 
     Public Property FlashData() As clsFlashDataAbstract = New clsFlashData(Communication.Communication.EnumBootloader.TEAbox) Implements IHexFileParser.FlashData
 
-    Protected Property FilePath As String = ""
+    Protected Property FilePath As String = "" Implements IHexFileParser.FilePath
 
     Public Function getSupportedDeviceClasses() As Communication.Communication.EnumDeviceClass Implements IHexFileParser.getSupportedDeviceClasses
         Return Communication.Communication.EnumDeviceClass.TEAbox

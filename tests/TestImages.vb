@@ -49,11 +49,13 @@ Friend Module TestImages
       Return abImage
    End Function
 
-   ''' <summary>Intel HEX text of an image whose index 0 lies at iBaseAddress (64 KiB aligned).</summary>
+   ''' <summary>Intel HEX text of an image whose index 0 lies at iBaseAddress (64 KiB aligned); rows of
+   ''' only &amp;HFF are left out.</summary>
    Public Function IntelHex(abImage As Byte(), iBaseAddress As Integer) As String
       Dim lstLines As New List(Of String) From {HexRecord(4, 0, {CByte(iBaseAddress >> 24), CByte((iBaseAddress >> 16) And &HFF)})}
       For iOffset As Integer = 0 To abImage.Length - 1 Step 16
-         lstLines.Add(HexRecord(0, iOffset, abImage.Skip(iOffset).Take(16).ToArray()))
+         Dim abRow As Byte() = abImage.Skip(iOffset).Take(16).ToArray()
+         If abRow.Any(Function(b) b <> &HFF) Then lstLines.Add(HexRecord(0, iOffset, abRow))
       Next
       lstLines.Add(HexRecord(1, 0, {}))
       Return String.Join(vbLf, lstLines)
