@@ -22,10 +22,6 @@ Namespace GarroVik.Communication
          MyBase.New(bootloaderClass, bootloaderType, iPageSize, iFlashSize)
       End Sub
 
-      ''' <summary>The reset vector bytes last written, Nothing before.</summary>
-      Public ReadOnly Property ResetVector As Byte()
-      ''' <summary>The app header bytes last written, Nothing before.</summary>
-      Public ReadOnly Property AppHeader As Byte()
       Public Property ReadyReceived As Boolean
 
       Protected Overrides Function SpecificInfo() As Object
@@ -37,32 +33,29 @@ Namespace GarroVik.Communication
          Return WriteRange("WriteSinglePage", abPage, 0, iPage * PageSize, PageSize, Nothing)
       End Function
 
-      Private Function WriteToPageEnd(strCall As String, abImage As Byte(), iStart As Integer, iPageSize As Integer, ByRef abKept As Byte()) As SCommunicationError
+      Private Function WriteToPageEnd(strCall As String, abImage As Byte(), iStart As Integer, iPageSize As Integer) As SCommunicationError
          If iPageSize <= 0 OrElse iStart < 0 Then Record(strCall) : Return Fail(ECommunicationError.Refused)
-         Dim iLength = iPageSize - iStart Mod iPageSize
-         Dim oResult = WriteRange(strCall, abImage, iStart, iStart, iLength, Nothing)
-         If Not oResult.IsError Then abKept = abImage.Skip(iStart).Take(iLength).ToArray()
-         Return oResult
+         Return WriteRange(strCall, abImage, iStart, iStart, iPageSize - iStart Mod iPageSize, Nothing)
       End Function
 
       Public Function WriteResetVector(abImage As Byte(), eEndian As enEndian, iRVStart As Integer, oInfo As StructBootloaderInfo) As SCommunicationError
-         Return WriteToPageEnd("WriteResetVector", abImage, iRVStart, PageSize, _ResetVector)
+         Return WriteToPageEnd("WriteResetVector", abImage, iRVStart, PageSize)
       End Function
       Public Function WriteResetVector(abImage As Byte(), iTimeout As Integer, eEndian As enEndian, iRVStart As Integer, oInfo As StructBootloaderInfo) As SCommunicationError
-         Return WriteToPageEnd("WriteResetVector", abImage, iRVStart, PageSize, _ResetVector)
+         Return WriteToPageEnd("WriteResetVector", abImage, iRVStart, PageSize)
       End Function
       Public Function WriteResetVector(abImage As Byte(), iTimeout As Integer, eEndian As enEndian, iRVStart As Integer, iPageSize As Integer) As SCommunicationError
-         Return WriteToPageEnd("WriteResetVector", abImage, iRVStart, iPageSize, _ResetVector)
+         Return WriteToPageEnd("WriteResetVector", abImage, iRVStart, iPageSize)
       End Function
 
       Public Function WriteAppHeader(abImage As Byte(), eEndian As enEndian, oInfo As StructBootloaderInfo, iAHStart As Integer) As SCommunicationError
-         Return WriteToPageEnd("WriteAppHeader", abImage, iAHStart, PageSize, _AppHeader)
+         Return WriteToPageEnd("WriteAppHeader", abImage, iAHStart, PageSize)
       End Function
       Public Function WriteAppHeader(abImage As Byte(), iTimeout As Integer, eEndian As enEndian, oInfo As StructBootloaderInfo, iAHStart As Integer) As SCommunicationError
-         Return WriteToPageEnd("WriteAppHeader", abImage, iAHStart, PageSize, _AppHeader)
+         Return WriteToPageEnd("WriteAppHeader", abImage, iAHStart, PageSize)
       End Function
       Public Function WriteAppHeader(abImage As Byte(), iTimeout As Integer, eEndian As enEndian, iPageSize As Integer, iAHStart As Integer) As SCommunicationError
-         Return WriteToPageEnd("WriteAppHeader", abImage, iAHStart, iPageSize, _AppHeader)
+         Return WriteToPageEnd("WriteAppHeader", abImage, iAHStart, iPageSize)
       End Function
 
       Private Function WritePagesSkipping(abImage As Byte(), iRVStart As Integer, iRVLength As Integer, iAHStart As Integer, iAHLength As Integer, lstExclude As List(Of SFlashDataRange), iFirst As Integer, iLength As Integer) As SCommunicationError
@@ -263,7 +256,6 @@ Namespace GarroVik.Communication
       ''' <summary>What WriteIntoRam received, Nothing before.</summary>
       Public ReadOnly Property Ram As Byte()
       Public Property BlockStartAddress As Integer
-      Public Property ApplicationStarted As Boolean
       Public Property RamApplicationStarted As Boolean
 
       Protected Overrides Function SpecificInfo() As Object
@@ -301,9 +293,7 @@ Namespace GarroVik.Communication
       End Function
 
       Public Function StartApplication() As SCommunicationError
-         Dim oResult = Record("StartApplication")
-         If Not oResult.IsError Then ApplicationStarted = True
-         Return oResult
+         Return Record("StartApplication")
       End Function
 
       ''' <summary>Refused when nothing was written into RAM.</summary>
@@ -327,15 +317,10 @@ Namespace GarroVik.Communication
          MyBase.New(bootloaderClass, bootloaderType, iPageSize, iFlashSize)
       End Sub
 
-      Public Property FlashErased As Boolean
-      Public Property EEPROMErased As Boolean
-      Public Property ApplicationStarted As Boolean
-
       Public Function EraseFlashMemory(oInfo As StructBootloaderInfo, bAll As Boolean) As SCommunicationError
          Dim oResult = Record("EraseFlashMemory")
          If oResult.IsError Then Return oResult
          EraseFlash()
-         FlashErased = True
          Return oResult
       End Function
 
@@ -345,15 +330,11 @@ Namespace GarroVik.Communication
       End Function
 
       Public Function EraseEEPROM(oInfo As StructBootloaderInfo) As SCommunicationError
-         Dim oResult = Record("EraseEEPROM")
-         If Not oResult.IsError Then EEPROMErased = True
-         Return oResult
+         Return Record("EraseEEPROM")
       End Function
 
       Public Function RunApplication() As SCommunicationError
-         Dim oResult = Record("RunApplication")
-         If Not oResult.IsError Then ApplicationStarted = True
-         Return oResult
+         Return Record("RunApplication")
       End Function
    End Class
 

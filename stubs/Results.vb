@@ -58,7 +58,6 @@ Namespace GarroVik.Communication
       Public Class clsSettings
          Public Enum ESettingsSectionGroup
             applicationSettings
-            userSettings
          End Enum
 
          ''' <summary>The named setting of the settings object given, or the default when it is
