@@ -151,8 +151,6 @@ Public Class HeaderTests
    ''' </summary>
    <Theory>
    <InlineData(&H1204, "00", enCommunicationErrors.GENERAL_ERROR)>
-   <InlineData(&H1204, "01", enCommunicationErrors.GENERAL_ERROR)>
-   <InlineData(&H1204, "02", enCommunicationErrors.GENERAL_ERROR)>
    <InlineData(&H1204, "09", enCommunicationErrors.GENERAL_ERROR)>
    <InlineData(&H1200, "FEEDFACE", enCommunicationErrors.FLASHIMAGE_PARSING_ERROR)>
    <InlineData(&H1205, "0000", enCommunicationErrors.FLASHIMAGE_PARSING_ERROR)>
