@@ -22,30 +22,18 @@ Friend Module TestImages
       ":00000001FF")
 
    ''' <summary>
-   ''' A 16 KiB STM32 image (index 0 = 0x08000000) with reset vectors at 0x1000, a Rev3 header at
-   ''' 0x1200 naming one product (application "DEMO-APP" 1.2.3, model STM32F103_BOOTLOADER_96K) and
-   ''' application bytes 0x00..0xFF at 0x2000.
+   ''' A 16 KiB STM32 image (index 0 = 0x08000000) with reset vectors at 0x1000, the Rev3 header of
+   ''' HeaderTests at 0x1200 with its one product set to eProduct, and application bytes 0x00..0xFF
+   ''' at 0x2000.
    ''' </summary>
    Public Function Rev3Image(eProduct As enProductType) As Byte()
       Dim abImage As Byte() = Enumerable.Repeat(CByte(&HFF), &H4000).ToArray()
-      Dim Put = Sub(iIndex As Integer, abBytes As Byte()) abBytes.CopyTo(abImage, iIndex)
-      Dim Text = Function(strText As String) System.Text.Encoding.ASCII.GetBytes(strText & vbNullChar)
-      Put(&H1000, {&H0, &H50, &H0, &H20, &H1, &H20, &H0, &H8})
-      ' magic, Rev3, model 0x0600, one product, data block pointer
-      Put(&H1200, {&HBE, &HBA, &HFE, &HCA, 3, &H0, &H6, 1, &H40, &H12, &H0, &H8})
-      ' App 1.2.3 patch 4, Diag 1.0, OS 2.5.7, Config 3.0.1, CAS 1.1, LDP 0.9
-      Put(&H1240, {1, 2, 3, 0, 4, 0, 1, 0, 2, 5, 7, 0, 3, 0, 1, 0, 1, 1, 0, 9})
-      ' 24 MHz, product line/firmware/build word, config, channels, groups, pad
-      Put(&H1254, {&H0, &H36, &H6E, &H1, &H12, &H24, &H46, &H12, &H11, 0, 0, 0})
-      ' pointers to name, date, time and the product table
-      Put(&H1260, {&H80, &H12, &H0, &H8, &HA0, &H12, &H0, &H8, &HB0, &H12, &H0, &H8, &HC0, &H12, &H0, &H8})
-      Put(&H1280, Text("DEMO-APP"))
-      Put(&H12A0, Text("Dec 15 2025"))
-      Put(&H12B0, Text("12:34:56"))
-      ' product type (12 bits, low byte first), MinHW 1, MaxHW 3, name pointer
-      Put(&H12C0, {CByte(eProduct And &HFF), CByte(eProduct >> 8), 1, 3, &HD0, &H12, &H0, &H8})
-      Put(&H12D0, Text(eProduct.ToString()))
-      Put(&H2000, Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray())
+      HeaderTests.HeaderImage(3).CopyTo(abImage, 0)
+      Array.Copy(New Byte() {&H0, &H50, &H0, &H20, &H1, &H20, &H0, &H8}, 0, abImage, &H1000, 8)
+      ' product type (12 bits, low byte first) of the product table's entry
+      abImage(&H12C0) = CByte(eProduct And &HFF)
+      abImage(&H12C1) = CByte(eProduct >> 8)
+      Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray().CopyTo(abImage, &H2000)
       Return abImage
    End Function
 
