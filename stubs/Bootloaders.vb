@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GarroVik.Communication library (not available): the simulated
 ' bootloaders (LD, LD 4R8C, LDS over LIN, Cypress, FastLIN boot ROM, PIC). Each keeps what it is
-' sent; a write that does not fit its flash is refused. Simulated devices; no real hardware.
+' sent; a write that does not fit its flash is refused. An LDS application download reaches the
+' node at the bootloader's LIN address, which then starts it. Simulated devices; no real hardware.
 Imports System.Collections.Generic
 Imports System.Linq
 
@@ -110,8 +111,10 @@ Namespace GarroVik.Communication
 
    ''' <summary>
    ''' LDS bootloader on LIN (XModem download). Downloaded keeps the last download and
-   ''' DownloadKind its method name; data larger than the flash is refused. After a bootloader
-   ''' update the node restarts without address (IsAlive False) until it is enumerated again.
+   ''' DownloadKind its method name; data larger than the flash is refused. An application
+   ''' download acts on the node answering at AddressOffset, which starts it and stops answering
+   ''' as a bootloader. After a bootloader update the node restarts without address (IsAlive
+   ''' False) until it is enumerated again.
    ''' </summary>
    Public Class UnknownLDSBootloader
       Inherits UnknownBootloader
@@ -142,13 +145,25 @@ Namespace GarroVik.Communication
          Return New SXModemBootloaderInfo With {.PageSize = PageSize}
       End Function
 
+      ''' <summary>A bootloader update goes to this node. An application goes to the live node
+      ''' answering at AddressOffset on the port (this one first), which then starts it: its box
+      ''' runs its firmware again.</summary>
       Private Function Download(strCall As String, abData As Byte(), bBootloaderUpdate As Boolean) As SCommunicationError
-         Dim oResult = Record(strCall)
+         Dim oNode = If(bBootloaderUpdate, Me, SimulatedPort.ActiveBootloaders(oPort).OfType(Of UnknownLDSBootloader)().OrderBy(Function(b) b IsNot Me).FirstOrDefault(Function(b) b.AddressOffset = AddressOffset AndAlso b.IsAlive))
+         If oNode Is Nothing Then
+            Record(strCall)
+            Return Fail(ECommunicationError.NoDevice)
+         End If
+         Dim oResult = oNode.Record(strCall)
          If oResult.IsError Then Return oResult
-         If abData Is Nothing OrElse abData.Length = 0 OrElse abData.Length > Flash.Length Then Return Fail(ECommunicationError.OutOfRange)
-         _Downloaded = CType(abData.Clone(), Byte())
-         _DownloadKind = strCall
-         If bBootloaderUpdate Then IsAlive = False
+         If abData Is Nothing OrElse abData.Length = 0 OrElse abData.Length > oNode.Flash.Length Then Return Fail(ECommunicationError.OutOfRange)
+         oNode._Downloaded = CType(abData.Clone(), Byte())
+         oNode._DownloadKind = strCall
+         If bBootloaderUpdate Then
+            IsAlive = False
+         Else
+            SimulatedPort.DevicesOf(oPort).OfType(Of ControlBox)().Where(Function(c) c.BootloaderBehind Is oNode).ToList().ForEach(Sub(c) c.InBootloader = False)
+         End If
          Return oResult
       End Function
 

@@ -1,5 +1,6 @@
 ' Stand-in for the maker's GarroVik.Communication library (not available): control boxes (firmware
-' mode, entering the bootloader behind them), their structures and the supported products.
+' mode with a LIN service address of their own, entering the bootloader behind them, which then
+' answers at that address), their structures and the supported products.
 ' Simulated devices; no real hardware.
 Imports System.Collections.Generic
 Imports System.Linq
@@ -25,9 +26,10 @@ Namespace GarroVik.Communication
 
    ''' <summary>
    ''' A control box. Made with New(port, device, deviceClass, bootloaderBehind) it is put on the
-   ''' port running its firmware; EnterBootloader switches it so its BootloaderBehind answers on
-   ''' the port. A handle made with New(port) that is not on the port acts on the port's first
-   ''' control box in firmware mode (preferring one of its own type).
+   ''' port running its firmware, the n-th box on a port with LIN service address (n - 1) Mod 8;
+   ''' EnterBootloader switches it so its BootloaderBehind answers on the port at that address. A
+   ''' handle made with New(port) that is not on the port acts on the port's first control box in
+   ''' firmware mode (preferring one of its own type).
    ''' </summary>
    Public Class ControlBox
       Inherits IBootloader
@@ -62,7 +64,6 @@ Namespace GarroVik.Communication
          New IControlBox.SDeviceClassification(EnumInternalDeviceIdentifier.PROD_TYPE_LOGICLINK, Communication.EnumDeviceClass.LOGIClink),
          New IControlBox.SDeviceClassification(EnumInternalDeviceIdentifier.CBCTP, Communication.EnumDeviceClass.LoadingDevice)}
 
-      Protected ReadOnly oPort As IPortWrapper
       Private oVersionInfo As IControlBox.StructVersionInfo
 
       Public Property Device As Communication.EnumDevice
@@ -81,6 +82,8 @@ Namespace GarroVik.Communication
          Device = eDevice
          DeviceClass = eDeviceClass
          BootloaderBehind = oBootloaderBehind
+         If oBootloaderBehind IsNot Nothing Then oBootloaderBehind.oPort = port
+         oVersionInfo.ServiceAddress = {CByte(SimulatedPort.DevicesOf(port).OfType(Of ControlBox)().Count() Mod 8)}
          TryCast(port, SimulatedPort)?.Connect(Me)
       End Sub
 
@@ -120,7 +123,10 @@ Namespace GarroVik.Communication
          Dim oBox = Box()
          If oBox Is Nothing OrElse oBox.InBootloader Then Return Fail(ECommunicationError.NoDevice)
          Dim oResult = oBox.Record("EnterBootloader")
-         If Not oResult.IsError Then oBox.InBootloader = True
+         If Not oResult.IsError Then
+            oBox.InBootloader = True
+            oBox.BootloaderBehind?.SetAddress(oBox.oVersionInfo.ServiceAddress(0))
+         End If
          Return oResult
       End Function
    End Class

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's GarroVik.Communication library (not available): the common base of
-' bootloaders and control boxes, the flash-holding base of the simulated bootloaders, and the
-' multicast types. Simulated devices; no real hardware.
+' bootloaders and control boxes (with the port a device is on and its LIN address), the
+' flash-holding base of the simulated bootloaders, and the multicast types. Simulated devices; no
+' real hardware.
 Imports System.Collections.Generic
 Imports System.Linq
 
@@ -89,6 +90,10 @@ Namespace GarroVik.Communication
          Return New SCommunicationError(eError)
       End Function
 
+      ''' <summary>The port the device is on; for a bootloader behind a control box, the box's port.</summary>
+      Protected Friend oPort As IPortWrapper
+
+      ''' <summary>The LIN address the device answers at.</summary>
       Public ReadOnly Property AddressOffset As Byte
 
       Public Sub SetAddress(bNewAddress As Byte)

@@ -70,6 +70,39 @@ Public Class FlashingTests
       Assert.Equal("DownloadBootloaderUpdateNonEncrypted", oBootloader.DownloadKind)
    End Sub
 
+   ''' <summary>Collects the flasher's DeviceCountUpdate reports as "index/count".</summary>
+   Private Shared Function CountUpdates(oFlasher As IFlasher) As List(Of String)
+      Dim lstCounts As New List(Of String)
+      oFlasher.DeviceCountUpdate = Sub(iIndex, iCount)
+                                      SyncLock lstCounts
+                                         lstCounts.Add(iIndex & "/" & iCount)
+                                      End SyncLock
+                                   End Sub
+      Return lstCounts
+   End Function
+
+   <Theory>
+   <InlineData(IPortWrapper.EPortType.LINdrive_7PINlin, 2)>
+   <InlineData(IPortWrapper.EPortType.LINdrive_7PINlin, 3)>
+   <InlineData(IPortWrapper.EPortType.USB_BM_SERIAL, 2)>
+   <InlineData(IPortWrapper.EPortType.USB_BM_SERIAL, 3)>
+   Public Sub FlashesEachOfSeveralLinControlBoxesOnce(ePort As IPortWrapper.EPortType, iBoxes As Integer)
+      Dim oPort As New SimulatedPort(ePort)
+      Dim aoBootloaders = Enumerable.Range(0, iBoxes).Select(Function(i) New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H10000)).ToArray()
+      For Each oBootloader In aoBootloaders
+         Dim oBox As New ControlBox(oPort, Comm.EnumDevice.CONTROLBOX1, Comm.EnumDeviceClass.LSU_LIN, oBootloader)
+      Next
+      Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB931110100AB))
+      Dim lstCounts = CountUpdates(oFlasher)
+      Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
+      Assert.All(aoBootloaders, Sub(b)
+                                   Assert.Single(b.Calls, "DownloadAppNonEncrypted")
+                                   Assert.Equal(Enumerable.Range(0, 256).Select(Function(i) CByte(i)), b.Downloaded.Skip(&H1000).Take(256))
+                                End Sub)
+      SpinWait.SpinUntil(Function() lstCounts.Count = iBoxes, 2000)
+      Assert.Equal(Enumerable.Range(1, iBoxes).Select(Function(i) i & "/" & iBoxes), lstCounts.OrderBy(Function(s) s))
+   End Sub
+
    <Fact>
    Public Sub FlashesSeveralLinBootloadersByMulticast()
       Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
@@ -80,12 +113,7 @@ Public Class FlashingTests
       Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB921110100AA))
       Assert.False(oFlasher.MulticastFlashing)
       oFlasher.MulticastFlashing = True
-      Dim lstCounts As New List(Of String)
-      oFlasher.DeviceCountUpdate = Sub(iIndex, iCount)
-                                      SyncLock lstCounts
-                                         lstCounts.Add(iIndex & "/" & iCount)
-                                      End SyncLock
-                                   End Sub
+      Dim lstCounts = CountUpdates(oFlasher)
       Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
       Assert.All(aoBootloaders, Sub(b) Assert.Equal(&H20, b.Downloaded(&H1020)))
       SpinWait.SpinUntil(Function() lstCounts.Count = 2, 2000)
@@ -127,7 +155,6 @@ Public Class FlashingTests
       Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware(True))
       Assert.NotNull(oLsu.Downloaded)
       Assert.Null(oHsu.Downloaded)
-      oLsuBox.InBootloader = False
       Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware(Comm.EnumDeviceClass.LSU_LIN))
       Assert.Null(oHsu.Downloaded)
    End Sub
