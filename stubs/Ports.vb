@@ -39,9 +39,11 @@ Namespace GarroVik.Communication
 
       Public ReadOnly Property Devices As New List(Of IBootloader)
 
-      ''' <summary>Puts a device on the port (a device already there is not added twice).</summary>
+      ''' <summary>Puts a device on the port (a device already there is not added twice) and gives it
+      ''' this port where it has none yet.</summary>
       Public Sub Connect(device As IBootloader)
          If device IsNot Nothing AndAlso Not Devices.Contains(device) Then Devices.Add(device)
+         If device IsNot Nothing AndAlso device.oPort Is Nothing Then device.oPort = Me
       End Sub
 
       Friend Shared Function DevicesOf(port As IPortWrapper) As List(Of IBootloader)

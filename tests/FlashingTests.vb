@@ -104,6 +104,17 @@ Public Class FlashingTests
    End Sub
 
    <Fact>
+   Public Sub FlashesAnLdsBootloaderLeftActiveOnTheLinPort()
+      Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
+      Dim oBootloader As New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H8000)
+      oPort.Connect(oBootloader)
+      Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB931110100AB))
+      Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
+      Assert.Single(oBootloader.Calls, "DownloadAppNonEncrypted")
+      Assert.Equal(Enumerable.Range(0, 256).Select(Function(i) CByte(i)), oBootloader.Downloaded.Skip(&H1000).Take(256))
+   End Sub
+
+   <Fact>
    Public Sub FlashesSeveralLinBootloadersByMulticast()
       Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
       Dim aoBootloaders = Enumerable.Range(0, 2).Select(Function(i) New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H10000) With {.MultiCastSupport = True}).ToArray()
