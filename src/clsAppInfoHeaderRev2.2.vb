@@ -204,6 +204,7 @@ Public Class clsAppInfoHeaderRev2
     Private Function getProductTypeInfoTableEntry(ByVal intActualTableEntryPointer As Integer) As clsProductInfoTableEntry
         Dim tmp As New clsProductInfoTableEntry
         Dim intStringAddr As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intActualTableEntryPointer + 2, PointerLength, False, False)
+        intStringAddr = (intStringAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo
         tmp.ProductType = CType(((FlashImageData(intActualTableEntryPointer + 1) And &HF) << 8) + FlashImageData(intActualTableEntryPointer), enProductType)
         tmp.ProductName = getName(intStringAddr, 32)
         tmp.MaxKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intActualTableEntryPointer + 2 + PointerLength, 1, False, False)

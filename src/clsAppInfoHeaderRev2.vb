@@ -233,8 +233,8 @@ Public Class clsAppInfoHeaderRev2
 
 #Region "Local Functions"
     ''' <summary>
-    ''' Entries are read in little-endian order whatever the header's Endian is, and the name
-    ''' pointer is passed on as read, without the relocation applied to the header pointers.
+    ''' Entries are read in little-endian order whatever the header's Endian is. The name pointer
+    ''' is relocated like the header pointers.
     ''' </summary>
     Private Function getProductTypeInfoTableEntry(ByVal intActualTableEntryPointer As Integer) As clsProductInfoTableEntry
         Dim oReturnValue As New clsProductInfoTableEntry
@@ -246,6 +246,7 @@ Public Class clsAppInfoHeaderRev2
                                  PointerLength, _
                                  False, _
                                  False)
+        intProductNamePointer = (intProductNamePointer - FlashAppHeaderInfoParser.AddressOffset) Mod FlashAppHeaderInfoParser.StartAddressModulo
         ' Only the low nibble of the second byte is kept as bits 8-11 of the 12-bit ID. For
         ' example, bytes &H34,&H12 give &H234.
         oReturnValue.ProductType = CType(((FlashImageData(intActualTableEntryPointer + 1) And &HF) << 8) + FlashImageData(intActualTableEntryPointer), enProductType)

@@ -363,8 +363,7 @@ Public Class clsAppInfoHeaderRev3
         iLocalPointer = iLocalPointer Mod MyBase.FlashAppHeaderInfoParser.StartAddressModulo
 
         ' Product type is stored in the lower 12 bits of the first two bytes
-        oProductInfoTableEntry.ProductType = CType(((Me.FlashImageData(iActualTableEntryPointer + 1) And 15) << 8) _
-                                                   + Me.FlashImageData(iActualTableEntryPointer), enProductType)
+        oProductInfoTableEntry.ProductType = CType(clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iActualTableEntryPointer, 2, bBigEndian, False) And &HFFF, enProductType)
 
         ' Single-byte values, so byte order makes no difference.
         oProductInfoTableEntry.MinKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, _

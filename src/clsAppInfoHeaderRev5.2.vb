@@ -238,7 +238,8 @@ Public Class clsAppInfoHeaderRev5
 
             ' Three nested levels: product line, then firmware type, then supported product. A
             ' count of 0 at any level skips that level without touching the related
-            ' properties.
+            ' properties. The products of all levels are collected in one list.
+            Me.SupportedProductInfoList = New List(Of clsProductInfoTableEntry)
             For iSupportedProductConfig_Index As Integer = 0 To iNumberOfSupportedProductTypes - 1
                 ' Each pointer slot position goes through getAlignedOffsetForByte with
                 ' pointerLength before it is read, as the other pointer slots in this header
@@ -304,7 +305,6 @@ Public Class clsAppInfoHeaderRev5
                                                                                                           False)
                     i4SupportedProductsEntryOffset = (i4SupportedProductsEntryOffset - FlashData.AdressOffset) Mod FlashData.StartAddressModulo
 
-                    Me.SupportedProductInfoList = New List(Of clsProductInfoTableEntry)
                     For iSupportedProduct_Index As Integer = 0 To iNumberOfSupportedProducts - 1
                         ' Product entries are stepped by
                         ' SupportedProductInfoTableItem1_Offset, which is 4 + pointerLength +

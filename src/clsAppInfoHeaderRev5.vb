@@ -189,14 +189,17 @@ Public Class clsAppInfoHeaderRev5
             iProductInfo_EntryCount = ConvertByteArray2Int(FlashImageData, iProductInfoEntries_TableOffset, 1, bBigEndian, False)
 
             'Hint: we know NULL pointers, de-reference only if necessary (could be "0" for "firmware type=FW update" information)
-            iProductInfoTable_EntryLength = 4 + iPointerLength + 1 + iPointerLength
+            ' Entries are padded so that their last pointer is aligned: 10 bytes with 2-byte
+            ' pointers, 16 with 4-byte pointers.
+            iProductInfoTable_EntryLength = clsFlashToolTools.getAlignedOffsetForByte(4 + iPointerLength + 1, iPointerLength) + iPointerLength
             ' 6 bytes with 4-byte pointers, 4 with 2-byte pointers.
             iProductInfoTable_SingleRevisionInfoLength = 2 + iPointerLength
             iProductInfoTable_EntryPointer_FirmwareType = 2 + iPointerLength
 
 
-            ' With a count of 0 none of ProductLine, FirmwareType or SupportedProductInfoList is
-            ' assigned by this method.
+            ' Products of every revision entry are collected in one list. With a count of 0
+            ' neither ProductLine nor FirmwareType is assigned by this method.
+            SupportedProductInfoList = New List(Of clsAppInfoHeaderAbstract.clsProductInfoTableEntry)
             For i = 0 To (iProductInfo_EntryCount - 1)
 
                 ' Firmware entries are reached through pointers following the count byte, one
@@ -232,10 +235,6 @@ Public Class clsAppInfoHeaderRev5
                     iFirstProductTypeDefinition = ConvertByteArray2Int(FlashImageData, iFirstProductTypeDefinition, iPointerLength, bBigEndian, False)
                     iFirstProductTypeDefinition = iFirstProductTypeDefinition - FlashAppHeaderInfoParser.AddressOffset
                     iFirstProductTypeDefinition = iFirstProductTypeDefinition Mod FlashAppHeaderInfoParser.StartAddressModulo
-
-                    ' This list is recreated for each revision entry. After the loops it holds
-                    ' only the products of the last one visited.
-                    SupportedProductInfoList = New List(Of clsAppInfoHeaderAbstract.clsProductInfoTableEntry)
 
                     'Extract full product type table
                     For k = 0 To (iTotalSupportedProductTypes - 1)
@@ -443,9 +442,9 @@ Public Class clsAppInfoHeaderRev5
         iTempAddress = iTempAddress - FlashAppHeaderInfoParser.AddressOffset
         iTempAddress = iTempAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
 
-        ' Little-endian order is used here regardless of bBigEndian. Example: bytes 0x34, 0xF2
-        ' give (0x2 << 8) + 0x34 = 0x234. The upper nibble of the second byte is dropped.
-        oProductInfoTableEntry.ProductType = CType(((FlashImageData(iActualTableEntryPointer + 1) And 15) << 8) + FlashImageData(iActualTableEntryPointer), enProductType)
+        ' The 12-bit type is read in the header's byte order. Example: little-endian bytes 0x34,
+        ' 0xF2 give 0x234. The upper nibble of the high byte is dropped.
+        oProductInfoTableEntry.ProductType = CType(ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer, 2, bBigEndian, False) And &HFFF, enProductType)
 
         oProductInfoTableEntry.MinKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2, 1, bBigEndian, False)
         oProductInfoTableEntry.MaxKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 1, 1, bBigEndian, False)

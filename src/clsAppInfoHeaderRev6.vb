@@ -156,18 +156,20 @@ Public Class clsAppInfoHeaderRev6
             '---------------------------------------
             Dim iSupportedProductListEntryPointer As Integer = iRCStartAddress + 6 + 2 + 1 + 4 + iAddressRegisterSize + 8 + 1 + 2 + 1 + 2
 
-            ' The count is one byte, 0-255. With zero, the loop is skipped, and ProductLine,
-            ' FirmwareType and SupportedProductInfoList are not assigned here.
+            ' The count is one byte, 0-255. With zero, the loop is skipped, and ProductLine and
+            ' FirmwareType are not assigned here. The entries of every sub-base list are
+            ' collected in SupportedProductInfoList.
             Dim iNumberOfSupportedProductsInfoEntries As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iSupportedProductListEntryPointer, 1, bBigEndian, False)
 
             ' Table entry layout: 2 bytes product type, 2 bytes HW revisions, name pointer, 1 byte
-            ' variant count, variants pointer. That is 9 bytes for 2-byte pointers and 13 for
-            ' 4-byte pointers, before alignment.
-            iListOfSupportedProductInfoTableEntryLength = 4 + iRCPointerLength + 1 + iRCPointerLength
+            ' variant count, padding to the pointer width, variants pointer. That is 10 bytes for
+            ' 2-byte pointers and 16 for 4-byte pointers.
+            iListOfSupportedProductInfoTableEntryLength = clsFlashToolTools.getAlignedOffsetForByte(4 + iRCPointerLength + 1, iRCPointerLength) + iRCPointerLength
             ' Each product slot is a 2-byte gap plus one pointer, so the stride is 4 or 6 bytes.
             iSubBaseListPointerLenght = 2 + iRCPointerLength
             iAsyncAndSubBaseListPointerPadding = 2 + iRCPointerLength
 
+            SupportedProductInfoList = New List(Of clsProductInfoTableEntry)
             ' Entry i of the product list starts at list + 1 + i * (2 + p), after the one-byte
             ' count, rounded to the alignment limit.
             For i As Integer = 0 To iNumberOfSupportedProductsInfoEntries - 1
@@ -207,9 +209,6 @@ Public Class clsAppInfoHeaderRev6
                     iSubBaseNamePointer -= FlashAppHeaderInfoParser.AddressOffset
                     iSubBaseNamePointer = iSubBaseNamePointer Mod FlashAppHeaderInfoParser.StartAddressModulo
 
-                    ' The list is recreated for every product inside the loops. After the loops it
-                    ' holds only the entries of the last sub-base list read.
-                    SupportedProductInfoList = New List(Of clsProductInfoTableEntry)
                     For k As Integer = 0 To iNumberOfSubBases - 1
                         ' Entry k lies at k times the table entry length from the name pointer,
                         ' rounded to the alignment limit.
@@ -543,10 +542,9 @@ Public Class clsAppInfoHeaderRev6
             ' The byte order byte sits right after the 4-byte CRC address with no alignment.
             Dim orderOfBytes As enByteOrder = CType(clsFlashToolTools.ConvertByteArray2Int(FlashImageData, clsFlashToolTools.getAlignedOffsetForByte(iCRCBlockOrganizationPointer + 1 + 1, iAlignmentLimit) + 4, 1, bBigEndian, False), enByteOrder)
 
-            ' The chunk list pointer is aligned to iRCPointerLength here. The header CRC block
-            ' below aligns the same slot to iAlignmentLimit instead. The two agree only when
-            ' AlignmentLimit is 0.
-            iActualEntryPointer = clsFlashToolTools.getAlignedOffsetForByte(clsFlashToolTools.getAlignedOffsetForByte(iCRCBlockOrganizationPointer + 1 + 1, iAlignmentLimit) + 4 + 1, iRCPointerLength)
+            ' The chunk list pointer is aligned to iAlignmentLimit, as in the header CRC block
+            ' below.
+            iActualEntryPointer = clsFlashToolTools.getAlignedOffsetForByte(clsFlashToolTools.getAlignedOffsetForByte(iCRCBlockOrganizationPointer + 1 + 1, iAlignmentLimit) + 4 + 1, iAlignmentLimit)
             iActualEntryPointer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualEntryPointer, iRCPointerLength, bBigEndian, False)
 
             ' Last modification 04.11.2016: Add/Subtract the offset value for the RC start address
@@ -592,8 +590,7 @@ Public Class clsAppInfoHeaderRev6
                     Dim headerCRCBlockAddress As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, clsFlashToolTools.getAlignedOffsetForByte(iHeaderCRCOrganizationPointer + 1 + 1, iAlignmentLimit), 4, bBigEndian, False)
                     Dim headerOrderOfBytes As enByteOrder = CType(clsFlashToolTools.ConvertByteArray2Int(FlashImageData, clsFlashToolTools.getAlignedOffsetForByte(iHeaderCRCOrganizationPointer + 1 + 1, iAlignmentLimit) + 4, 1, bBigEndian, False), enByteOrder)
 
-                    ' Unlike the main CRC struct, the chunk list pointer here aligns to
-                    ' iAlignmentLimit.
+                    ' As in the main CRC struct, the chunk list pointer aligns to iAlignmentLimit.
                     iActualEntryPointer = clsFlashToolTools.getAlignedOffsetForByte(clsFlashToolTools.getAlignedOffsetForByte(iHeaderCRCOrganizationPointer + 1 + 1, iAlignmentLimit) + 4 + 1, iAlignmentLimit)
                     iActualEntryPointer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualEntryPointer, iRCPointerLength, bBigEndian, False)
 

@@ -187,7 +187,7 @@ Public Class clsFlashAppHeaderInfo
                 Case EnumBootloader.Renesas
                     Return C_ADDRESS_APPHEADER_START_RENESAS
                 Case EnumBootloader.PIC
-                    Return 0
+                    Return C_ADDRESS_APPHEADER_START_PIC
                 Case EnumBootloader.V850
                     Return 0
                 Case EnumBootloader.NRF51
@@ -291,7 +291,7 @@ Public Class clsFlashAppHeaderInfo
 
 
         ' Little-endian is checked first and takes precedence. A full mismatch ends as
-        ' GENERAL_ERROR here, since the value set in the loop is overwritten.
+        ' WRONG_MAGICNUMBER_ERROR.
         If bMagicNumberStatus(0) Then
             oEndian = IAppInfoHeader.enEndian.LittleEndian
             oFlashToolError = enFlashToolErrors.OK
@@ -299,7 +299,7 @@ Public Class clsFlashAppHeaderInfo
             oEndian = IAppInfoHeader.enEndian.BigEndian
             oFlashToolError = enFlashToolErrors.OK
         Else
-            oFlashToolError = enFlashToolErrors.GENERAL_ERROR
+            oFlashToolError = enFlashToolErrors.WRONG_MAGICNUMBER_ERROR
         End If
 
         If oFlashToolError = enFlashToolErrors.OK Then
@@ -334,9 +334,9 @@ Public Class clsFlashAppHeaderInfo
                 Return enFlashToolErrors.UNKNOWN_DEVICE_TYPE
         End Select
 
-        ' The absolute header address minus AdressOffset is used directly, with no modulo. For
-        ' PIC, AppHeader_StartAddress is 0, so the index is -AdressOffset.
-        Return Me.parseAppHeader(oTargetPlatformType, AppHeader_StartAddress - AdressOffset)
+        ' The absolute header address minus AdressOffset is wrapped into the buffer, so
+        ' 0x08001200 becomes index 0x1200.
+        Return Me.parseAppHeader(oTargetPlatformType, (AppHeader_StartAddress - AdressOffset) Mod StartAddressModulo)
     End Function
 
 

@@ -12,15 +12,17 @@ Public Class HeaderTests
    ''' 1.2.3.4), build "Dec 15 2025" "12:34:56"; from Rev1 on also OS 2.5.7 and model
    ''' STM32F103_BOOTLOADER_96K (&amp;H600).
    ''' Rev0-2 use 2-byte pointers (low 16 bits, parsed with AddressOffset 0); Rev3-6 use 4-byte
-   ''' pointers holding device addresses.
+   ''' pointers holding device addresses. With bBigEndian the marker and every U16/U32 are
+   ''' written high byte first.
    ''' </summary>
-   Friend Shared Function HeaderImage(iRev As Integer) As Byte()
+   Friend Shared Function HeaderImage(iRev As Integer, Optional bBigEndian As Boolean = False) As Byte()
+      bBigEndianImage = bBigEndian
       Dim b As Byte() = Enumerable.Repeat(CByte(&HFF), &H2000).ToArray()
       ' Strings shared by all revisions: name | build date, build time right after it (Rev0 reads the time at date + 12)
       Put(b, &H1280, "DEMO-APP")
       Put(b, &H12A0, "Dec 15 2025", "12:34:56")
-      ' Magic (little-endian) | revision
-      Put(b, &H1200, &HBE, &HBA, &HFE, &HCA, iRev)
+      ' Magic | revision
+      Put(b, &H1200, HexBytes(If(bBigEndian, "FEEDFACE", "BEBAFECA")), iRev)
       Select Case iRev
          Case 0, 1
             ' H+5: ptr AppVersion | ptr date (Rev1: ptr to [ptr date, ptr time]) | ptr name | Rev1: ptr W
@@ -37,7 +39,7 @@ Public Class HeaderTests
             Put(b, &H1230, U16(&H12A0), U16(&H12AC))                 ' ptr date | ptr time
             ' V: App 1.2.3 | Config 3.0.1 | OS 2.5.7 | Diag 1.0
             Put(b, &H1240, 1, 2, U16(3), 3, 0, U16(1), 2, 5, U16(7), 1, 0)
-            ' Table entry: type 0x105 | ptr name (not translated) | MaxHW 3, then the name
+            ' Table entry: type 0x105 | ptr name | MaxHW 3, then the name
             Put(b, &H12C0, U16(&H105), U16(&H12C5), 3, "CBCTP")
          Case 3, 4
             ' H+5: model 0x0600 (Rev3 in header order, Rev4 high byte first) | 1 product | ptr D
@@ -83,6 +85,35 @@ Public Class HeaderTests
       Return b
    End Function
 
+   ''' <summary>
+   ''' Rev6 with alignment limit 1 (fields packed, flags &amp;H18) built on HeaderImage(6): one
+   ''' product line of two products, the first with three table entries (types &amp;H101-&amp;H103,
+   ''' 16 bytes each), the second with one (&amp;H104); two CRC chunks.
+   ''' </summary>
+   Friend Shared Function PackedRev6Image() As Byte()
+      Dim b As Byte() = HeaderImage(6)
+      Put(b, &H1207, &H18)
+      ' 1 product line | ptr P | BOM 7 | M: 24000000 Hz ... 8 nodes | baud 19200
+      Put(b, &H122C, 1, U32(&H8001400), U16(7), U32(24000000), 2, 2, 1, 0, 4, 2, 1, 1, 1, 8, U32(19200))
+      ' S: ptr name | ptr date | ptr time | ptr VCS | no user info | ptr block table | ptr CRC | no header CRC
+      Put(b, &H1245, U32(&H8001280), U32(&H80012A0), U32(&H80012AC), U32(&H80012C0), U32(0), U32(&H80012E0), U32(&H8001300), U32(0))
+      Put(b, &H12C0, 0, U32(&H80012C8))                                ' VCS: type SVN | ptr -> [ptr URL | revision]
+      ' CRC: 2 chunks | type 0 | address | byte order 0 | ptr chunks, then the chunks
+      Put(b, &H1300, 2, 0, U32(&H8001FFC), 0, U32(&H8001310))
+      Put(b, &H1310, U32(&H8000000), U32(&H1000), U32(&H8001000), U32(&HFFC))
+      ' P: line 1 | 2 products | ptr list 1 | (2 bytes) | ptr list 2; list: firmware type | entries | ptr entries
+      Put(b, &H1400, 1, 2, U32(&H8001420), &HFF, &HFF, U32(&H8001430))
+      Put(b, &H1420, 1, 3, U32(&H8001440))
+      Put(b, &H1430, 2, 1, U32(&H8001470))
+      ' Entries: type | MinHW 1 | MaxHW 3 | ptr name | no variants | pad | ptr variants
+      For k As Integer = 0 To 3
+         Put(b, &H1440 + k * 16, U16(&H101 + k), 1, 3, U32(&H8001280), 0, &HFF, &HFF, &HFF, U32(0))
+      Next
+      Return b
+   End Function
+
+   Private Shared bBigEndianImage As Boolean
+
    ''' <summary>Writes bytes (numbers), byte arrays and NUL-terminated ASCII strings from index iAt on.</summary>
    Private Shared Sub Put(b As Byte(), iAt As Integer, ParamArray aItems() As Object)
       For Each oItem As Object In aItems
@@ -99,14 +130,16 @@ Public Class HeaderTests
       Next
    End Sub
 
-   ''' <summary>Low 16 bits, little-endian.</summary>
+   ''' <summary>Low 16 bits, little-endian unless the image is built big-endian.</summary>
    Private Shared Function U16(iValue As Integer) As Byte()
-      Return BitConverter.GetBytes(iValue).Take(2).ToArray()
+      Return U32((iValue << 16) Or (iValue And &HFFFF)).Take(2).ToArray()
    End Function
 
-   ''' <summary>32 bits, little-endian.</summary>
+   ''' <summary>32 bits, little-endian unless the image is built big-endian.</summary>
    Private Shared Function U32(iValue As Integer) As Byte()
-      Return BitConverter.GetBytes(iValue)
+      Dim btValue As Byte() = BitConverter.GetBytes(iValue)
+      If bBigEndianImage Then Array.Reverse(btValue)
+      Return btValue
    End Function
 
    Private Shared Function HexBytes(strHex As String) As Byte()
@@ -146,16 +179,19 @@ Public Class HeaderTests
    End Sub
 
    ''' <summary>
-   ''' Rev3 image patched, found by the scan: Rev0-2 and unknown revisions are not auto-detected,
-   ''' Rev3 is little-endian only, models must be enMCUModel members that map to an MCU type.
+   ''' Rev3 image patched, found by the scan: a byte equal to the marker's first byte just before
+   ''' it does not hide it; Rev0-2 and unknown revisions are not auto-detected; a big-endian
+   ''' marker reads the model big-endian, then Rev3 is refused as little-endian only; models must
+   ''' be enMCUModel members that map to an MCU type.
    ''' </summary>
    <Theory>
+   <InlineData(&H11FF, "BE", enCommunicationErrors.OK)>
    <InlineData(&H1204, "00", enCommunicationErrors.GENERAL_ERROR)>
    <InlineData(&H1204, "09", enCommunicationErrors.GENERAL_ERROR)>
-   <InlineData(&H1200, "FEEDFACE", enCommunicationErrors.FLASHIMAGE_PARSING_ERROR)>
+   <InlineData(&H1200, "FEEDFACE030600", enCommunicationErrors.FLASHIMAGE_PARSING_ERROR)>
    <InlineData(&H1205, "0000", enCommunicationErrors.FLASHIMAGE_PARSING_ERROR)>
    <InlineData(&H1205, "0406", enCommunicationErrors.BOOTLOADER_NOT_SUPPORTED)>
-   Public Sub ScanRefusesPatchedRev3(iAt As Integer, strPatch As String, eExpected As enCommunicationErrors)
+   Public Sub ScansPatchedRev3(iAt As Integer, strPatch As String, eExpected As enCommunicationErrors)
       Dim btImage As Byte() = HeaderImage(3)
       Put(btImage, iAt, HexBytes(strPatch))
       Assert.Equal(eExpected, New clsFlashAppHeaderInfoParser(btImage).findAndParseAppHeader(enTargetPlatformType.Unknown))
@@ -166,7 +202,7 @@ Public Class HeaderTests
    ''' (the header itself parses; the parser refuses the UNKNOWN type).
    ''' </summary>
    <Theory>
-   <InlineData(&H1210, &H1226, "", enCommunicationErrors.GENERAL_ERROR)>
+   <InlineData(&H1210, &H1226, "", enCommunicationErrors.WRONG_MAGICNUMBER_ERROR)>
    <InlineData(&H1200, &H1226, "0000", enCommunicationErrors.FLASHIMAGE_PARSING_ERROR)>
    Public Sub ParseAtIndexRefusesRev2(iIndex As Integer, iAt As Integer, strPatch As String, eExpected As enCommunicationErrors)
       Dim btImage As Byte() = HeaderImage(2)
@@ -192,12 +228,33 @@ Public Class HeaderTests
    ''' </summary>
    <Theory>
    <InlineData(enMCUType.STM32F10X, enCommunicationErrors.OK, enAPPINFO_ID.Rev3)>
+   <InlineData(enMCUType.RENESAS_RL78, enCommunicationErrors.OK, enAPPINFO_ID.Rev3)>
    <InlineData(enMCUType.CYPRESS_PSOC4, enCommunicationErrors.UNKNOWN_DEVICE_TYPE, enAPPINFO_ID.UNKNOWN)>
    Public Sub ParsesAtDeviceAddress(eMCUType As enMCUType, eExpected As enCommunicationErrors, eRev As enAPPINFO_ID)
       Dim oParser As New clsFlashAppHeaderInfoParser(HeaderImage(3).Take(&H1300).ToArray(), &H8000000)
       Assert.Equal(eExpected, oParser.parseAppHeader(eMCUType, &H8001200))
       Assert.Equal(eRev, oParser.AppInfoHeader.AppInfoID)
       If eExpected = enCommunicationErrors.OK Then Assert.Equal("DEMO-APP", DirectCast(oParser.AppInfoHeader, clsAppInfoHeaderAbstract).DeviceOrFirmwareName)
+   End Sub
+
+   ''' <summary>
+   ''' Product tables: Rev2 name pointers relocated by the address offset (image cut to start at
+   ''' &amp;H1000), Rev4 big-endian types, and Rev6 entries of every product (16-byte stride) with
+   ''' CRC chunks found at the header's alignment limit.
+   ''' </summary>
+   <Theory>
+   <InlineData(2, False, "261")>
+   <InlineData(4, True, "261")>
+   <InlineData(6, False, "257 258 259 260")>
+   Public Sub ReadsEveryProductOfTheTable(iRev As Integer, bBigEndian As Boolean, strTypes As String)
+      Dim btImage As Byte() = If(iRev = 6, PackedRev6Image(), HeaderImage(iRev, bBigEndian))
+      Dim iOffset As Integer = If(iRev = 2, &H1000, 0)
+      Dim oParser As New clsFlashAppHeaderInfoParser(btImage.Skip(iOffset).ToArray(), iOffset)
+      Assert.Equal(enCommunicationErrors.OK, oParser.parseAppHeader(enTargetPlatformType.STM32, &H1200 - iOffset))
+      Dim oHeader As clsAppInfoHeaderAbstract = DirectCast(oParser.AppInfoHeader, clsAppInfoHeaderAbstract)
+      Assert.Equal(strTypes, String.Join(" ", oHeader.SupportedProductInfoList.Select(Function(o) CInt(o.ProductType))))
+      Assert.Equal(If(iRev = 6, "DEMO-APP", "CBCTP"), oHeader.SupportedProductInfoList(0).ProductName)
+      If iRev = 6 Then Assert.Equal({&H8000000, &H1000, &H8001000, &HFFC}, oHeader.CRCBlockOrganization.CRCBlocks.SelectMany(Function(o) {o.BaseAddress, o.Size}))
    End Sub
 
    ''' <summary>The worked example of the notes (§5.4), text as documented ("\t" = tab).</summary>

@@ -170,9 +170,8 @@ Namespace Global.GarroVik
                     oEndian = IAppInfoHeader.enEndian.BigEndian
                     oErrorCode = enCommunicationErrors.OK
                 Else
-                    ' Reached only when both flags are False, so a mismatch is returned as
-                    ' GENERAL_ERROR, replacing the value set in the loop.
-                    oErrorCode = enCommunicationErrors.GENERAL_ERROR
+                    ' Reached only when both flags are False: neither marker matched.
+                    oErrorCode = enCommunicationErrors.WRONG_MAGICNUMBER_ERROR
                 End If
 
                 If (oErrorCode = enCommunicationErrors.OK) Then AppHeader_StartAddressInByteArray = iMagicNumberStartAddress
@@ -339,6 +338,9 @@ Namespace Global.GarroVik
                     Case enMCUType.RENESAS_R8C_TINY
                         oTargetPlatformType = enTargetPlatformType.RENESAS
 
+                    Case enMCUType.RENESAS_RL78
+                        oTargetPlatformType = enTargetPlatformType.RL78
+
                     Case enMCUType.STM32F10X
                         oTargetPlatformType = enTargetPlatformType.STM32
 
@@ -382,7 +384,9 @@ Namespace Global.GarroVik
 
                     Dim sMagicNumberFromFlash As String = Hex(Me.FlashImageData(intCounter))
 
-                    If (sMagicNumberFromFlash = C_MAGICNUMBER_LE.Substring(iMagicHITS(0) * 2, 2)) Then iMagicHITS(0) += 1 Else iMagicHITS(0) = 0
+                    ' On a mismatch the current byte may itself start the marker, so it is counted
+                    ' as its first byte.
+                    If (sMagicNumberFromFlash = C_MAGICNUMBER_LE.Substring(iMagicHITS(0) * 2, 2)) Then iMagicHITS(0) += 1 Else iMagicHITS(0) = If(sMagicNumberFromFlash = C_MAGICNUMBER_LE.Substring(0, 2), 1, 0)
 
                     If ((iMagicHITS(0) * 2) = C_MAGICNUMBER_LE.Length) Then
                         ' The hit count reaching half the string length means the whole marker
@@ -394,11 +398,11 @@ Namespace Global.GarroVik
                         Exit For
                     End If
 
-                    If (sMagicNumberFromFlash = C_MAGICNUMBER_BE.Substring(iMagicHITS(1) * 2, 2)) Then iMagicHITS(1) += 1 Else iMagicHITS(1) = 0
+                    If (sMagicNumberFromFlash = C_MAGICNUMBER_BE.Substring(iMagicHITS(1) * 2, 2)) Then iMagicHITS(1) += 1 Else iMagicHITS(1) = If(sMagicNumberFromFlash = C_MAGICNUMBER_BE.Substring(0, 2), 1, 0)
 
                     If ((iMagicHITS(1) * 2) = C_MAGICNUMBER_BE.Length) Then
                         iAppHeaderStartAddress = intCounter - Me.MagicNumberLength + 1
-                        oEndianess = IAppInfoHeader.enEndian.LittleEndian
+                        oEndianess = IAppInfoHeader.enEndian.BigEndian
                         Exit For
                     End If
 
