@@ -252,8 +252,8 @@ Public Class clsCypressParser
 
     Private Function GetByteArray(sHex As String, ByRef aBytes As Byte()) As Integer
         Try
-            ' CInt rounds half to even, so 7 hex digits give 4 bytes and the last Substring
-            ' throws (returns -1), while 5 digits give 2 bytes and drop the last digit.
+            ' An odd number of hex digits is no whole number of bytes and is refused.
+            If sHex.Length Mod 2 <> 0 Then Return -1
             aBytes = New Byte(CInt(sHex.Length / 2) - 1) {}
 
             For i As Integer = 0 To aBytes.Length - 1

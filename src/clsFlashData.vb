@@ -57,13 +57,13 @@ Public Class clsFlashData
       End Get
    End Property
    ''' <summary>
-   ''' When a parser exists, this returns the parser's in-array offset, the same value as
-   ''' AppHeader_StartAddressInByteArray.
+   ''' When a parser exists, this returns the absolute address of the header it found: the
+   ''' block's start address plus AppHeader_StartAddressInByteArray.
    ''' </summary>
    Protected Friend Overrides ReadOnly Property AppHeader_StartAddress As Integer
       Get
          If Me.AppHeaderInfoParser IsNot Nothing Then
-            Return Me.AppHeaderInfoParser.AppHeader_StartAddressInByteArray
+            Return Me.BlockStartAddress + Me.AppHeaderInfoParser.AppHeader_StartAddressInByteArray
          Else
             Return MyBase.AppHeader_StartAddress
          End If

@@ -18,8 +18,8 @@ Public MustInherit Class clsFlashImageStructure
   Protected Const C_ADDRESS_BOOTLOADER_START_FM4 As Integer = &H200C0000
   'FM4 (Cortex M4)
   Protected Friend Const C_ADDRESS_RESETVECTOR_START_FM4 As Integer = &H2000
-  Protected Friend Const C_RESETVECTOR_SIZE_FM4 As Integer = -576
-  Protected Friend Const C_ADDRESS_RESET_VECTORS_END_FM4 As Integer = &H1DBF
+  Protected Friend Const C_RESETVECTOR_SIZE_FM4 As Integer = 576
+  Protected Friend Const C_ADDRESS_RESET_VECTORS_END_FM4 As Integer = &H223F
   'FM4 (Cortex M4)
   Friend Const C_ADDRESS_APPHEADER_START_FM4 As Integer = &H2240
   ''' <summary>
@@ -374,8 +374,9 @@ Public Class clsFlashToolTools
         For i As Integer = 0 To iLength - 1
             If bBigEndian Then
                 ' Big-endian input is reversed into the buffer because BitConverter reads in the
-                ' machine's byte order, little-endian on x86 and x64.
-                bInput(bInput.Length - 1 - i) = bValue(iStart + i)
+                ' machine's byte order, little-endian on x86 and x64. The last byte read lands in
+                ' slot 0, also for 3 bytes.
+                bInput(iLength - 1 - i) = bValue(iStart + i)
             Else
                 bInput(i) = bValue(iStart + i)
             End If
@@ -396,7 +397,9 @@ Public Class clsFlashToolTools
                 If bSigned Then
                     iOutput = System.BitConverter.ToInt32(bInput, 0)
                 Else
-                    iOutput = System.BitConverter.ToUInt32(bInput, 0)
+                    ' An Int32 cannot hold an unsigned value above Integer.MaxValue, so the 32 bits
+                    ' are returned as they are.
+                    iOutput = System.BitConverter.ToInt32(bInput, 0)
                 End If
             End If
         Catch ex As Exception

@@ -23,9 +23,9 @@ Public Class clsFlashToolTools
         'copy into temp array
         For i As Integer = 0 To iLength - 1
             ' Bytes are reversed only when the requested order differs from the host order that
-            ' BitConverter uses.
+            ' BitConverter uses. The last byte read lands in slot 0, also for 3 bytes.
             If bBigEndian And System.BitConverter.IsLittleEndian Then
-                bTmp(bTmp.Length - 1 - i) = bValue(iStart + i)
+                bTmp(iLength - 1 - i) = bValue(iStart + i)
             Else
                 bTmp(i) = bValue(iStart + i)
             End If

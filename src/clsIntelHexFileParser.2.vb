@@ -84,6 +84,7 @@ Public Class clsIntelHexFileParser
         Me.FlashData.FirstStartAddress = Integer.MaxValue
         Me.FlashData.LastAddress = 0
         Me.FilePath = "embedded"
+        Me.FlashDataBlocks = New clsFlashData() {}
 
         Try
             Dim oStringpReader As New System.IO.StringReader(strHexData)
@@ -171,7 +172,7 @@ Public Class clsIntelHexFileParser
             Me.FlashData.FirstStartAddress = Integer.MaxValue
             Me.FlashData.LastAddress = 0
             ' Cleared so the first record of the new file creates a fresh first block.
-            Me.FlashDataBlocks = Nothing
+            Me.FlashDataBlocks = New clsFlashData() {}
 
             Try
                 Dim objFileInfo As System.IO.FileInfo = New System.IO.FileInfo(strAbsPath)

@@ -130,7 +130,7 @@ Public Class clsJosFileParser
                             FlashData = New clsFlashDataJos(flashImage.Type, flashImage.Format, flashImage.ImageBinary, flashImage.AddressStart, flashImage.AddressEnd, flashImage.CypressFlashImage, flashImageDataBlock.AppHeader?.AppHeaderParser)
                             bFirstDataBlock = False
                         Else
-                            FlashData.AdditionalDataBlocks.Add(New clsFlashDataJos(flashImage.Type, flashImage.Format, flashImage.ImageBinary, flashImage.AddressStart, flashImage.AddressEnd, flashImage.CypressFlashImage, flashImageDataBlock.AppHeader.AppHeaderParser))
+                            FlashData.AdditionalDataBlocks.Add(New clsFlashDataJos(flashImage.Type, flashImage.Format, flashImage.ImageBinary, flashImage.AddressStart, flashImage.AddressEnd, flashImage.CypressFlashImage, flashImageDataBlock.AppHeader?.AppHeaderParser))
                         End If
                     Next
                 Next
@@ -199,7 +199,7 @@ Public Class clsJosFileParser
         Try
             Using reader As New StringReader(sFileContent)
                 Dim serializer As System.Xml.Serialization.XmlSerializer
-                serializer = System.Xml.Serialization.XmlSerializer.FromTypes(New Type() {GetType(FlashImageContainerFile)})(0)
+                serializer = New System.Xml.Serialization.XmlSerializer(GetType(FlashImageContainerFile))
                 fileData = serializer.Deserialize(reader)
 
                 reader.Close()
@@ -224,7 +224,7 @@ Public Class clsJosFileParser
             ' A StringWriter reports UTF-16, so the XML declaration in sXML names utf-16.
             Using writer As New StringWriter(xmlBuilder)
                 Dim serializer As System.Xml.Serialization.XmlSerializer
-                serializer = System.Xml.Serialization.XmlSerializer.FromTypes(New Type() {GetType(FlashImageContainerFile)})(0)
+                serializer = New System.Xml.Serialization.XmlSerializer(GetType(FlashImageContainerFile))
                 Dim ns As New System.Xml.Serialization.XmlSerializerNamespaces()
                 'No namespace!
                 ns.Add("", "")
@@ -256,7 +256,7 @@ Public Class clsJosFileParser
             ' False.
             Using writer As New FileStream(sFilePath, FileMode.Open)
                 Dim serializer As System.Xml.Serialization.XmlSerializer
-                serializer = System.Xml.Serialization.XmlSerializer.FromTypes(New Type() {GetType(FlashImageContainerFile)})(0)
+                serializer = New System.Xml.Serialization.XmlSerializer(GetType(FlashImageContainerFile))
                 fileData = serializer.Deserialize(writer)
 
                 writer.Close()
@@ -281,7 +281,7 @@ Public Class clsJosFileParser
             ' truncated or partly written, and the function returns False.
             Using writer As FileStream = File.Create(sFilePath)
                 Dim serializer As System.Xml.Serialization.XmlSerializer
-                serializer = System.Xml.Serialization.XmlSerializer.FromTypes(New Type() {GetType(FlashImageContainerFile)})(0)
+                serializer = New System.Xml.Serialization.XmlSerializer(GetType(FlashImageContainerFile))
                 Dim ns As New System.Xml.Serialization.XmlSerializerNamespaces()
                 'No namespace!
                 ns.Add("", "")

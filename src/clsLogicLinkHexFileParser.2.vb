@@ -92,7 +92,7 @@ Public Class clsLogicLinkHexFileParser
             'Query DLL 'LogicLink.dll' for Image File Info
             Dim DLLReturnvalue As Integer = Garrovik.Communication.LogicLink.GetFWFileInfo(sFlashFilePath, [Interface], version, localchanges, minHWRev, maxHWRev, appVersion)
             ' The header is replaced only when the query returns 0; otherwise the previous
-            ' LOGIClinkAppHeader stays in place.
+            ' LOGIClinkAppHeader stays in place and the file is refused.
             If DLLReturnvalue = 0 Then
                 'create new data object
                 Dim oAppHeader As New SLOGIClinkAppHeader
@@ -105,6 +105,8 @@ Public Class clsLogicLinkHexFileParser
                 'save App Header data to member variable 
                 Me.LOGIClinkAppHeader = oAppHeader
                 returnFlashToolErrors = enFlashToolErrors.OK
+            Else
+                returnFlashToolErrors = enFlashToolErrors.FLASHIMAGE_READ_ERROR
             End If
         Catch ex As Exception
             returnFlashToolErrors = enFlashToolErrors.FLASHIMAGE_READ_ERROR
@@ -166,7 +168,7 @@ Public Class clsLogicLinkHexFileParser
             strInfo &= "Device/Interface:" & vbTab & vbTab & CStr(IIf(System.Enum.IsDefined(GetType(EnumInterface), LOGIClinkAppHeader.DeviceInterface),
                              String.Concat(LOGIClinkAppHeader.DeviceInterface.ToString(), " (", CInt(LOGIClinkAppHeader.DeviceInterface).ToString(), ")"),
                             String.Concat(CInt(LOGIClinkAppHeader.DeviceInterface).ToString(), " (Enum not defined)"))) & vbNewLine
-            strInfo &= "AppVersion:" & vbTab & vbTab & CStr(IIf(LOGIClinkAppHeader.AppVersion IsNot Nothing, LOGIClinkAppHeader.AppVersion.ToString(), "")) & vbNewLine
+            strInfo &= "AppVersion:" & vbTab & vbTab & CStr(If(LOGIClinkAppHeader.AppVersion IsNot Nothing, LOGIClinkAppHeader.AppVersion.ToString(), "")) & vbNewLine
             strInfo &= "Version:" & vbTab & vbTab & vbTab & LOGIClinkAppHeader.Version.ToString & vbNewLine
             strInfo &= "Supported HW Rev.:" & vbTab & "Rev. " & LOGIClinkAppHeader.MinHWRev.ToString & " up to Rev. " & LOGIClinkAppHeader.MaxHWRev.ToString & vbNewLine
             strInfo &= "Local Changes:" & vbTab & vbTab & LOGIClinkAppHeader.LocalChanges.ToString & vbNewLine

@@ -24,6 +24,14 @@ Public Class FormatTests
       Next
    End Sub
 
+   <Fact>
+   Public Sub ReadsALaterJosBlockWithoutAHeader()
+      Dim strBlock As String = "  <FlashImageData><FlashImageDataElement TypeEnum=""BOOTLOADER"" Format=""TEA_BASE64"" Address_Start=""0"" Address_End=""0""><Image><![CDATA[AQIDBFRFQQ==]]></Image></FlashImageDataElement></FlashImageData>" & vbLf
+      Dim oParser As New clsJosFileParser()
+      Assert.Equal(enCommunicationErrors.OK, oParser.readHexData(JosContainer.Replace("</flashImageContainer>", strBlock & "</flashImageContainer>")))
+      Assert.Equal(2, oParser.FlashData.AdditionalDataBlocks.Count)
+   End Sub
+
    <Theory>
    <InlineData("<flashImageContainer", "<flashImageContainer><")>
    <InlineData("<![CDATA[AAECAwQFBgcICQoLDA0ODw==]]>", "AAECAwQFBgcICQoLDA0ODw==")>

@@ -14,6 +14,7 @@ Public Class ImageCoreTests
          Assert.Equal(&HF, oParser.FlashData.FlashImageData(&H100F))
          Assert.Equal(&HBE, oParser.FlashData.FlashImageData(&H1200))
          Assert.Equal(&H8001000, oParser.FlashData.FirstStartAddress)
+         Assert.Equal(&H8001200, oParser.FlashData.AppHeader_StartAddress)
          Assert.Equal(enAPPINFO_ID.Rev0, oParser.AppInfoHeader.AppInfoID)
          Assert.Contains("Device:" & vbTab & vbTab & "DEMO-R0", oParser.ToString())
          Assert.Contains("Version:" & vbTab & vbTab & "1.2.3", oParser.ToString())
@@ -101,6 +102,15 @@ Public Class ImageCoreTests
       Assert.Equal(16, clsFlashToolTools.getByteAlignedAddress(13))
       Assert.Equal(2, clsFlashToolTools.getNumberOfBytes(15))
       Assert.Equal(1, clsFlashToolTools.calcNumberOfBytesFromBitCount(7))
+      Assert.Equal(&H10203, clsFlashToolTools.ConvertByteArray2Int({1, 2, 3}, 0, 3, True, False))
+      Assert.Equal(-2, clsFlashToolTools.ConvertByteArray2Int({&HFE, &HFF, &HFF, &HFF}, 0, 4, False, False))
+   End Sub
+
+   <Fact>
+   Public Sub Fm4ResetVectorsEndRightBeforeTheAppHeader()
+      Dim oData As New clsFlashData(Communication.Communication.EnumBootloader.SPANSION_CYPRESS_FM4)
+      Assert.Equal(&H2000, oData.ResetVector_StartAddress)
+      Assert.Equal(clsFlashImageStructure.C_ADDRESS_APPHEADER_START_FM4 - 1, oData.ResetVector_EndAddress)
    End Sub
 
 End Class
