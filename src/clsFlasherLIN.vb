@@ -198,17 +198,19 @@ Partial Class clsFlasherLIN
         'beim Serialnummernflashen dürfen nur alle cb Refidentifiziert werden werden nachdem alle gecountet wurden
         If iBootloaderConnectedControllers <> 0 AndAlso lngDevicesToFlash <> 0 Then
             ' Each bootloader gets the lowest of addresses 0 to 7 not already used as a control
-            ' box service address. For example, control boxes at 0 and 2 leave {1, 3, 4, 5, 6, 7}:
-            ' a bootloader at 5 is moved to 1, and a next one already at 3 stays there.
-            ' Bootloaders beyond the free addresses make osv(0) throw ArgumentOutOfRangeException.
+            ' box service address and held by no other bootloader. For example, control boxes at 0
+            ' and 2 leave {1, 3, 4, 5, 6, 7}: a bootloader at 5 is moved to 1, and a next one
+            ' already at 3 stays there; with no boxes, a bootloader at 5 is moved to 1 when a later
+            ' one is at 0. Bootloaders beyond the free addresses make First throw.
             Dim osv As New List(Of Integer) From {0, 1, 2, 3, 4, 5, 6, 7}
             oComm.ControlBoxes?.ForEach(Sub(x) osv.Remove(CInt(x.ControlboxVersionInfo.ServiceAddress(0))))
             oComm.BootloaderList.ForEach(Sub(x)
-                                             If x.AddressOffset <> CByte(osv(0)) Then
-                                                 GarroVik.Communication.UnknownLDSBootloaderOnLIN.ReAssignNode(Me.oComm.SerialPort, x.AddressOffset, CByte(osv(0)))
-                                                 x.SetAddress(CByte(osv(0)))
+                                             Dim iFree As Integer = osv.First(Function(a) a = x.AddressOffset OrElse Not oComm.BootloaderList.Any(Function(o) o.AddressOffset = a))
+                                             If x.AddressOffset <> CByte(iFree) Then
+                                                 GarroVik.Communication.UnknownLDSBootloaderOnLIN.ReAssignNode(Me.oComm.SerialPort, x.AddressOffset, CByte(iFree))
+                                                 x.SetAddress(CByte(iFree))
                                              End If
-                                             osv.RemoveAt(0)
+                                             osv.Remove(iFree)
                                          End Sub)
         End If
 
@@ -454,7 +456,8 @@ Partial Class clsFlasherLIN
                                                     oError = enCommunicationErrors.HEXFILE_INCOMPATIBLE_ERROR
                                                 End If
                                             Case Communication.Communication.EnumBootloaderClass.LSU_SVC
-                                                If oFlashImageParser.FlashData.SupportedBootloader = Communication.Communication.EnumBootloader.LSU_SVC Then
+                                                If oFlashImageParser.FlashData.SupportedBootloader = Communication.Communication.EnumBootloader.LSU_SVC OrElse
+                                                    oFlashImageParser.FlashData.SupportedBootloader = Communication.Communication.EnumBootloader.LSU_SVC_BSL Then
                                                 Else
                                                     oError = enCommunicationErrors.HEXFILE_INCOMPATIBLE_ERROR
                                                 End If
@@ -638,10 +641,9 @@ Partial Class clsFlasherLIN
                                 ' no multicast, index 2 continues and index 3 stops.
                                 bOnlineRead = iBootloaderController + IIf(bCurrentMulticast, oMulticastSupportedBLList.Count, 0) < oComm.BootloaderList.Count
                             Else
-                                ' This test does not use the index. With multicast off it stays
-                                ' True while the list holds at least two bootloaders, so it stops
-                                ' only on error or when the list shrinks.
-                                bOnlineRead = 1 + IIf(bCurrentMulticast, oMulticastSupportedBLList.Count, 0) < oComm.BootloaderList.Count
+                                ' As for the bootloader update, this continues while the index
+                                ' plus the multicast count is still below the bootloader count.
+                                bOnlineRead = iBootloaderController + IIf(bCurrentMulticast, oMulticastSupportedBLList.Count, 0) < oComm.BootloaderList.Count
                             End If
                         End If
                     End If
@@ -726,7 +728,7 @@ Partial Class clsFlasherLIN
                                 'set product addresses based on serial numbers in control to old refrence => must be unique, serial number dublicateten are filtered before this is called ->
 
 
-                                If CType(oBootloaderDevice, GarroVik.Communication.UnknownLDSBootloader).IsAlive = False Then
+                                If TypeOf oBootloaderDevice Is GarroVik.Communication.UnknownLDSBootloader AndAlso CType(oBootloaderDevice, GarroVik.Communication.UnknownLDSBootloader).IsAlive = False Then
 
                                     ' New nodes are enumerated starting one below the bootloader's
                                     ' own address, with 0 wrapping to 255. For example, address 4

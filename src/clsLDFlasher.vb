@@ -164,6 +164,13 @@ Friend Class clsLDFlasher
         ' Other UI events can also run at this point.
         Application.DoEvents()
 
+        ' A failed info read stops the kill. FlashData, whose page size the read also sets, is not
+        ' needed for it.
+        If killIDCodes = enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR Then
+            disconnect()
+            Exit Function
+        End If
+
         'Write ID Kill Page
         Try
             killIDCodes = writeIDCodeKillPage()

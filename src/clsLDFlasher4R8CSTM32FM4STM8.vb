@@ -157,6 +157,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         ' bootloader steps.
         Windows.Forms.Application.DoEvents()
 
+        ' A failed info read stops the kill. FlashData, whose page size the read also sets, is not
+        ' needed for it.
+        If (iResult = enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR) Then
+            disconnect()
+            Return iResult
+        End If
+
         '(3) Bootloader Command BLWritePage
         Try
             ' The page size comes from oBootloaderInfo, so this step depends on readBootloaderData
@@ -167,6 +174,7 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         End Try
         Windows.Forms.Application.DoEvents()
 
+        disconnect()
 
         'Return
         Return iResult
@@ -265,6 +273,10 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Windows.Forms.Application.DoEvents()
 
         tStart = DateTime.Now
+
+        If (iResult <> enCommunicationErrors.OK) Then
+            disconnect()
+        End If
 
         Return iResult
     End Function

@@ -155,7 +155,11 @@ Friend Class clsPICFlasher
         System.Windows.Forms.Application.DoEvents()
         Dim dtStopReady As DateTime = DateTime.Now
 
-        ' No disconnect follows the run-application step, whatever its result.
+        ' Only a failed run-application step is followed by a disconnect, as every other
+        ' failing step is.
+        If returnFlashToolError <> enFlashToolErrors.OK Then
+            disconnect()
+        End If
         Return returnFlashToolError
 
     End Function

@@ -134,7 +134,13 @@ Public MustInherit Class clsSubFlasher
 
         Try
             flashThread = New Thread(Sub()
-                                         enReturnCode = FlashFirmwareNonThreading(oConcreteFlasher)
+                                         ' An exception of the flasher becomes the general error
+                                         ' its callers give any exception while flashing.
+                                         Try
+                                             enReturnCode = FlashFirmwareNonThreading(oConcreteFlasher)
+                                         Catch ex As Exception
+                                             enReturnCode = enCommunicationErrors.FLASHING_GENERAL_ERROR
+                                         End Try
                                          ' This flag means the flash has finished, not that the
                                          ' thread started. It is set only after
                                          ' FlashFirmwareNonThreading returns.
@@ -462,7 +468,7 @@ Friend Class clsFlasherLOGIClink
             deviceCount += 1
         End While
 
-        If deviceCount = 0 Then
+        If deviceCount = 0 AndAlso sRet = enCommunicationErrors.OK Then
             sRet = enCommunicationErrors.FLASHING_INV_DEVICE_COUNT_ERROR
         End If
 

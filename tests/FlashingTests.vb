@@ -62,6 +62,17 @@ Public Class FlashingTests
    End Sub
 
    <Fact>
+   Public Sub UpdatesAnXmcBootloaderLeftActiveOnTheLinPort()
+      Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
+      Dim oBootloader As New FastLINBootROMBootloader(Comm.EnumBootloaderClass.XMC1400, Comm.EnumBootloader.XMC_BSL, 256, &H4000)
+      oPort.Connect(oBootloader)
+      Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB921110100AA))
+      oFlasher.BootloaderUpdater = True
+      Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
+      Assert.Contains("WritePages", oBootloader.Calls)
+   End Sub
+
+   <Fact>
    Public Sub UpdatesTheBootloaderOverLin()
       Dim oBootloader As New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H10000)
       Dim oFlasher As IFlasher = FlasherWithBox(IPortWrapper.EPortType.LINdrive_7PINlin, Comm.EnumDeviceClass.LSU_LIN, oBootloader, LinImage(enProductType.AHB921110100AA))
@@ -112,6 +123,39 @@ Public Class FlashingTests
       Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
       Assert.Single(oBootloader.Calls, "DownloadAppNonEncrypted")
       Assert.Equal(Enumerable.Range(0, 256).Select(Function(i) CByte(i)), oBootloader.Downloaded.Skip(&H1000).Take(256))
+   End Sub
+
+   ''' <summary>LDS bootloaders left active on the port at the given addresses.</summary>
+   Private Shared Function ActiveBootloaders(oPort As SimulatedPort, ParamArray aiAddresses() As Integer) As UnknownLDSBootloader()
+      Dim aoBootloaders = aiAddresses.Select(Function(a) New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H8000)).ToArray()
+      For i As Integer = 0 To aiAddresses.Length - 1
+         aoBootloaders(i).SetAddress(CByte(aiAddresses(i)))
+         oPort.Connect(aoBootloaders(i))
+      Next
+      Return aoBootloaders
+   End Function
+
+   <Fact>
+   Public Sub FlashesEachLdsBootloaderLeftActiveOnTheLinPortOnce()
+      Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
+      Dim aoBootloaders = ActiveBootloaders(oPort, 5, 0)
+      Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB931110100AB))
+      Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
+      Assert.All(aoBootloaders, Sub(b) Assert.Single(b.Calls, "DownloadAppNonEncrypted"))
+   End Sub
+
+   ''' <summary>
+   ''' Beside a control box (service address 0), bootloaders left active at 5 and 1 get addresses
+   ''' of their own: the one at 5 moves to 2, the one at 1 stays.
+   ''' </summary>
+   <Fact>
+   Public Sub GivesBootloadersLeftActiveBesideABoxAddressesOfTheirOwn()
+      Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
+      Dim oBox As New ControlBox(oPort, Comm.EnumDevice.CONTROLBOX1, Comm.EnumDeviceClass.LSU_LIN, New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H8000))
+      Dim aoBootloaders = ActiveBootloaders(oPort, 5, 1)
+      Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB931110100AB))
+      oFlasher.flashFirmware()
+      Assert.Equal({2, 1}, aoBootloaders.Select(Function(b) CInt(b.AddressOffset)))
    End Sub
 
    <Fact>
@@ -176,6 +220,20 @@ Public Class FlashingTests
       Dim oFlasher As IFlasher = FlasherWithBox(IPortWrapper.EPortType.LINdrive_7PINlin, Comm.EnumDeviceClass.LSU_LIN, oBootloader, LinImage(enProductType.AHB921110100AA))
       Assert.Equal(enCommunicationErrors.HEXFILE_INCOMPATIBLE_ERROR, oFlasher.flashFirmware(True, False))
       Assert.Null(oBootloader.Downloaded)
+   End Sub
+
+   <Fact>
+   Public Sub IdentifierCheckRefusesAnImageForAControlBoxInNormalMode()
+      Dim oPort As New SimulatedPort(IPortWrapper.EPortType.LOGIClink)
+      Dim oBox As New ControlBox(oPort, Comm.EnumDevice.CB, Comm.EnumDeviceClass.LoadingDevice, New LOGIClink(oPort))
+      Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB921110100AA))
+      Assert.Equal(enCommunicationErrors.HEXFILE_INCOMPATIBLE_ERROR, oFlasher.flashFirmware(True, False))
+   End Sub
+
+   <Fact>
+   Public Sub AFlasherThatThrowsGivesTheGeneralError()
+      Dim oFlasher As New clsFlasherCAN()
+      Assert.Equal(enCommunicationErrors.FLASHING_GENERAL_ERROR, oFlasher.FlashFirmwareThreading(New clsLOGIClinkFlasher(Nothing, "image.bin")))
    End Sub
 
    <Fact>

@@ -91,6 +91,12 @@ Public Class SerialFlashingTests
       Assert.Equal(CByte(&HFF), oBootloader.Flash(&HFFDE))
    End Sub
 
+   <Fact>
+   Public Sub KillingIdCodesStopsWhenTheBootloaderInfoFails()
+      Dim oBootloader As New LDBootloader(Comm.EnumBootloaderClass.LD, Comm.EnumBootloader.LDBL_V3_0_0, 256, &H10000) With {.FailOn = "GetBootloaderInfo"}
+      Assert.Equal(enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR, FlasherWith(IPortWrapper.EPortType.SERIAL, oBootloader).killIDCodes())
+   End Sub
+
    <Theory>
    <InlineData(Comm.EnumBootloaderClass.SF_BLE)>
    <InlineData(Comm.EnumBootloaderClass.LD_BT)>
