@@ -394,13 +394,9 @@ Public Class clsFlashToolTools
                     iOutput = System.BitConverter.ToUInt16(bInput, 0)
                 End If
             Else
-                If bSigned Then
-                    iOutput = System.BitConverter.ToInt32(bInput, 0)
-                Else
-                    ' An Int32 cannot hold an unsigned value above Integer.MaxValue, so the 32 bits
-                    ' are returned as they are.
-                    iOutput = System.BitConverter.ToInt32(bInput, 0)
-                End If
+                ' Signed or not: an Int32 cannot hold an unsigned value above Integer.MaxValue, so
+                ' the 32 bits are returned as they are.
+                iOutput = System.BitConverter.ToInt32(bInput, 0)
             End If
         Catch ex As Exception
             'Catch exception e.g. for too long length parameter

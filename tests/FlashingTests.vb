@@ -117,8 +117,7 @@ Public Class FlashingTests
    <Fact>
    Public Sub FlashesAnLdsBootloaderLeftActiveOnTheLinPort()
       Dim oPort As New SimulatedPort(IPortWrapper.EPortType.USB_BM_SERIAL)
-      Dim oBootloader As New UnknownLDSBootloader(Comm.EnumBootloaderClass.LSU_SVC, Comm.EnumBootloader.LSU_SVC, 256, &H8000)
-      oPort.Connect(oBootloader)
+      Dim oBootloader As UnknownLDSBootloader = ActiveBootloaders(oPort, 0)(0)
       Dim oFlasher As IFlasher = New clsFlasher(New Comm(oPort), LinImage(enProductType.AHB931110100AB))
       Assert.Equal(enCommunicationErrors.OK, oFlasher.flashFirmware())
       Assert.Single(oBootloader.Calls, "DownloadAppNonEncrypted")
