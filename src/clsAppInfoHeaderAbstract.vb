@@ -58,7 +58,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
     Dim oTargetPlatform As enTargetPlatformType = enTargetPlatformType.RENESAS
 
     Dim oEndian As IAppInfoHeader.enEndian = IAppInfoHeader.enEndian.LittleEndian
-    Dim iPointerLength As Integer = 2 '4 = STM32 (32 Bit)
+    Dim iPointerLength As Integer = C_POINTER_R8C_LENGTH '4 = STM32 (32 Bit)
     Dim oAppVersion As System.Version = New System.Version
     Dim iAppVersionSecretPatchLevel As Integer = 0
     Dim strBuildDate As String = ""
@@ -139,7 +139,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
         Dim BaseAddress As Integer
         Dim Size As Integer
         Public Overrides Function ToString() As String
-            Return "Type: " & BlockType.ToString & vbCrLf & vbTab & " BaseAddress: " & BaseAddress.ToString & " (0x" & Hex(BaseAddress).ToString & ")" & vbCrLf & vbTab & "Size: " & Size.ToString
+            Return "Type: " & BlockType.ToString & vbCrLf & vbTab & " BaseAddress: " & BaseAddress.ToString & " (0x" & Hex(BaseAddress) & ")" & vbCrLf & vbTab & "Size: " & Size.ToString
         End Function
     End Structure
 
@@ -148,7 +148,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
         Public Size As Integer
 
         Public Overrides Function ToString() As String
-            Return "BaseAddress: " & BaseAddress.ToString & " (0x" & Hex(BaseAddress).ToString & ")" & vbCrLf & vbTab & "Size: " & Size.ToString
+            Return "BaseAddress: " & BaseAddress.ToString & " (0x" & Hex(BaseAddress) & ")" & vbCrLf & vbTab & "Size: " & Size.ToString
         End Function
     End Structure
 
@@ -657,7 +657,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
             ' The model is written as two bytes and reversed, then the last hex digit of that
             ' string is removed, so the group is the model with its final hex digit dropped. For a
             ' string "0601" this gives "060", which is 96.
-            Dim btarMCUModel() As Byte = clsFlashToolTools.ConvertInteger2ByteArray(Me.MCUModel, 2)
+            Dim btarMCUModel() As Byte = clsFlashToolTools.ConvertInteger2ByteArray(Me.MCUModel, C_MCUMODEL_LENGTH)
             Dim sMCUModel_HexInfo As String = clsFlashToolTools.ConvertByteArray2HexString(clsFlashToolTools.reverseByteArray(btarMCUModel, 0, btarMCUModel.Length))
             sMCUModel_HexInfo = sMCUModel_HexInfo.Remove(sMCUModel_HexInfo.Length - 1)
 
@@ -1064,10 +1064,10 @@ Public MustInherit Class clsAppInfoHeaderAbstract
     End Function
 
     ''' <summary>
-    ''' The default of 32 equals C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH. Callers reading shorter
+    ''' The default is C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH (32). Callers reading shorter
     ''' fields pass their own length.
     ''' </summary>
-    Protected Function getName(ByVal intStartPointer As Integer, Optional iMaxStringLength As Integer = 32) As String
+    Protected Function getName(ByVal intStartPointer As Integer, Optional iMaxStringLength As Integer = C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH) As String
         Return getStringFromByteArray(FlashImageData, intStartPointer, iMaxStringLength) 'NOTE: LENGTH IS VARIABEL AND USELESS FOR SOME COMPONENTS (Ex. ProductID) !!
     End Function
 
@@ -1112,8 +1112,7 @@ Public MustInherit Class clsAppInfoHeaderAbstract
     ''' byte comes before the end of the array, the index throws IndexOutOfRangeException.
     ''' </summary>
     Friend Shared Function getStringFromByteArray(ByVal btarImage() As Byte, ByVal iStart As Integer, ByVal iMaxLength As Integer) As String
-        getStringFromByteArray = ""
-        Dim intString As String = getStringFromByteArray
+        Dim strResult As String = ""
 
         For iCT As Integer = 0 To iMaxLength - 1
             ' Chr maps bytes 0 to 127 as ASCII. Higher bytes depend on the current code page.
@@ -1121,10 +1120,10 @@ Public MustInherit Class clsAppInfoHeaderAbstract
             If strChar = Chr(0) Then
                 Exit For
             End If
-            intString &= strChar
+            strResult &= strChar
         Next
 
-        getStringFromByteArray = intString
+        getStringFromByteArray = strResult
     End Function
 
 #Region "AppInfoHeader-Parser"

@@ -495,32 +495,32 @@ Public Class clsAppInfoHeaderRev0
 
 
       'Reads the Endian to use
-      Dim bCalculateInLittleEndian As Boolean = (Endian = IAppInfoHeader.enEndian.BigEndian)
+      Dim bBigEndian As Boolean = (Endian = IAppInfoHeader.enEndian.BigEndian)
 
 
       'Read the 3 pointers
-      iPointer2CRCBlockOrganization = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 1 * Me.PointerLength, Me.PointerLength, bCalculateInLittleEndian, False)
+      iPointer2CRCBlockOrganization = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 1 * Me.PointerLength, Me.PointerLength, bBigEndian, False)
       ' Pointers hold target addresses. Subtracting AddressOffset and taking Mod
       ' StartAddressModulo turns them into indexes into FlashImageData, e.g. &H8140 with offset
       ' &H8000 and modulo &H10000 gives &H140. VB Mod keeps the sign of the dividend, so a pointer
       ' below AddressOffset gives a negative index.
       iPointer2CRCBlockOrganization = ((iPointer2CRCBlockOrganization - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
-      iPointer2AppVersion = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 0 * Me.PointerLength, Me.PointerLength, bCalculateInLittleEndian, False)
+      iPointer2AppVersion = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 0 * Me.PointerLength, Me.PointerLength, bBigEndian, False)
       iPointer2AppVersion = ((iPointer2AppVersion - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
-      iPointer2DeviceName = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 2 * Me.PointerLength, Me.PointerLength, bCalculateInLittleEndian, False)
+      iPointer2DeviceName = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 2 * Me.PointerLength, Me.PointerLength, bBigEndian, False)
       iPointer2DeviceName = ((iPointer2DeviceName - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
 
 
       'Read out the ASCII-String DeviceName
-      Me.DeviceOrFirmwareName = Me.getName(iPointer2DeviceName, 32)
+      Me.DeviceOrFirmwareName = Me.getName(iPointer2DeviceName, C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH)
 
 
       'Read out AppVersion
-      Me.AppVersion = Me.getVersion(iPointer2AppVersion, bCalculateInLittleEndian, False, "")
+      Me.AppVersion = Me.getVersion(iPointer2AppVersion, bBigEndian, False, "")
 
 
       'Read out BuildDate from pointer to CRCBlockOrganization...must be very near to BuildDate
-      iByteArrayAddr = iPointer2CRCBlockOrganization + 12
+      iByteArrayAddr = iPointer2CRCBlockOrganization + C_BUILDDATE_LENGTH
       ' Rev0 has no pointer of its own for the build date. It is read at the CRC block address,
       ' and the build time is read 12 bytes further on, at iByteArrayAddr.
       Me.BuildDateString = Me.getBuildDate(iPointer2CRCBlockOrganization)

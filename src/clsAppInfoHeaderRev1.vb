@@ -70,25 +70,25 @@ Public Class clsAppInfoHeaderRev1
       iOffsetIf2Pointers = CInt(IIf(TargetPlatform = enTargetPlatformType.PIC, 0, 0))
 
       'Reads the Endian to use
-      Dim bCalculateInLittleEndian As Boolean = (Endian = IAppInfoHeader.enEndian.BigEndian)
+      Dim bBigEndian As Boolean = (Endian = IAppInfoHeader.enEndian.BigEndian)
 
       'Read the 3 pointers
-      iPointer2CRCBlockOrganization = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 1 * Me.PointerLength + iOffsetIf2Pointers, Me.PointerLength, bCalculateInLittleEndian, False)
+      iPointer2CRCBlockOrganization = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 1 * Me.PointerLength + iOffsetIf2Pointers, Me.PointerLength, bBigEndian, False)
       iPointer2CRCBlockOrganization = ((iPointer2CRCBlockOrganization - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
-      iPointer2AppVersion = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 0 * Me.PointerLength, Me.PointerLength, bCalculateInLittleEndian, False)
+      iPointer2AppVersion = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 0 * Me.PointerLength, Me.PointerLength, bBigEndian, False)
       iPointer2AppVersion = ((iPointer2AppVersion - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
-      iPointer2DeviceName = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 2 * Me.PointerLength + 2 * iOffsetIf2Pointers, Me.PointerLength, bCalculateInLittleEndian, False)
+      iPointer2DeviceName = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + 2 * Me.PointerLength + 2 * iOffsetIf2Pointers, Me.PointerLength, bBigEndian, False)
       iPointer2DeviceName = ((iPointer2DeviceName - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
 
       'Read out the ASCII-String DeviceName
-      Me.DeviceOrFirmwareName = Me.getName(iPointer2DeviceName, 32)
+      Me.DeviceOrFirmwareName = Me.getName(iPointer2DeviceName, C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH)
 
       'Read out AppVersion
-      Me.AppVersion = Me.getVersion(iPointer2AppVersion, bCalculateInLittleEndian, False, "")
+      Me.AppVersion = Me.getVersion(iPointer2AppVersion, bBigEndian, False, "")
 
       'reads the pointer to the build date
-      Dim iPointer2BuildDateStruct As Integer = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iPointer2CRCBlockOrganization, Me.PointerLength, bCalculateInLittleEndian, False)
-      Dim iPointer2BuildTime As Integer = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iPointer2CRCBlockOrganization + (Me.PointerLength + iOffsetIf2Pointers), Me.PointerLength, bCalculateInLittleEndian, False)
+      Dim iPointer2BuildDateStruct As Integer = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iPointer2CRCBlockOrganization, Me.PointerLength, bBigEndian, False)
+      Dim iPointer2BuildTime As Integer = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iPointer2CRCBlockOrganization + (Me.PointerLength + iOffsetIf2Pointers), Me.PointerLength, bBigEndian, False)
       iPointer2BuildTime = ((iPointer2BuildTime - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
 
       iPointer2BuildDateStruct = ((iPointer2BuildDateStruct - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
@@ -105,31 +105,31 @@ Public Class clsAppInfoHeaderRev1
       Dim oProductType As enProductType = enProductType.UNKNOWN
       ' The pointer at index 3, after the magic number and the extra byte, leads to the
       ' product/build type field.
-      iProductTypeAddress = CInt(clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + (3 * iOffsetIf2Pointers) + 3 * Me.PointerLength, Me.PointerLength, bCalculateInLittleEndian, False))
+      iProductTypeAddress = clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, Me.AppHeaderByteArrayAddress + Me.MagicNumberLength + 1 + (3 * iOffsetIf2Pointers) + 3 * Me.PointerLength, Me.PointerLength, bBigEndian, False)
       iProductTypeAddress = ((iProductTypeAddress - Me.FlashAppHeaderInfoParser.AddressOffset) Mod Me.FlashAppHeaderInfoParser.StartAddressModulo)
 
-      Dim iTempArray() As Byte = New Byte(C_PRODUCTTYPE_BUILDTYPE_LENGTH - 1) {}
+      Dim btarProductTypeBuildType() As Byte = New Byte(C_PRODUCTTYPE_BUILDTYPE_LENGTH - 1) {}
       ' Array.Copy throws on a negative index or when fewer than 2 bytes remain, which ends
       ' parsing with False.
-      Array.Copy(Me.FlashImageData, iProductTypeAddress, iTempArray, 0, iTempArray.Length)
-      If bCalculateInLittleEndian Then
+      Array.Copy(Me.FlashImageData, iProductTypeAddress, btarProductTypeBuildType, 0, btarProductTypeBuildType.Length)
+      If bBigEndian Then
         ' The low nibble of one byte and all of the other byte form the 12-bit product type, and
         ' the high nibble is the build type. E.g. bytes &H3A, &H45 in this branch give product
         ' type &HA45 (2629) and build type 3.
-        oProductType = CType(((iTempArray(0) And 15) << 8) + iTempArray(1), enProductType)
-        Me.BuildType = CType((iTempArray(0) And &HF0) >> 4, enBuildType)  ' we have to consider the complete 8-bit value
+        oProductType = CType(((btarProductTypeBuildType(0) And 15) << 8) + btarProductTypeBuildType(1), enProductType)
+        Me.BuildType = CType((btarProductTypeBuildType(0) And &HF0) >> C_BUILDTYPE_BITLENGTH, enBuildType)  ' we have to consider the complete 8-bit value
       Else
-        oProductType = CType(((iTempArray(1) And 15) << 8) + iTempArray(0), enProductType)
-        Me.BuildType = CType((iTempArray(1) And &HF0) >> 4, enBuildType)  ' we have to consider the complete 8-bit value
+        oProductType = CType(((btarProductTypeBuildType(1) And 15) << 8) + btarProductTypeBuildType(0), enProductType)
+        Me.BuildType = CType((btarProductTypeBuildType(1) And &HF0) >> C_BUILDTYPE_BITLENGTH, enBuildType)  ' we have to consider the complete 8-bit value
       End If
 
 
       'Read Out OS Version
       Dim iPointer2OSVersion As Integer = iProductTypeAddress + C_PRODUCTTYPE_BUILDTYPE_LENGTH
-      Me.OSVersion = Me.getVersion(iPointer2OSVersion, bCalculateInLittleEndian, False, "")
+      Me.OSVersion = Me.getVersion(iPointer2OSVersion, bBigEndian, False, "")
 
       'Read the following for MCUTYpe and MCUGroup
-      Me.MCUModel = CType(clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iPointer2OSVersion + 2 + 4, 2, bCalculateInLittleEndian, False), IBootloader.enMCUModel)
+      Me.MCUModel = CType(clsFlashToolTools.ConvertByteArray2Int(Me.FlashImageData, iPointer2OSVersion + 2 + 4, 2, bBigEndian, False), IBootloader.enMCUModel)
 
       'Create supported product info list
       SupportedProductInfoList = New List(Of clsProductInfoTableEntry)

@@ -124,7 +124,7 @@ Public Class clsAppInfoHeaderRev2
 #End Region
 
 #Region "Read Product Line + Firmware Type + Build Type (fixed 1.5 Bytes)"
-            Dim bProductLineFirmwareTypeBuildType(1) As Byte
+            Dim bProductLineFirmwareTypeBuildType(C_PRODUCTLINE_FIRMWARETYPE_BUILDTYPE_LENGTH - 1) As Byte
             Array.Copy(FlashImageData, iFlashImageVersion3Address + 4, bProductLineFirmwareTypeBuildType, 0, bProductLineFirmwareTypeBuildType.Length)
             ' 4 Bits: Product Line
             ' 8 Bits: Firmware Type
@@ -132,12 +132,12 @@ Public Class clsAppInfoHeaderRev2
             ' ===> 2 Bytes [Little Endian: Low Byte, High Byte; Big Endian: High Byte, Low Byte]
             If (bBigEndianness) Then
                 ProductLine = CType(bProductLineFirmwareTypeBuildType(1) And &HF, enProductLine)
-                BuildType = CType((bProductLineFirmwareTypeBuildType(0) And &HF0) >> 4, enBuildType)
-                FirmwareType = CType(((bProductLineFirmwareTypeBuildType(0) And &HF) << 4) + ((bProductLineFirmwareTypeBuildType(1) And &HF0) >> 4), enFirmwareType)
+                BuildType = CType((bProductLineFirmwareTypeBuildType(0) And &HF0) >> C_BUILDTYPE_BITLENGTH, enBuildType)
+                FirmwareType = CType(((bProductLineFirmwareTypeBuildType(0) And &HF) << C_PRODUCTLINE_BITLENGTH) + ((bProductLineFirmwareTypeBuildType(1) And &HF0) >> C_BUILDTYPE_BITLENGTH), enFirmwareType)
             Else
                 ProductLine = CType(bProductLineFirmwareTypeBuildType(0) And &HF, enProductLine)
-                BuildType = CType((bProductLineFirmwareTypeBuildType(1) And &HF0) >> 4, enBuildType)
-                FirmwareType = CType(((bProductLineFirmwareTypeBuildType(1) And &HF) << 4) + ((bProductLineFirmwareTypeBuildType(0) And &HF0) >> 4), enFirmwareType)
+                BuildType = CType((bProductLineFirmwareTypeBuildType(1) And &HF0) >> C_BUILDTYPE_BITLENGTH, enBuildType)
+                FirmwareType = CType(((bProductLineFirmwareTypeBuildType(1) And &HF) << C_PRODUCTLINE_BITLENGTH) + ((bProductLineFirmwareTypeBuildType(0) And &HF0) >> C_BUILDTYPE_BITLENGTH), enFirmwareType)
             End If
 #End Region
 
@@ -164,7 +164,7 @@ Public Class clsAppInfoHeaderRev2
 #End Region
 
 #Region "Read Parameter Runtime Location, external oscillator used, Parameter Set included, and Number Memo Positions"
-            Dim bParamRuntimeLoc_ExtOsc_DefaultParam_NumMemoPositions(0) As Byte
+            Dim bParamRuntimeLoc_ExtOsc_DefaultParam_NumMemoPositions(C_PARAMRUNTIMELOCATION_EXTOSCILLATORUSED_DEFAULTPARAMETERSINCL_MEMOPOSITIONS_LENGTH - 1) As Byte
             Array.Copy(FlashImageData, iFlashImageVersion3Address + 4 + 2 + 2 + PointerLength, bParamRuntimeLoc_ExtOsc_DefaultParam_NumMemoPositions, 0, bParamRuntimeLoc_ExtOsc_DefaultParam_NumMemoPositions.Length)
             ' The field offsets are the running sums of the bit lengths: bits 0-1 hold the runtime
             ' location, bit 2 the external oscillator, bit 3 the default parameter set and bits
@@ -176,7 +176,7 @@ Public Class clsAppInfoHeaderRev2
 #End Region
 
 #Region "Read Number of PWM Channels and Number of MF Channels"
-            Dim bNumPWMChMF(0) As Byte
+            Dim bNumPWMChMF(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1) As Byte
             Array.Copy(FlashImageData, iFlashImageVersion3Address + 4 + 2 + 2 + PointerLength + 1, bNumPWMChMF, 0, bNumPWMChMF.Length)
             ' The high nibble holds the MF channel count and the low nibble the PWM count, so each
             ' count is limited to 0-15. The groups byte below uses the same split.
@@ -185,7 +185,7 @@ Public Class clsAppInfoHeaderRev2
 #End Region
 
 #Region "Read Number of PWM Groups and Number of MF Groups"
-            Dim bNumPWMGrMFGr(0) As Byte
+            Dim bNumPWMGrMFGr(C_NUMMFGROUPS_NUMPWMGROUPS_LENGTH - 1) As Byte
             Array.Copy(FlashImageData, iFlashImageVersion3Address + 4 + 2 + 2 + PointerLength + 1 + 1, bNumPWMGrMFGr, 0, bNumPWMGrMFGr.Length)
             NumberMFGroups = clsFlashToolTools.maskBinary(bNumPWMGrMFGr(0), C_NUMPWMGROUPS_BITLENGTH, C_NUMMFGROUPS_BITLENGTH)
             NumberPWMGroups = clsFlashToolTools.maskBinary(bNumPWMGrMFGr(0), 0, C_NUMPWMGROUPS_BITLENGTH)
@@ -201,14 +201,14 @@ Public Class clsAppInfoHeaderRev2
 
 #Region "read Device Name"
             ' Read Device Name
-            DeviceOrFirmwareName = getName(iFlashImageVersion1Address, 32)
+            DeviceOrFirmwareName = getName(iFlashImageVersion1Address, C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH)
 #End Region
 
 #Region "Read Product Type Info Table"
             ' Each entry is a 2-byte product type, a name pointer and a 1-byte hardware revision.
             ' With a PointerLength of 4, an entry takes 7 bytes and entry i starts at start + 7*i.
             Dim iProductTypeInfoTableEntrySize As Integer = _
-                2 + PointerLength + 1
+                2 + PointerLength + C_MAXKNOWNHWREVISION_LENGTH
             '    |             |    'Hardware Revision (1 Byte)
             '    |             'Product Name Pointer
             '    'Product ID/Product Type (2 Bytes)

@@ -71,14 +71,14 @@ Public Class clsAppInfoHeaderRev3
 
 #Region "Methods to be implemented by derived classes"
     ''' <summary>
-    ''' An Endian of 0 fails at once, before any byte of the image is read. In this revision the
+    ''' A big-endian header fails at once, before any byte of the image is read. In this revision the
     ''' MCU model follows the header byte order.
     ''' </summary>
     Friend Overrides Function parseAppHeaderInfo() As Boolean
         Dim bBigEndian As Boolean = ((Me.Endian = IAppInfoHeader.enEndian.BigEndian))
         Dim bMCUModelEndianIndependend As Boolean = False ' The one of the last revision has it's own code
 
-        If Me.Endian = 0 Then
+        If Me.Endian = IAppInfoHeader.enEndian.BigEndian Then
             Return False
         Else
             Return parseAppHeaderInfo(bBigEndian, bMCUModelEndianIndependend)
@@ -196,9 +196,9 @@ Public Class clsAppInfoHeaderRev3
                                                                          False)
 
             ' Get product line, firmware type and build type byte array:
-            Dim byMCUType_ProdLine(1) As Byte
+            Dim byProdLine_FirmwareType_BuildType(C_PRODUCTLINE_FIRMWARETYPE_BUILDTYPE_LENGTH - 1) As Byte
             ' Both bytes are copied raw so each byte order can be decoded from the same array.
-            Array.Copy(Me.FlashImageData, iStartAddressMisc + 4, byMCUType_ProdLine, 0, byMCUType_ProdLine.Length)
+            Array.Copy(Me.FlashImageData, iStartAddressMisc + 4, byProdLine_FirmwareType_BuildType, 0, byProdLine_FirmwareType_BuildType.Length)
 
             ' Read the product line, build type and firmware type information:
             If bBigEndian Then
@@ -206,13 +206,13 @@ Public Class clsAppInfoHeaderRev3
                 ' in bits 11-4 and ProductLine in bits 3-0. The two branches differ only in
                 ' which byte is the high one. Example: value 0x1A53 gives BuildType 1,
                 ' FirmwareType 0xA5 and ProductLine 3.
-                Me.ProductLine = CType(byMCUType_ProdLine(1) And 15, enProductLine)
-                Me.BuildType = CType((byMCUType_ProdLine(0) And 240) >> 4, enBuildType)
-                Me.FirmwareType = CType(((byMCUType_ProdLine(0) And 15) << 4) + ((byMCUType_ProdLine(1) And 240) >> 4), enFirmwareType)
+                Me.ProductLine = CType(byProdLine_FirmwareType_BuildType(1) And 15, enProductLine)
+                Me.BuildType = CType((byProdLine_FirmwareType_BuildType(0) And 240) >> 4, enBuildType)
+                Me.FirmwareType = CType(((byProdLine_FirmwareType_BuildType(0) And 15) << 4) + ((byProdLine_FirmwareType_BuildType(1) And 240) >> 4), enFirmwareType)
             Else
-                Me.ProductLine = CType(byMCUType_ProdLine(0) And 15, enProductLine)
-                Me.BuildType = CType((byMCUType_ProdLine(1) And 240) >> 4, enBuildType)
-                Me.FirmwareType = CType(((byMCUType_ProdLine(1) And 15) << 4) + ((byMCUType_ProdLine(0) And 240) >> 4), enFirmwareType)
+                Me.ProductLine = CType(byProdLine_FirmwareType_BuildType(0) And 15, enProductLine)
+                Me.BuildType = CType((byProdLine_FirmwareType_BuildType(1) And 240) >> 4, enBuildType)
+                Me.FirmwareType = CType(((byProdLine_FirmwareType_BuildType(1) And 15) << 4) + ((byProdLine_FirmwareType_BuildType(0) And 240) >> 4), enFirmwareType)
             End If
 
             ' Read the virtual hardware configuration, which is:
@@ -238,13 +238,13 @@ Public Class clsAppInfoHeaderRev3
             Dim iStartAddressNumChannels As Integer = iStartAddressVirtualHW + C_PARAMRUNTIMELOCATION_EXTOSCILLATORUSED_DEFAULTPARAMETERSINCL_MEMOPOSITIONS_LENGTH
 
             ' Read number of pwm and mf channels
-            Dim byNumChannel_NumGroups(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1) As Byte
-            Array.Copy(Me.FlashImageData, iStartAddressNumChannels, byNumChannel_NumGroups, 0, byNumChannel_NumGroups.Length)
+            Dim byNumChannels(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1) As Byte
+            Array.Copy(Me.FlashImageData, iStartAddressNumChannels, byNumChannels, 0, byNumChannels.Length)
 
             ' Number of pwm and mf channels
-            Me.NumberPWMChannels = clsFlashToolTools.maskBinary(byNumChannel_NumGroups(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1), C_NUMMFCHANNELS_BITLENGTH, _
+            Me.NumberPWMChannels = clsFlashToolTools.maskBinary(byNumChannels(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1), C_NUMMFCHANNELS_BITLENGTH, _
                                                                         C_NUMPWMCHANNELS_BITLENGTH)
-            Me.NumberMFChannels = clsFlashToolTools.maskBinary(byNumChannel_NumGroups(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1), 0, _
+            Me.NumberMFChannels = clsFlashToolTools.maskBinary(byNumChannels(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1), 0, _
                                                                        C_NUMMFCHANNELS_BITLENGTH)
 
             ' Read number of pwm and mf groups
@@ -271,7 +271,7 @@ Public Class clsAppInfoHeaderRev3
             iLocalAddress -= MyBase.FlashAppHeaderInfoParser.AddressOffset
             iLocalAddress = iLocalAddress Mod MyBase.FlashAppHeaderInfoParser.StartAddressModulo
 
-            Me.DeviceOrFirmwareName = getName(iLocalAddress, 32)
+            Me.DeviceOrFirmwareName = getName(iLocalAddress, C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH)
 
             ' Now read the build date and time
             Dim iLocalAddressBuildDate As Integer = 0

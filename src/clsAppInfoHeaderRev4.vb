@@ -31,8 +31,7 @@ Public Class clsAppInfoHeaderRev4
 #Region "Methods to be implemented by derived classes"
 
     ''' <summary>
-    ''' Unlike revision 3, an Endian of 0 is not rejected here. It is treated like any value
-    ''' other than BigEndian.
+    ''' Unlike revision 3, a big-endian header is not rejected here.
     ''' </summary>
     Friend Overrides Function parseAppHeaderInfo() As Boolean
         Dim bBigEndian As Boolean = ((Me.Endian = IAppInfoHeader.enEndian.BigEndian))

@@ -54,10 +54,10 @@ Public Class clsAppInfoHeaderRev5
 
         'Overridden because of new field "ProductBaseLine"
         Dim bSuccess As Boolean = True
-        Dim iTester As Integer
+        Dim iAppInfoDataAddress As Integer
         Dim iOSVersionPadding As Integer
-        Dim iTempAddress1 As Integer
-        Dim iTempAddress2 As Integer
+        Dim iDeviceNamePointerAddress As Integer
+        Dim iDeviceNameAddress As Integer
 
         Dim iProductInfoEntries_TableOffset As Integer
         Dim iProductInfoTable_EntryLength As Integer
@@ -70,11 +70,11 @@ Public Class clsAppInfoHeaderRev5
         Dim iMCUFrequencyOffset As Integer
 
         Dim iSVNInfoStartPosition As Integer
-        Dim iSVNStringStartPosition As Integer
-        Dim iBaseRevAddress As Integer
+        Dim iBuildTimeAddress As Integer
+        Dim iBuildDateAddress As Integer
         Dim strSVNURL As String
         Dim iBaseRev As Integer
-        Dim iGITStringPointerPtr As Integer
+        Dim iUserInfoPointerAddress As Integer
 
         Dim bBigEndian As Boolean
 
@@ -130,57 +130,57 @@ Public Class clsAppInfoHeaderRev5
 
 
             'Let's skip the MAGIC_NUMBER and the MCU_TYPE
-            iTester = 0
+            iAppInfoDataAddress = 0
             ' The header start is stored as a device address after magic number, unused byte,
             ' 2-byte model and a second unused byte.
-            iTester = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + C_UNUSED_BYTES_LENGTH + 2 + C_UNUSED_BYTES_LENGTH, iPointerLength, bBigEndian, False)
+            iAppInfoDataAddress = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + C_UNUSED_BYTES_LENGTH + 2 + C_UNUSED_BYTES_LENGTH, iPointerLength, bBigEndian, False)
             ' Every stored address becomes an image offset the same way: subtract AddressOffset,
             ' then take StartAddressModulo. Example: with AddressOffset 0x8000 and modulo 0x10000,
             ' a stored 0x8120 becomes 0x120.
-            iTester = iTester - FlashAppHeaderInfoParser.AddressOffset
-            iTester = iTester Mod FlashAppHeaderInfoParser.StartAddressModulo
+            iAppInfoDataAddress = iAppInfoDataAddress - FlashAppHeaderInfoParser.AddressOffset
+            iAppInfoDataAddress = iAppInfoDataAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
 
-            'so, the iTester variable points towards the first AppInfoHeader field.
+            'so, the iAppInfoDataAddress variable points towards the first AppInfoHeader field.
             'BEGIN AppInfoHeader
             '.       UINT8     AppVersion[4];
-            AppVersion = getVersion(iTester, bBigEndian, 4, "")
+            AppVersion = getVersion(iAppInfoDataAddress, bBigEndian, 4, "")
 
             '. UINT8 DiagVersion[2];
-            DiagVersion = getVersion(iTester + 6, bBigEndian, 2, "")
+            DiagVersion = getVersion(iAppInfoDataAddress + 6, bBigEndian, 2, "")
 
             '. UINT8     OSType;
-            OSType = CType(ConvertByteArray2Int(FlashImageData, iTester + 6 + 2, 1, bBigEndian, False), enOSType)
+            OSType = CType(ConvertByteArray2Int(FlashImageData, iAppInfoDataAddress + 6 + 2, 1, bBigEndian, False), enOSType)
 
             '. UINT8     OSVersion[3];
-            OSVersion = getVersion(iTester + 6 + 2 + 1 + iOSVersionPadding, bBigEndian, 3, "")
+            OSVersion = getVersion(iAppInfoDataAddress + 6 + 2 + 1 + iOSVersionPadding, bBigEndian, 3, "")
 
             '. UINT8     ConfigVersion[3];
-            ConfigVersion = getVersion(iTester + 6 + 2 + 1 + 4 + iOSVersionPadding, bBigEndian, 3, "")
+            ConfigVersion = getVersion(iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding, bBigEndian, 3, "")
 
             '. UINT8     FactoryParameterVersion[3];
-            FactoryParameterVersion = getVersion(iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 4, bBigEndian, 3, "")
+            FactoryParameterVersion = getVersion(iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 4, bBigEndian, 3, "")
 
             '. UINT8     AdaptiveParameterVersion[3];
-            AdaptiveParameterVersion = getVersion(iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 8, bBigEndian, 3, "")
+            AdaptiveParameterVersion = getVersion(iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 8, bBigEndian, 3, "")
 
             '. UINT8     CASType;
-            CASType = CType(ConvertByteArray2Int(FlashImageData, iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 12, 1, bBigEndian, False), enCASType)
+            CASType = CType(ConvertByteArray2Int(FlashImageData, iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 12, 1, bBigEndian, False), enCASType)
 
             '. UINT8     CASVersion[2];
-            CASVersion = getVersion(iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1, bBigEndian, 2, "")
+            CASVersion = getVersion(iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1, bBigEndian, 2, "")
 
             '. UINT8     LDPType;
-            LDPType = CType(ConvertByteArray2Int(FlashImageData, iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1 + 2, 1, bBigEndian, False), enLDPType)
+            LDPType = CType(ConvertByteArray2Int(FlashImageData, iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1 + 2, 1, bBigEndian, False), enLDPType)
 
             '. UINT8     LDPVersion[2];
-            LDPVersion = getVersion(iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1 + 2 + 1, bBigEndian, 2, "")
+            LDPVersion = getVersion(iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1 + 2 + 1, bBigEndian, 2, "")
 
 
             'This is new: ProductInfoTable
             'We will not store the details of this table because of variable length. Instead we will only store information about the supported products.
             'This requires to parse this table including all header information.
 
-            iProductInfoEntries_TableOffset = iTester + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1 + 2 + 1 + 2
+            iProductInfoEntries_TableOffset = iAppInfoDataAddress + 6 + 2 + 1 + 4 + iOSVersionPadding + 12 + 1 + 2 + 1 + 2
 
             ' The table starts 31 bytes plus the OS padding after the header start. That is the
             ' sum of the fields above, from AppVersion through LDPVersion. Its first byte is the
@@ -296,33 +296,31 @@ Public Class clsAppInfoHeaderRev5
             MaxNetworkBaudrate = ConvertByteArray2Int(FlashImageData, clsFlashToolTools.getAlignedOffsetForByte(iMCUFrequencyOffset + 4 + 9 + 1, 4), 4, bBigEndian, False)
 
             '. char*     DeviceName;
-            iTempAddress1 = clsFlashToolTools.getAlignedOffsetForByte(iMCUFrequencyOffset + 4 + 9 + 1, 4) + 4
-            ' The DeviceName pointer follows the 4-byte baudrate. iTempAddress1 is the base for
-            ' the build date, build time and SVN info, found at 1, 2 and 3 pointer widths after
-            ' it.
-            iTempAddress2 = ConvertByteArray2Int(FlashImageData, iTempAddress1, iPointerLength, bBigEndian, False)
-            iTempAddress2 = iTempAddress2 - FlashAppHeaderInfoParser.AddressOffset
-            iTempAddress2 = iTempAddress2 Mod FlashAppHeaderInfoParser.StartAddressModulo
-            DeviceOrFirmwareName = getName(iTempAddress2, 32)
+            iDeviceNamePointerAddress = clsFlashToolTools.getAlignedOffsetForByte(iMCUFrequencyOffset + 4 + 9 + 1, 4) + 4
+            ' The DeviceName pointer follows the 4-byte baudrate. iDeviceNamePointerAddress is the
+            ' base for the build date, build time and SVN info, found at 1, 2 and 3 pointer widths
+            ' after it.
+            iDeviceNameAddress = ConvertByteArray2Int(FlashImageData, iDeviceNamePointerAddress, iPointerLength, bBigEndian, False)
+            iDeviceNameAddress = iDeviceNameAddress - FlashAppHeaderInfoParser.AddressOffset
+            iDeviceNameAddress = iDeviceNameAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
+            DeviceOrFirmwareName = getName(iDeviceNameAddress, C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH)
 
             '. char*     BuildDate;
-            iBaseRevAddress = 0
-            iSVNStringStartPosition = 0
-            ' Despite its name, this holds the image offset of the build date string.
-            iBaseRevAddress = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iTempAddress1 + iPointerLength, iPointerLength, bBigEndian, False)
-            iBaseRevAddress = iBaseRevAddress - FlashAppHeaderInfoParser.AddressOffset
-            iBaseRevAddress = iBaseRevAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
+            iBuildDateAddress = 0
+            iBuildTimeAddress = 0
+            iBuildDateAddress = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iDeviceNamePointerAddress + iPointerLength, iPointerLength, bBigEndian, False)
+            iBuildDateAddress = iBuildDateAddress - FlashAppHeaderInfoParser.AddressOffset
+            iBuildDateAddress = iBuildDateAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
 
-            ' Despite its name, this holds the image offset of the build time string.
-            iSVNStringStartPosition = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, (iTempAddress1 + (2 * iPointerLength)), iPointerLength, bBigEndian, False)
-            iSVNStringStartPosition = iSVNStringStartPosition - FlashAppHeaderInfoParser.AddressOffset
-            iSVNStringStartPosition = iSVNStringStartPosition Mod FlashAppHeaderInfoParser.StartAddressModulo
+            iBuildTimeAddress = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, (iDeviceNamePointerAddress + (2 * iPointerLength)), iPointerLength, bBigEndian, False)
+            iBuildTimeAddress = iBuildTimeAddress - FlashAppHeaderInfoParser.AddressOffset
+            iBuildTimeAddress = iBuildTimeAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
 
-            BuildDateString = getBuildDate(iBaseRevAddress)
-            BuildTimeString = getBuildTime(iSVNStringStartPosition)
+            BuildDateString = getBuildDate(iBuildDateAddress)
+            BuildTimeString = getBuildTime(iBuildTimeAddress)
 
             '. SSVNInfo* SVNInfo (4;	//Decided to add a structure
-            iSVNInfoStartPosition = (iTempAddress1 + (3 * iPointerLength))
+            iSVNInfoStartPosition = (iDeviceNamePointerAddress + (3 * iPointerLength))
 
             ' SSVNInfo is embedded, not pointed to: a URL pointer followed by a 4-byte base
             ' revision.
@@ -342,14 +340,14 @@ Public Class clsAppInfoHeaderRev5
 
             'Optional fields
             'UINT32* UserInfo;
-            iGITStringPointerPtr = clsFlashToolTools.getAlignedOffsetForByte(iSVNInfoStartPosition + iPointerLength + 4, iPointerLength)
+            iUserInfoPointerAddress = clsFlashToolTools.getAlignedOffsetForByte(iSVNInfoStartPosition + iPointerLength + 4, iPointerLength)
 
             ' This separate Try keeps a bad user-info area from failing the whole parse. On error
             ' the user fields fall back to empty values.
             Try
                 ' The user-info pointer sits after the embedded SVN info, aligned to pointer
                 ' width.
-                Dim iUserInfoAddress As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iGITStringPointerPtr, iPointerLength, bBigEndian, False)
+                Dim iUserInfoAddress As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iUserInfoPointerAddress, iPointerLength, bBigEndian, False)
 
                 ' Zero means no user info. It is tested before translation, because a translated
                 ' zero need not stay zero.
@@ -378,7 +376,7 @@ Public Class clsAppInfoHeaderRev5
                     ' Layout behind the user-info pointer: user name, computer name and project
                     ' root pointers, then a 2-byte file count. The pointer to the path array comes
                     ' after that, aligned.
-                    NumberOfChangedFiles = CType(ConvertByteArray2Int(FlashImageData, iUserInfoAddress + (3 * iPointerLength), 2, bBigEndian, False), Integer)
+                    NumberOfChangedFiles = ConvertByteArray2Int(FlashImageData, iUserInfoAddress + (3 * iPointerLength), 2, bBigEndian, False)
                     Dim iChangedFilesOffset As Integer = clsFlashToolTools.getAlignedOffsetForByte(iUserInfoAddress + (3 * iPointerLength) + 2, iPointerLength)
 
                     iChangedFilesOffset = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iChangedFilesOffset, iPointerLength, bBigEndian, False)
@@ -438,7 +436,7 @@ Public Class clsAppInfoHeaderRev5
         iActualTableEntryPointer = iActualTableEntryPointer Mod FlashAppHeaderInfoParser.StartAddressModulo
 
         'Extract single product type info
-        iTempAddress = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 2, iPointerLength, bBigEndian, False)
+        iTempAddress = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 2 * C_MINMAXKNOWNHWREVISION_LENGTH, iPointerLength, bBigEndian, False)
         iTempAddress = iTempAddress - FlashAppHeaderInfoParser.AddressOffset
         iTempAddress = iTempAddress Mod FlashAppHeaderInfoParser.StartAddressModulo
 
@@ -446,8 +444,8 @@ Public Class clsAppInfoHeaderRev5
         ' 0xF2 give 0x234. The upper nibble of the high byte is dropped.
         oProductInfoTableEntry.ProductType = CType(ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer, 2, bBigEndian, False) And &HFFF, enProductType)
 
-        oProductInfoTableEntry.MinKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2, 1, bBigEndian, False)
-        oProductInfoTableEntry.MaxKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 1, 1, bBigEndian, False)
+        oProductInfoTableEntry.MinKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2, C_MINMAXKNOWNHWREVISION_LENGTH, bBigEndian, False)
+        oProductInfoTableEntry.MaxKnownHWRev = ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + C_MINMAXKNOWNHWREVISION_LENGTH, C_MINMAXKNOWNHWREVISION_LENGTH, bBigEndian, False)
 
         oProductInfoTableEntry.ProductName = getName(iTempAddress, 32)
 
@@ -542,12 +540,11 @@ Public Class clsAppInfoHeaderRev5
                 sbHelper.AppendLine("No. of Changed Files:" & ControlChars.Tab & NumberOfChangedFiles.ToString() & getEasterEgg(NumberOfChangedFiles))
                 ' Append without a newline lets the first path share the line with this label.
                 sbHelper.Append("List of Changed Files:")
-                ' Despite its name, the flag is True for every path after the first. Those paths
-                ' get three tabs to line up under the first one.
-                Dim first As Boolean = False
+                ' Every path after the first gets three tabs to line up under the first one.
+                Dim bAfterFirstFile As Boolean = False
                 ListOfChangedFiles.ForEach(Sub(s)
-                                               sbHelper.AppendLine(CStr(IIf(first, ControlChars.Tab & ControlChars.Tab & ControlChars.Tab, ControlChars.Tab)) & "☆" & ControlChars.Tab & s)
-                                               first = True
+                                               sbHelper.AppendLine(CStr(IIf(bAfterFirstFile, ControlChars.Tab & ControlChars.Tab & ControlChars.Tab, ControlChars.Tab)) & "☆" & ControlChars.Tab & s)
+                                               bAfterFirstFile = True
                                            End Sub)
 
             Else

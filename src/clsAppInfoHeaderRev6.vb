@@ -280,7 +280,7 @@ Public Class clsAppInfoHeaderRev6
             iAppNamePointer = iAppNamePointer Mod FlashAppHeaderInfoParser.StartAddressModulo
             ' Extract the app name
             '---------------------
-            DeviceOrFirmwareName = getName(iAppNamePointer, 32)
+            DeviceOrFirmwareName = getName(iAppNamePointer, C_MAX_DEVICENAME_OR_FRIMWARENAME_LENGTH)
 
             ' Get the pointer to build date
             '------------------------------
@@ -441,9 +441,8 @@ Public Class clsAppInfoHeaderRev6
 
                     ProjectRoot = getStringFromByteArray(iProjectRootPointer, 255)
 
-                    ' These two bytes hold the file count itself, not an address.
-                    Dim iListOfChangedFilesLengthPointer As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iUserStructPointer + iRCPointerLength * 3, 2, bBigEndian, False)
-                    NumberOfChangedFiles = iListOfChangedFilesLengthPointer
+                    ' These two bytes hold the file count.
+                    NumberOfChangedFiles = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iUserStructPointer + iRCPointerLength * 3, 2, bBigEndian, False)
 
                     ' The list pointer follows the 2-byte count, aligned.
                     Dim iListOfChangedFilesPointer As Integer = clsFlashToolTools.getAlignedOffsetForByte(iUserStructPointer + iRCPointerLength * 3 + 2, iAlignmentLimit)
@@ -642,7 +641,7 @@ Public Class clsAppInfoHeaderRev6
         iActualTableEntryPointer = iActualTableEntryPointer Mod FlashAppHeaderInfoParser.StartAddressModulo
 
         ' The name pointer sits after the 2-byte product type and the 2 revision bytes.
-        Dim iNamePointer As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 2 _
+        Dim iNamePointer As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 2 * C_MINMAXKNOWNHWREVISION_LENGTH _
                      , iPointerAlignment, bBigEndian, False)
 
         ' Last modification 04.11.2016: Add/Subtract the offset value for the RC start address
@@ -662,9 +661,9 @@ Public Class clsAppInfoHeaderRev6
 
         ' Get the latest known HW revision and the latest compatible known HW revision
         '------------------------------------------------------------------------------
-        getProductTypeInfoTableEntry.MinKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2, 1, bBigEndian, False)
+        getProductTypeInfoTableEntry.MinKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2, C_MINMAXKNOWNHWREVISION_LENGTH, bBigEndian, False)
         ' Min revision at +2 and max at +3, one byte each.
-        getProductTypeInfoTableEntry.MaxKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + 1, 1, bBigEndian, False)
+        getProductTypeInfoTableEntry.MaxKnownHWRev = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, iActualTableEntryPointer + 2 + C_MINMAXKNOWNHWREVISION_LENGTH, C_MINMAXKNOWNHWREVISION_LENGTH, bBigEndian, False)
 
         'Extract the product (group) name
         '--------------------------------
@@ -807,10 +806,10 @@ Public Class clsAppInfoHeaderRev6
                 sbDescription.Append("List of Changed Files:")
                 ' The first file lands on the heading line, which was written with Append, after a
                 ' single tab. Later files get three tabs to line up under it.
-                Dim bFirst As Boolean = False
+                Dim bAfterFirstFile As Boolean = False
                 ListOfChangedFiles.ForEach(Sub(s)
-                                               sbDescription.AppendLine(CStr(IIf(bFirst, vbTab + vbTab + vbTab, vbTab)) + "☆" + vbTab + s)
-                                               bFirst = True
+                                               sbDescription.AppendLine(CStr(IIf(bAfterFirstFile, vbTab + vbTab + vbTab, vbTab)) + "☆" + vbTab + s)
+                                               bAfterFirstFile = True
                                            End Sub)
             Else
                 sbDescription.AppendLine("No. of Changed Files:" + vbTab + NumberOfChangedFiles.ToString)

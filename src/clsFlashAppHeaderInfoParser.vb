@@ -186,9 +186,9 @@ Namespace Global.GarroVik
                 Dim oEndian As IAppInfoHeader.enEndian = IAppInfoHeader.enEndian.LittleEndian
 
                 'iAppHeaderStartAddress is loaded with the start address currently given by the appinfoloc!! We need to truncate it to the chip dependent address
-                iAppHeaderStartAddress = iAppHeaderStartAddress Mod &H80000
+                iAppHeaderStartAddress = iAppHeaderStartAddress Mod C_ADDRESSMODULO
 
-                ' The Mod &H80000 above keeps only the offset within a 512 KiB window, so &H81200
+                ' The Mod C_ADDRESSMODULO (&H80000) above keeps only the offset within a 512 KiB window, so &H81200
                 ' becomes &H1200. A negative address stays negative, since Mod keeps the sign of
                 ' the dividend. The marker must begin at the resulting index.
                 oErrorCode = Me.checkMagicNumber(iAppHeaderStartAddress, oEndian)
@@ -236,9 +236,9 @@ Namespace Global.GarroVik
 
                     End Select
 
-                    ' Revision 3 is refused when the detected byte order converts to 0, before its
+                    ' Revision 3 is refused when the detected byte order is big-endian, before its
                     ' header fields are parsed.
-                    If (Me.AppInfoID = enAPPINFO_ID.Rev3 AndAlso CInt(oEndian) = 0) Then
+                    If (Me.AppInfoID = enAPPINFO_ID.Rev3 AndAlso oEndian = IAppInfoHeader.enEndian.BigEndian) Then
                         Return enCommunicationErrors.FLASHIMAGE_PARSING_ERROR
                     End If
 
@@ -322,7 +322,7 @@ Namespace Global.GarroVik
                 method = frame.GetMethod()
                 callingType = method.DeclaringType
 
-                Return callingType.Name.ToString()
+                Return callingType.Name
 
             End Function
 
