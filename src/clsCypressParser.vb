@@ -157,7 +157,6 @@ Public Class clsCypressParser
 
     Private Function parseHexFileLine(strHexRecordLine As String, ByRef bEOF As Boolean) As enCommunicationErrors
         Dim uError As enCommunicationErrors = enCommunicationErrors.OK
-        Dim oFlashData As clsFlashDataAbstract = FlashData
 
         Dim bData(0) As Byte
         Dim bytAddress(0) As Byte

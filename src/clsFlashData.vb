@@ -107,7 +107,7 @@ Public Class clsFlashData
       Get
          ' Maps an absolute address into the 512 KiB buffer. For example, 0x08004000 mod 524288
          ' = 0x4000 = 16384.
-         Return AppHeaderAddress(oTargetPlatformType) Mod 524288
+         Return AppHeaderAddress(oTargetPlatformType) Mod C_ADDRESSMODULO
       End Get
    End Property
 
@@ -152,8 +152,7 @@ Public Class clsFlashData
             Return enCommunicationErrors.FLASHIMAGE_INCOMPATIBLE_ERROR
          Case Else : Return enCommunicationErrors.FLASHIMAGE_GENERAL_ERROR
       End Select
-      Dim iStartAddress As Integer = Me.AppHeaderAddressInByteArray(oTargetPlatformType)
-      Return AppHeaderInfoParser.parseAppHeader(oTargetPlatformType, iStartAddress)
+      Return AppHeaderInfoParser.parseAppHeader(oTargetPlatformType, Me.AppHeaderAddressInByteArray(oTargetPlatformType))
    End Function
 
    Private Overloads Function parseAppHeader(ByRef oTargetPlatformType As enTargetPlatformType, ByVal iStartAddress As Integer) As enCommunicationErrors

@@ -53,7 +53,7 @@ Public MustInherit Class clsFlashDataAbstract
             'Add first 8k for write protection
             lstExcludeFlashDataAddressRange.Add(New SFlashDataRange(0, 8192))
          Case GarroVik.Communication.Communication.EnumBootloader.CC
-            lstExcludeFlashDataAddressRange.Add(New SFlashDataRange(C_ADDRESS_NAC_NAD_START_TLE987, 4))
+            lstExcludeFlashDataAddressRange.Add(New SFlashDataRange(C_ADDRESS_NAC_NAD_START_TLE987, C_NAC_NAD_INFO_SIZE_TLE987))
       End Select
    End Sub
 
@@ -75,21 +75,21 @@ Public MustInherit Class clsFlashDataAbstract
    Protected Friend ReadOnly Property FirstAddressInByteArray() As Integer
       Get
          ' With no data, the Integer.MaxValue default gives 2147483647 mod 524288 = 524287.
-         Return FirstStartAddress Mod 524288
+         Return FirstStartAddress Mod C_ADDRESSMODULO
       End Get
    End Property
 
    Protected Friend Property FirstStartAddress As Integer = Integer.MaxValue
    Protected Friend ReadOnly Property LastAddressInByteArray() As Integer
       Get
-         Return LastAddress Mod 524288
+         Return LastAddress Mod C_ADDRESSMODULO
       End Get
    End Property
 
    Protected Friend Property LastAddress As Integer = 0
    Protected Friend ReadOnly Property BlockStartAddress As Integer
       Get
-         Return FirstStartAddress - (FirstStartAddress Mod 524288)
+         Return FirstStartAddress - (FirstStartAddress Mod C_ADDRESSMODULO)
       End Get
    End Property
    Protected Friend ReadOnly Property BlockEndAddress As Integer
@@ -97,7 +97,7 @@ Public MustInherit Class clsFlashDataAbstract
          ' 2146959360 is Integer.MaxValue + 1 - 524288. Adding 524288 to that block start would
          ' overflow Integer before the -1.
          If BlockStartAddress >= 2146959360 Then Return Integer.MaxValue
-         Return BlockStartAddress + 524288 - 1
+         Return BlockStartAddress + C_ADDRESSMODULO - 1
       End Get
    End Property
    Protected Friend ReadOnly Property BlockSize As Integer
@@ -120,8 +120,7 @@ Public MustInherit Class clsFlashDataAbstract
    Protected Function createEmptyFlashImage() As Byte()
       ' The buffer is filled with 0xFF, the erased-flash value. The address bounds are reset to
       ' their no-data values, so any later data sets the first and last address afresh.
-      Dim btarBlock(524288 - 1) As Byte
-      Me.FlashImageData = btarBlock
+      Me.FlashImageData = New Byte(C_MAX_IMAGE_SIZE - 1) {}
       For i As Integer = 0 To Me.FlashImageData.Length - 1
          Me.FlashImageData(i) = 255
       Next

@@ -126,7 +126,7 @@ Public Class clsFlashDataJos : Inherits clsFlashDataAbstract
         Get
             ' A header with an AppInfoID below 6 counts as invalid, so every address property
             ' below then returns 0.
-            Return AppHeaderInfoParser IsNot Nothing AndAlso AppHeaderInfoParser.AppInfoID >= 6
+            Return AppHeaderInfoParser IsNot Nothing AndAlso AppHeaderInfoParser.AppInfoID >= enAPPINFO_ID.Rev6
         End Get
     End Property
 

@@ -183,7 +183,7 @@ Public MustInherit Class clsFlashImageStructure
   'CAUTION-------------------------------------------------------------------
   Friend Property NRF51_USE_OLD_MEMORY_LAYOUT_LEGACY_SUPPORT As Boolean = False
   '-----------------------------------------------------------------------------
-  Friend Property StartAddressModulo As Integer = &H80000
+  Friend Property StartAddressModulo As Integer = C_MAX_IMAGE_SIZE
   '-----------------------------------------------------------------------------
   Protected Friend Property PageSize As Integer = 0
 #End Region
@@ -438,7 +438,6 @@ Public Class clsFlashToolTools
     ''' String.PadLeft(50, "0").PadLeft(52, "1").PadLeft(8, "0")</remarks>
     <MethodImpl(MethodImplOptions.Synchronized)>
     Friend Shared Function maskBinary(ByVal btByte As Byte, ByVal intIndex As Integer, ByVal intCount As Integer) As Integer
-        Dim strTest As String = createBinaryString(intIndex, intCount)
         ' E.g. maskBinary(&HFF, 2, 3): the mask "00011100" is 28, &HFF And 28 = 28, and shifting
         ' right by 2 gives 7.
         Return (btByte And convertBinaryToInteger(createBinaryString(intIndex, intCount))) >> intIndex
@@ -525,10 +524,10 @@ Public Class clsFlashToolTools
         ' Works in whole bytes and returns bits: 40 bits are 5 bytes, giving (5 + 4 - 1) * 8 = 64.
         ' If the byte count is already a multiple of iAlignment, the input comes back as it is,
         ' e.g. 26 bits (4 bytes) gives 26.
-        Dim ii As Integer = calcNumberOfBytesFromBitCount(iBitOffset)
-        Dim imod As Integer = ii Mod iAlignment
+        Dim iByteOffset As Integer = calcNumberOfBytesFromBitCount(iBitOffset)
+        Dim imod As Integer = iByteOffset Mod iAlignment
         If imod > 0 Then
-            iReturn = (ii + iAlignment - imod) * 8
+            iReturn = (iByteOffset + iAlignment - imod) * 8
         End If
         Return iReturn
     End Function
@@ -557,10 +556,10 @@ Public Class clsFlashToolTools
     <MethodImpl(MethodImplOptions.Synchronized)>
     Public Shared Function getByteHexDump(ByVal aData() As Byte) As String
         Dim strOut As String = ""
-        For imod As Integer = 0 To aData.Length - 1
+        For i As Integer = 0 To aData.Length - 1
             ' Every byte is followed by a space, including the last: {1, &HAB} gives "01 AB ". A
             ' Nothing array throws.
-            strOut += Format(aData(imod), "X2") & " "
+            strOut += Format(aData(i), "X2") & " "
         Next
         Return strOut
     End Function

@@ -453,7 +453,7 @@ Public Class clsIntelHexFileParser
                     ' window. For example, 0x00081234 gives 0x1234. If the copy would run past the
                     ' end of FlashImageData, Array.Copy throws, and the caller turns that into
                     ' FLASHIMAGE_PARSING_ERROR.
-                    Dim offset As Integer = intAddress Mod &H80000
+                    Dim offset As Integer = intAddress Mod clsFlashImageStructure.C_ADDRESSMODULO
                     'Copy data directly into array
                     Array.Copy(outDataArray, 0, oCurrentFlashDataBlock.FlashImageData, offset, outDataArray.Length)
 
@@ -602,7 +602,7 @@ Public Class clsIntelHexFileParser
         Dim i As Integer
         Dim iValue As Integer
         For i = 0 To iLength - 1
-            iValue = (CType(aData(iOffset + i), Integer) * 256) And C_IHEX_MAX_OFFSET
+            iValue = (aData(iOffset + i) * 256) And C_IHEX_MAX_OFFSET
             For bit = 0 To 7
                 If ((intChecksum Xor iValue) And &H8000) = &H8000 Then
                     intChecksum = ((intChecksum * 2) And &HFFFF) Xor &H1021

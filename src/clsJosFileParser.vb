@@ -254,12 +254,12 @@ Public Class clsJosFileParser
         Try
             ' FileMode.Open throws when the file is missing; that, like bad XML, ends as
             ' False.
-            Using writer As New FileStream(sFilePath, FileMode.Open)
+            Using reader As New FileStream(sFilePath, FileMode.Open)
                 Dim serializer As System.Xml.Serialization.XmlSerializer
                 serializer = New System.Xml.Serialization.XmlSerializer(GetType(FlashImageContainerFile))
-                fileData = serializer.Deserialize(writer)
+                fileData = serializer.Deserialize(reader)
 
-                writer.Close()
+                reader.Close()
             End Using
         Catch ex As Exception
             Return False
@@ -696,14 +696,14 @@ Public Class FlashImageContainerFile
                     Case clsJosFileParser.EFlashImageFormat.CYPRESS
                         Dim parser As New clsCypressParser
                         bImage = New Byte() {}
-                        If parser.readHexData(sImageRAW, True) = 0 Then
+                        If parser.readHexData(sImageRAW, True) = enCommunicationErrors.OK Then
                             liCypressFlashImage = parser.CypressFlashImage
                         Else
                             liCypressFlashImage = Nothing
                         End If
                     Case clsJosFileParser.EFlashImageFormat.INTELHEX
                         Dim parser As New clsIntelHexFileParser
-                        If parser.readHexData(sImageRAW, True) = 0 Then
+                        If parser.readHexData(sImageRAW, True) = enCommunicationErrors.OK Then
                             bImage = parser.FlashData.FlashImageData
                         Else
                             bImage = New Byte() {}

@@ -85,13 +85,13 @@ Public Class clsLOGIClinkHexFileParser
             Return enCommunicationErrors.FLASHIMAGE_READ_ERROR
         End Try
         ' The header is taken from strPath, not from the bytes already read.
-        Dim error_ As enCommunicationErrors = parseBinaryImage(strPath)
-        If error_ = enCommunicationErrors.OK Then
+        Dim enResult As enCommunicationErrors = parseBinaryImage(strPath)
+        If enResult = enCommunicationErrors.OK Then
             ' The image is stored only on OK, so a file with a bad header leaves the previous
             ' image in place.
             FlashData.FlashImageData = btarFlashData
         End If
-        Return error_
+        Return enResult
     End Function
 
     Private Function parseBinaryImage(ByVal sFlashFilePath As String) As enCommunicationErrors
@@ -109,17 +109,17 @@ Public Class clsLOGIClinkHexFileParser
             If FWFileInfoResult.IsError Then
                 result = enCommunicationErrors.FLASHIMAGE_READ_ERROR
             Else
-                Dim SLOGIClinkAppHeader As New SLOGIClinkAppHeader
+                Dim oAppHeader As New SLOGIClinkAppHeader
                 ' CInt of a UInteger above Integer.MaxValue throws, e.g. 3000000000 >
                 ' 2147483647. The Catch below turns that into FLASHIMAGE_READ_ERROR.
-                SLOGIClinkAppHeader.Version = CInt(CustomerID)
-                SLOGIClinkAppHeader.DeviceInterface = deviceInterface
-                SLOGIClinkAppHeader.MinHWRev = minHWRev
-                SLOGIClinkAppHeader.MaxHWRev = maxHWRev
-                SLOGIClinkAppHeader.LocalChanges = localChanges
-                SLOGIClinkAppHeader.AppVersion = appVersion
+                oAppHeader.Version = CInt(CustomerID)
+                oAppHeader.DeviceInterface = deviceInterface
+                oAppHeader.MinHWRev = minHWRev
+                oAppHeader.MaxHWRev = maxHWRev
+                oAppHeader.LocalChanges = localChanges
+                oAppHeader.AppVersion = appVersion
                 ' The header is replaced only on success. On error the earlier header stays.
-                LOGIClinkAppHeader = SLOGIClinkAppHeader
+                LOGIClinkAppHeader = oAppHeader
                 result = enCommunicationErrors.OK
             End If
 
@@ -139,16 +139,16 @@ Public Class clsLOGIClinkHexFileParser
         Dim result As enCommunicationErrors = enCommunicationErrors.OK
 
         Try
-            Dim SLOGIClinkAppHeader As New SLOGIClinkAppHeader
+            Dim oAppHeader As New SLOGIClinkAppHeader
 
-            SLOGIClinkAppHeader.Version = 0
-            SLOGIClinkAppHeader.DeviceInterface = CType(btarImage(0), LOGIClink.EnumInterface)
-            SLOGIClinkAppHeader.MinHWRev = 0
-            SLOGIClinkAppHeader.MaxHWRev = 0
-            SLOGIClinkAppHeader.LocalChanges = 0
-            SLOGIClinkAppHeader.AppVersion = New Version(0, 0, 0, 0)
+            oAppHeader.Version = 0
+            oAppHeader.DeviceInterface = CType(btarImage(0), LOGIClink.EnumInterface)
+            oAppHeader.MinHWRev = 0
+            oAppHeader.MaxHWRev = 0
+            oAppHeader.LocalChanges = 0
+            oAppHeader.AppVersion = New Version(0, 0, 0, 0)
 
-            LOGIClinkAppHeader = SLOGIClinkAppHeader
+            LOGIClinkAppHeader = oAppHeader
             ' The whole array is stored, byte 0 included.
             FlashData.FlashImageData = btarImage
 
@@ -183,7 +183,7 @@ Public Class clsLOGIClinkHexFileParser
             ' failing.
             STR_FileInfo += "Device/Interface:" & vbTab & vbTab & CType(IIf(System.Enum.IsDefined(GetType(LOGIClink.EnumInterface), LOGIClinkAppHeader.DeviceInterface), LOGIClinkAppHeader.DeviceInterface.ToString & " (" & CInt(LOGIClinkAppHeader.DeviceInterface).ToString & ")", CInt(LOGIClinkAppHeader.DeviceInterface).ToString & " (Enum not defined)"), String) & vbCrLf
             ' A header never parsed has AppVersion Nothing, shown as empty.
-            STR_FileInfo += "AppVersion:" & vbTab & vbTab & CType(If(LOGIClinkAppHeader.AppVersion IsNot Nothing, LOGIClinkAppHeader.AppVersion.ToString(), ""), String) & vbCrLf
+            STR_FileInfo += "AppVersion:" & vbTab & vbTab & If(LOGIClinkAppHeader.AppVersion IsNot Nothing, LOGIClinkAppHeader.AppVersion.ToString(), "") & vbCrLf
             STR_FileInfo += "Version:" & vbTab & vbTab & vbTab & LOGIClinkAppHeader.Version.ToString() & vbCrLf
             STR_FileInfo += "Supported HW Rev.:" & vbTab & "Rev. " & LOGIClinkAppHeader.MinHWRev.ToString() & " up to Rev. " & LOGIClinkAppHeader.MaxHWRev.ToString() & vbCrLf
             STR_FileInfo += "Local Changes:" & vbTab & vbTab & LOGIClinkAppHeader.LocalChanges.ToString() & vbCrLf

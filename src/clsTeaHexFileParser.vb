@@ -73,12 +73,12 @@ Public Class clsTeaHexFileParser
         Catch ex As Exception
             Return enCommunicationErrors.FLASHIMAGE_READ_ERROR
         End Try
-        Dim error_ As enCommunicationErrors = parseBinaryImage(strPath)
+        Dim enResult As enCommunicationErrors = parseBinaryImage(strPath)
         ' The image is stored only when the result is OK.
-        If error_ = enCommunicationErrors.OK Then
+        If enResult = enCommunicationErrors.OK Then
             FlashData.FlashImageData = btarFlashData
         End If
-        Return error_
+        Return enResult
     End Function
 
     Private Function parseBinaryImage(sFlashFilePath As String) As enCommunicationErrors
