@@ -177,8 +177,7 @@ LBLEND:
    Friend Function flashFirmware(ByVal bCheckHexFileControlboxIdentifier As Boolean, ByVal bFlashImageDeviceAutoDetect As Boolean) As enCommunicationErrors Implements IFlasher.flashFirmware
       Me.CheckHexFileControlboxIdentifier = bCheckHexFileControlboxIdentifier
       If bFlashImageDeviceAutoDetect Then
-         Dim oLimitToDeviceClass As GarroVik.Communication.Communication.EnumDeviceClass = FlashImageParser.getSupportedDeviceClasses
-         Return flashFirmware(oLimitToDeviceClass)
+         Return flashFirmware(FlashImageParser.getSupportedDeviceClasses)
       Else
          Return flashFirmware(GarroVik.Communication.Communication.EnumDeviceClass.noDevice)
       End If
@@ -190,8 +189,7 @@ LBLEND:
    ''' </summary>
    Friend Function flashFirmware(ByVal bFlashImageDeviceAutoDetect As Boolean) As enCommunicationErrors Implements IFlasher.flashFirmware
       If bFlashImageDeviceAutoDetect Then
-         Dim oLimitToDeviceClass As GarroVik.Communication.Communication.EnumDeviceClass = FlashImageParser.getSupportedDeviceClasses
-         Return flashFirmware(oLimitToDeviceClass)
+         Return flashFirmware(FlashImageParser.getSupportedDeviceClasses)
       Else
          Return flashFirmware(GarroVik.Communication.Communication.EnumDeviceClass.noDevice)
       End If

@@ -74,7 +74,7 @@ Partial Class clsFlasherLIN
         Dim iBootloadersDetected As Integer
         Dim iBootloaderConnectedControllers As Integer
         Dim iDevicesDone As Integer
-        Dim iMulticastCount As Integer
+        Dim iFirstMulticastIndex As Integer
 
         Dim bCheckHexFile As Boolean = bCheckHexFileControlboxIdentifier
         dtStart = Date.Now
@@ -91,7 +91,7 @@ Partial Class clsFlasherLIN
         iBootloadersDetected = 0
         iBootloaderConnectedControllers = 0
         iDevicesDone = 0
-        iMulticastCount = -1
+        iFirstMulticastIndex = -1
         ' IIf returns Object; the count is used only when a control box was found, else 0.
         lngDevicesToFlash = IIf(enSelectedDevice <> GarroVik.Communication.Communication.EnumDevice.NONE, oComm.ControlBoxes.Count, 0)
         dtStart = Date.Now
@@ -202,15 +202,15 @@ Partial Class clsFlasherLIN
             ' and 2 leave {1, 3, 4, 5, 6, 7}: a bootloader at 5 is moved to 1, and a next one
             ' already at 3 stays there; with no boxes, a bootloader at 5 is moved to 1 when a later
             ' one is at 0. Bootloaders beyond the free addresses make First throw.
-            Dim osv As New List(Of Integer) From {0, 1, 2, 3, 4, 5, 6, 7}
-            oComm.ControlBoxes?.ForEach(Sub(x) osv.Remove(CInt(x.ControlboxVersionInfo.ServiceAddress(0))))
+            Dim lstFreeAddresses As New List(Of Integer) From {0, 1, 2, 3, 4, 5, 6, 7}
+            oComm.ControlBoxes?.ForEach(Sub(x) lstFreeAddresses.Remove(CInt(x.ControlboxVersionInfo.ServiceAddress(0))))
             oComm.BootloaderList.ForEach(Sub(x)
-                                             Dim iFree As Integer = osv.First(Function(a) a = x.AddressOffset OrElse Not oComm.BootloaderList.Any(Function(o) o.AddressOffset = a))
+                                             Dim iFree As Integer = lstFreeAddresses.First(Function(iAddress) iAddress = x.AddressOffset OrElse Not oComm.BootloaderList.Any(Function(o) o.AddressOffset = iAddress))
                                              If x.AddressOffset <> CByte(iFree) Then
                                                  GarroVik.Communication.UnknownLDSBootloaderOnLIN.ReAssignNode(Me.oComm.SerialPort, x.AddressOffset, CByte(iFree))
                                                  x.SetAddress(CByte(iFree))
                                              End If
-                                             osv.Remove(iFree)
+                                             lstFreeAddresses.Remove(iFree)
                                          End Sub)
         End If
 
@@ -221,14 +221,14 @@ Partial Class clsFlasherLIN
             oMulticastSupportedBLList = oConManager.DeviceList
             ' This value can differ from the caller's MulticastFlashing and may be switched off
             ' again during the loop.
-            bCurrentMulticast = (oMulticastSupportedBLList.Count > 1) AndAlso oMulticastSupportedBLList.TrueForAll(Function(o) TypeOf o Is GarroVik.Communication.IMulticastBLDevice AndAlso CType(o, GarroVik.Communication.IMulticastBLDevice).MulticastActive)
+            bCurrentMulticast = (oMulticastSupportedBLList.Count > 1) AndAlso oMulticastSupportedBLList.TrueForAll(Function(o) TypeOf o Is GarroVik.Communication.IMulticastBLDevice AndAlso o.MulticastActive)
 
             ' One device per iteration. The loop runs while no error is set and either control
             ' boxes remain by index or bootloaders are still online.
             While oError = enCommunicationErrors.OK And
               (iCBClientController < lngDevicesToFlash Or bOnlineRead)
 
-                Dim oDevices As GarroVik.Communication.ControlBox = Nothing
+                Dim oCBDevice As GarroVik.Communication.ControlBox = Nothing
                 Dim oBootloaderDevice As IBootloader = Nothing
                 Dim bIsMulticastDevice As Boolean = False
                 ' Progress total counts control boxes and detected bootloaders together.
@@ -242,7 +242,7 @@ Partial Class clsFlasherLIN
 
                 If oError = enCommunicationErrors.OK Then
 
-                    oDevices = Nothing
+                    oCBDevice = Nothing
                     oBootloaderDevice = Nothing
 
                     Select Case True
@@ -264,18 +264,18 @@ Partial Class clsFlasherLIN
                                        oFlashImageParser.AppInfoHeader.isProductTypeSupported(enProductType.AHB931110100AA) OrElse
                                        oFlashImageParser.AppInfoHeader.isProductTypeSupported(enProductType.AHB931110100AC) Then
 
-                                        oDevices = New Communication.DynamicMotion1(oComm.SerialPort)
+                                        oCBDevice = New Communication.DynamicMotion1(oComm.SerialPort)
                                     ElseIf oFlashImageParser.AppInfoHeader.isProductTypeSupported(enProductType.AHB014110101AB_HSUFL) Then
-                                        oDevices = New Communication.DMUI_HSU_FL(oComm.SerialPort)
+                                        oCBDevice = New Communication.DMUI_HSU_FL(oComm.SerialPort)
                                     ElseIf oFlashImageParser.AppInfoHeader.isProductTypeSupported(enProductType.AHB014110101AA_HSUFL) Then
-                                        oDevices = New Communication.DMUI_C(oComm.SerialPort)
+                                        oCBDevice = New Communication.DMUI_C(oComm.SerialPort)
                                     ElseIf oFlashImageParser.AppInfoHeader.isProductTypeSupported(enProductType.AHB014110101AA_HSU4FL) Then
-                                        oDevices = New Communication.HSTouchGD32_UART(oComm.SerialPort)
+                                        oCBDevice = New Communication.HSTouchGD32_UART(oComm.SerialPort)
                                     Else
-                                        oDevices = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
+                                        oCBDevice = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
                                     End If
                                 Case Else
-                                    oDevices = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
+                                    oCBDevice = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
                             End Select
                         ' Here the driver follows the bootloader that is already running.
                         Case enSelectedDevice = Communication.Communication.EnumDevice.HSU_MTR OrElse
@@ -284,17 +284,17 @@ Partial Class clsFlasherLIN
 
                             Select Case oComm.Bootloader.BootloaderVersionInfo.BootloaderType
                                 Case Communication.Communication.EnumBootloader.LSU_SVC
-                                    oDevices = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
+                                    oCBDevice = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
                                 Case Communication.Communication.EnumBootloader.HSU_BSL
-                                    oDevices = New Communication.HSTOUCH2(oComm.SerialPort)
+                                    oCBDevice = New Communication.HSTOUCH2(oComm.SerialPort)
                                 Case Else
-                                    oDevices = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
+                                    oCBDevice = New Communication.UnknownXCPOnLINControlbox(oComm.SerialPort)
                             End Select
 
                         ' A known control box in firmware mode, taken by position.
                         Case Not bOnlineRead
-                            oDevices = oComm.ControlBoxes(iCBClientController)
-                            oDevices.InitSerialInterface()
+                            oCBDevice = oComm.ControlBoxes(iCBClientController)
+                            oCBDevice.InitSerialInterface()
 
                         Case Else
 
@@ -306,20 +306,20 @@ Partial Class clsFlasherLIN
                         ' Connect sets bCommError, which masks the EnterBootloader result, so only
                         ' an EnterBootloader failure after a successful Connect sets oError.
                         If Not bOnlineRead Then
-                            oResultCBControl = oDevices.Connect()
+                            oResultCBControl = oCBDevice.Connect()
                             If oResultCBControl.IsError Then
                                 bCommError = True
                             End If
                             invokeInfoUpdate("Enter Bootloader (Device: " & CStr(iDevicesDone + 1) & ")...")
                             invokePercentageUpdate(0)
 
-                            oResultCBControl = oDevices.EnterBootloader()
+                            oResultCBControl = oCBDevice.EnterBootloader()
 
                             ' Only one retry; a second failure ends the loop through oError.
                             If Not bCommError And oResultCBControl.IsError Then
                                 'NI Problem Wiederholung
                                 Thread.Sleep(100)
-                                oResultCBControl = oDevices.EnterBootloader()
+                                oResultCBControl = oCBDevice.EnterBootloader()
                             End If
 
                             If Not bCommError And oResultCBControl.IsError Then
@@ -433,8 +433,8 @@ Partial Class clsFlasherLIN
                                             End If
                                         End If
                                         'decide if bootloader is already known to reduce part of the overhead on slower networks
-                                        If oDevices IsNot Nothing AndAlso oDevices.ControlboxVersionInfo.ServiceAddress IsNot Nothing AndAlso oDevices.ControlboxVersionInfo.ServiceAddress.Length > 0 AndAlso oComm.BootloaderList.Any(Function(x) x.AddressOffset = oDevices.ControlboxVersionInfo.ServiceAddress(0)) Then
-                                            oBootloaderDevice = oComm.BootloaderList.First(Function(x) x.AddressOffset = oDevices.ControlboxVersionInfo.ServiceAddress(0))
+                                        If oCBDevice IsNot Nothing AndAlso oCBDevice.ControlboxVersionInfo.ServiceAddress IsNot Nothing AndAlso oCBDevice.ControlboxVersionInfo.ServiceAddress.Length > 0 AndAlso oComm.BootloaderList.Any(Function(x) x.AddressOffset = oCBDevice.ControlboxVersionInfo.ServiceAddress(0)) Then
+                                            oBootloaderDevice = oComm.BootloaderList.First(Function(x) x.AddressOffset = oCBDevice.ControlboxVersionInfo.ServiceAddress(0))
                                             If oBootloaderDevice Is Nothing Then
                                                 oError = enCommunicationErrors.FLASHING_INV_DEVICE_COUNT_ERROR
                                             End If
@@ -474,10 +474,10 @@ Partial Class clsFlasherLIN
                                     ' ReAssignNode moves the node on the bus first, and SetAddress
                                     ' then updates the object so later traffic uses the new
                                     ' address.
-                                    If BootloaderUpdater = False AndAlso oBootloaderclass = Communication.Communication.EnumBootloaderClass.LSU_SVC AndAlso oDevices IsNot Nothing AndAlso oDevices.ControlboxVersionInfo.ServiceAddress IsNot Nothing AndAlso oDevices.ControlboxVersionInfo.ServiceAddress.Length > 0 AndAlso oBootloaderDevice.AddressOffset <> oDevices.ControlboxVersionInfo.ServiceAddress(0) Then
+                                    If BootloaderUpdater = False AndAlso oBootloaderclass = Communication.Communication.EnumBootloaderClass.LSU_SVC AndAlso oCBDevice IsNot Nothing AndAlso oCBDevice.ControlboxVersionInfo.ServiceAddress IsNot Nothing AndAlso oCBDevice.ControlboxVersionInfo.ServiceAddress.Length > 0 AndAlso oBootloaderDevice.AddressOffset <> oCBDevice.ControlboxVersionInfo.ServiceAddress(0) Then
                                         'reassign detected LDSBootloaders to the values of attached controlboxes: avoids error creation in production because of flipped units
-                                        Communication.UnknownLDSBootloaderOnLIN.ReAssignNode(oComm.SerialPort, oBootloaderDevice.AddressOffset, oDevices.ControlboxVersionInfo.ServiceAddress(0))
-                                        oBootloaderDevice.SetAddress(oDevices.ControlboxVersionInfo.ServiceAddress(0))
+                                        Communication.UnknownLDSBootloaderOnLIN.ReAssignNode(oComm.SerialPort, oBootloaderDevice.AddressOffset, oCBDevice.ControlboxVersionInfo.ServiceAddress(0))
+                                        oBootloaderDevice.SetAddress(oCBDevice.ControlboxVersionInfo.ServiceAddress(0))
                                     End If
 
                                     If oError = enCommunicationErrors.OK Then
@@ -531,7 +531,7 @@ Partial Class clsFlasherLIN
                                             Case Communication.Communication.EnumBootloaderClass.NONE,
                                                  Communication.Communication.EnumBootloaderClass.ControlBoxBSL
                                                 If bCheckHexFileControlboxIdentifier Then
-                                                    If Not oDevices.Connect().IsError Then
+                                                    If Not oCBDevice.Connect().IsError Then
 
                                                         oError = enCommunicationErrors.BOOTLOADER_ENTERBL_ERROR
                                                     Else
@@ -555,7 +555,7 @@ Partial Class clsFlasherLIN
                                                                 oFlasher = New clsLDCypressFlasher(oBootloaderDevice, oFlashImageParser.FlashData)
 
                                                             Case Else
-                                                                If Not oDevices.Connect().IsError Then
+                                                                If Not oCBDevice.Connect().IsError Then
 
                                                                     oError = enCommunicationErrors.BOOTLOADER_ENTERBL_ERROR
                                                                 Else
@@ -572,7 +572,7 @@ Partial Class clsFlasherLIN
                                                 If bCheckHexFileControlboxIdentifier Then
                                                     oError = enCommunicationErrors.BOOTLOADER_NOT_SUPPORTED
                                                 Else
-                                                    If Not oDevices.Connect().IsError Then
+                                                    If Not oCBDevice.Connect().IsError Then
                                                         oError = enCommunicationErrors.BOOTLOADER_ENTERBL_ERROR
                                                     Else
                                                         oError = enCommunicationErrors.UNKNOWN_DEVICE_TYPE
@@ -612,8 +612,8 @@ Partial Class clsFlasherLIN
                 If bOnlineRead Then
                     ' Records, once, the index of the first multicast bootloader; -1 means none
                     ' yet.
-                    If bIsMulticastDevice And iMulticastCount < 0 Then
-                        iMulticastCount = iBootloaderController
+                    If bIsMulticastDevice And iFirstMulticastIndex < 0 Then
+                        iFirstMulticastIndex = iBootloaderController
                     End If
                     iBootloaderController += 1
                     If oComm.SerialPort.PortType = Communication.IPortWrapper.EPortType.USB_BM_SERIAL OrElse
@@ -669,15 +669,15 @@ Partial Class clsFlasherLIN
                                 'detect used reference number
                                 Dim bRefIDToSet As Byte
 
-                                If oDevices Is Nothing OrElse
-                                    oDevices.ControlboxVersionInfo.ServiceAddress Is Nothing OrElse
-                                    oDevices.ControlboxVersionInfo.ServiceAddress.Length < 1 Then
+                                If oCBDevice Is Nothing OrElse
+                                    oCBDevice.ControlboxVersionInfo.ServiceAddress Is Nothing OrElse
+                                    oCBDevice.ControlboxVersionInfo.ServiceAddress.Length < 1 Then
                                     ' With no service address known, the reference is the count of
                                     ' control boxes plus bootloaders. For example, 2 control boxes
                                     ' and 3 bootloaders give 5.
                                     bRefIDToSet = oComm.ControlBoxes.Count + oComm.BootloaderList.Count
                                 Else
-                                    bRefIDToSet = oDevices.ControlboxVersionInfo.ServiceAddress(0)
+                                    bRefIDToSet = oCBDevice.ControlboxVersionInfo.ServiceAddress(0)
                                 End If
 
 
@@ -688,10 +688,10 @@ Partial Class clsFlasherLIN
                                 ' A control box that is online with a service address keeps its
                                 ' address. Otherwise the bootloader address is pinged, and only a
                                 ' missing reply triggers reassignment to bRefIDToSet.
-                                If oDevices IsNot Nothing AndAlso
-                                oDevices.ControlboxVersionInfo.ServiceAddress IsNot Nothing AndAlso
-                                oDevices.ControlboxVersionInfo.ServiceAddress.Length > 0 AndAlso
-                                oDevices.IsOnline Then
+                                If oCBDevice IsNot Nothing AndAlso
+                                oCBDevice.ControlboxVersionInfo.ServiceAddress IsNot Nothing AndAlso
+                                oCBDevice.ControlboxVersionInfo.ServiceAddress.Length > 0 AndAlso
+                                oCBDevice.IsOnline Then
                                     'nothing to do
                                 Else
 

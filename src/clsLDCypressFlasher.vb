@@ -84,7 +84,7 @@ Public Class clsLDCypressFlasher
                     If oFlashDataReal.AdditionalDataBlocks IsNot Nothing Then
                         ' Stays empty when no additional block is APPLICATION data or
                         ' BootloaderUpdater is on.
-                        Dim lstData() As Byte = New Byte() {}
+                        Dim bAdditionalData() As Byte = New Byte() {}
 
                         For Each oFlashDataAbstract As clsFlashDataAbstract In oFlashDataReal.AdditionalDataBlocks
                             If TypeOf oFlashDataAbstract Is clsFlashDataJos Then
@@ -93,14 +93,14 @@ Public Class clsLDCypressFlasher
                                 Select Case oFlashDataJosElement.FlashDataType
                                     Case clsJosFileParser.EFlashImageType.APPLICATION
                                         If Not BootloaderUpdater Then
-                                            lstData = oFlashDataJosElement.FlashImageData
+                                            bAdditionalData = oFlashDataJosElement.FlashImageData
                                             Exit For
                                         End If
                                 End Select
                             End If
                         Next
 
-                        Return lstData
+                        Return bAdditionalData
                     Else
                         ' Without additional blocks, the top-level data is returned whatever
                         ' its type.
@@ -254,14 +254,11 @@ Public Class clsLDCypressFlasher
     ''' A reported error and a thrown exception both map to BOOTLOADER_CONNECT_ERROR.
     ''' </summary>
     Protected Function connect() As enCommunicationErrors
-        Dim oConError As SCommunicationError = New SCommunicationError(ECommunicationError.NoError)
         Dim enCommunicationError As enCommunicationErrors = enCommunicationErrors.OK
 
         ' Bootloader verbinden
         Try
-            oConError = oBootloader.Connect()
-
-            If oConError.IsError Then
+            If oBootloader.Connect().IsError Then
                 enCommunicationError = enCommunicationErrors.BOOTLOADER_CONNECT_ERROR
             End If
         Catch ex As Exception

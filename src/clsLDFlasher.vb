@@ -338,26 +338,26 @@ Friend Class clsLDFlasher
         Dim bl As UnknownLDBootloader = DirectCast(oBootloader, UnknownLDBootloader)
 
         'Initialize write address
-        Dim writeAddress, start As Integer, c As Integer
+        Dim iPageNumber, iPageOffset As Integer, c As Integer
 
         'Initialize Byte-Array for Data to write
         Dim bData(CType(oBootloaderInfo.SpecificBootloaderInfo, UnknownLDBootloader.SLDBootloaderInfo).PageSize - 1) As Byte
         ' Example with PageSize 256: &HFFDF = 65503, so the page is 65503 \ 256 = 255 and the
         ' offset is 65503 Mod 256 = 223. The 16 codes then fill bytes 223 to 238. A page size of 0
         ' throws DivideByZeroException here.
-        writeAddress = iIDCodesStartAddress_LDFirmware \ CType(oBootloaderInfo.SpecificBootloaderInfo, UnknownLDBootloader.SLDBootloaderInfo).PageSize
-        start = iIDCodesStartAddress_LDFirmware Mod CType(oBootloaderInfo.SpecificBootloaderInfo, UnknownLDBootloader.SLDBootloaderInfo).PageSize
+        iPageNumber = iIDCodesStartAddress_LDFirmware \ CType(oBootloaderInfo.SpecificBootloaderInfo, UnknownLDBootloader.SLDBootloaderInfo).PageSize
+        iPageOffset = iIDCodesStartAddress_LDFirmware Mod CType(oBootloaderInfo.SpecificBootloaderInfo, UnknownLDBootloader.SLDBootloaderInfo).PageSize
 
         ' Every byte of the page other than the 16 codes is written as &HFF.
         For c = 0 To bData.Length - 1
             bData(c) = &HFF
         Next
-        ' Throws ArgumentException when start + 16 exceeds the page size. For example, PageSize 32
-        ' gives start 31, which needs 47 bytes.
-        btarKillIDCodes_LDFirmware.CopyTo(bData, start)
+        ' Throws ArgumentException when iPageOffset + 16 exceeds the page size. For example, PageSize
+        ' 32 gives iPageOffset 31, which needs 47 bytes.
+        btarKillIDCodes_LDFirmware.CopyTo(bData, iPageOffset)
 
         'Write ID-Kill-Page
-        If (CType(oBootloader, UnknownLDBootloader).WriteSinglePage(bData, Endian, oBootloaderInfo, writeAddress) < 0) Then
+        If (CType(oBootloader, UnknownLDBootloader).WriteSinglePage(bData, Endian, oBootloaderInfo, iPageNumber) < 0) Then
             Return enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
 

@@ -349,13 +349,13 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         ReDim btarFlash(DirectCast(oBootloaderInfo.SpecificBootloaderInfo, LDBootloader4R8CSTM32FM4STM8.SLDBootloaderInfo).PageSize - 1)
         'fill last page with valid data
         'call BlWritePage Fcn 
-        Dim iStartPageAddress As Integer
-        Dim iStartAddress As Integer
+        Dim iPageNumber As Integer
+        Dim iPageOffset As Integer
         Dim x As Integer
 
         '=== Define flash image/data ===
-        iStartPageAddress = iIDCodesStartAddress_LDFirmware \ DirectCast(oBootloaderInfo.SpecificBootloaderInfo, LDBootloader4R8CSTM32FM4STM8.SLDBootloaderInfo).PageSize
-        iStartAddress = iIDCodesStartAddress_LDFirmware Mod DirectCast(oBootloaderInfo.SpecificBootloaderInfo, LDBootloader4R8CSTM32FM4STM8.SLDBootloaderInfo).PageSize
+        iPageNumber = iIDCodesStartAddress_LDFirmware \ DirectCast(oBootloaderInfo.SpecificBootloaderInfo, LDBootloader4R8CSTM32FM4STM8.SLDBootloaderInfo).PageSize
+        iPageOffset = iIDCodesStartAddress_LDFirmware Mod DirectCast(oBootloaderInfo.SpecificBootloaderInfo, LDBootloader4R8CSTM32FM4STM8.SLDBootloaderInfo).PageSize
 
 
         ' Every byte outside the 16 copied bytes stays &HFF, since the whole page is written at
@@ -365,10 +365,10 @@ Friend Class clsLDFlasher4R8CSTM32FM4STM8
         Next
         ' CopyTo throws if the offset plus 16 exceeds the page size. killIDCodes then reports
         ' GENERAL_ERROR.
-        btarKillIDCodes_LDFirmware.CopyTo(btarFlash, iStartAddress)
+        btarKillIDCodes_LDFirmware.CopyTo(btarFlash, iPageOffset)
 
         '=== Write Page ===
-        If (oMyBootloader.WriteSinglePage(btarFlash, Endian, oBootloaderInfo, iStartPageAddress) < 0) Then
+        If (oMyBootloader.WriteSinglePage(btarFlash, Endian, oBootloaderInfo, iPageNumber) < 0) Then
             iResult = enCommunicationErrors.BOOTLOADER_CMDWRITEPAGE_ERROR
         End If
         Return iResult

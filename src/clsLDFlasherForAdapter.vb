@@ -42,8 +42,8 @@ Friend Class clsLDFlasherForAdapter
     End Sub
 
     ''' <summary>
-    ''' Bootloader info, pages and the app header use WRITEFLASHPAGE_TIMEOUT_GENERAL, and ready uses
-    ''' BOOTLOADER_COMMAND_TIMEOUT_COMMAND_READY. Reset vectors go through the overload without a
+    ''' Bootloader info uses BOOTLOADER_COMMAND_TIMEOUT_CMDBLINF, pages and the app header use
+    ''' WRITEFLASHPAGE_TIMEOUT_GENERAL, and ready uses BOOTLOADER_COMMAND_TIMEOUT_COMMAND_READY. Reset vectors go through the overload without a
     ''' timeout. A failed step disconnects and returns that step's error.
     ''' </summary>
     Friend Overrides Function flashFirmware() As enCommunicationErrors
@@ -64,7 +64,7 @@ Friend Class clsLDFlasherForAdapter
 
         'Read Bootloader data - BLINF Command
         Try
-            flashFirmware = readBootloaderData(WRITEFLASHPAGE_TIMEOUT_GENERAL)
+            flashFirmware = readBootloaderData(BOOTLOADER_COMMAND_TIMEOUT_CMDBLINF)
         Catch ex As Exception
             flashFirmware = enCommunicationErrors.GENERAL_ERROR
         End Try

@@ -83,9 +83,9 @@ Public Class clsLDSFlasher : Implements IConcreteFlasher
 
                             Dim bAdditionalData() As Byte = New Byte(-1) {}
 
-                            For Each oExtraAddress As clsFlashDataAbstract In .AdditionalDataBlocks
-                                If TypeOf oExtraAddress Is clsFlashDataJos Then
-                                    With CType(oExtraAddress, clsFlashDataJos)
+                            For Each oAdditionalBlock As clsFlashDataAbstract In .AdditionalDataBlocks
+                                If TypeOf oAdditionalBlock Is clsFlashDataJos Then
+                                    With CType(oAdditionalBlock, clsFlashDataJos)
                                         Select Case .FlashDataType
                                             Case clsJosFileParser.EFlashImageType.APPLICATION
                                                 ' Flash Image Data : written via Write Page.
@@ -167,9 +167,9 @@ Public Class clsLDSFlasher : Implements IConcreteFlasher
                         End Select
 
                         If Not .AdditionalDataBlocks Is Nothing Then
-                            For Each oExtraAddress As clsFlashDataAbstract In .AdditionalDataBlocks
-                                If TypeOf oExtraAddress Is clsFlashDataJos Then
-                                    With CType(oExtraAddress, clsFlashDataJos)
+                            For Each oAdditionalBlock As clsFlashDataAbstract In .AdditionalDataBlocks
+                                If TypeOf oAdditionalBlock Is clsFlashDataJos Then
+                                    With CType(oAdditionalBlock, clsFlashDataJos)
                                         Select Case .FlashDataType
                                             Case clsJosFileParser.EFlashImageType.APPLICATION
                                                 ' Flash Image Data : written via Write Page.
@@ -462,11 +462,7 @@ Public Class clsLDSFlasher : Implements IConcreteFlasher
 
 
     Protected Function startApplication() As enCommunicationErrors
-
-        Dim mEnmRetVal As enCommunicationErrors = enCommunicationErrors.OK
-
-        startApplication = mEnmRetVal
-
+        Return enCommunicationErrors.OK
     End Function
 
 

@@ -124,12 +124,12 @@ Public MustInherit Class clsSubFlasher
     Public Function FlashFirmwareThreading(ByVal oConcreteFlasher As IConcreteFlasher) As enCommunicationErrors
         Dim enReturnCode As enCommunicationErrors = enCommunicationErrors.OK
         Dim flashThread As Thread
-        Dim bThreadRunning As Boolean
+        Dim bFlashDone As Boolean
         Dim priority As System.Threading.ThreadPriority = Threading.ThreadPriority.Highest
         Dim processPriority As ProcessPriorityClass = Diagnostics.ProcessPriorityClass.High
         Dim i As Integer = 0
 
-        bThreadRunning = False
+        bFlashDone = False
         Dim origProcP As ProcessPriorityClass = Process.GetCurrentProcess().PriorityClass
 
         Try
@@ -141,10 +141,7 @@ Public MustInherit Class clsSubFlasher
                                          Catch ex As Exception
                                              enReturnCode = enCommunicationErrors.FLASHING_GENERAL_ERROR
                                          End Try
-                                         ' This flag means the flash has finished, not that the
-                                         ' thread started. It is set only after
-                                         ' FlashFirmwareNonThreading returns.
-                                         bThreadRunning = True
+                                         bFlashDone = True
                                      End Sub) With {.IsBackground = True, .Priority = priority, .Name = "FlashThread"}
             flashThread.Start()
             Diagnostics.Process.GetCurrentProcess().PriorityClass = processPriority
@@ -152,7 +149,7 @@ Public MustInherit Class clsSubFlasher
             ' Waits for the flash thread while keeping the window responsive. Each pass sleeps 100
             ' ms, and DoEvents runs whenever i is 0, so messages are pumped about every 300 ms (at
             ' 0, 300, 600 ms…).
-            While (Not bThreadRunning)
+            While (Not bFlashDone)
                 If (i Mod 3) = 0 Then
                     i = 0
                     Application.DoEvents()
@@ -199,12 +196,12 @@ Public MustInherit Class clsSubFlasher
             Function(o As ControlBox)
 
                 If TypeOf o Is ControlBoxXCP Then
-                    Dim ebl = New IBootloader.StructBootloaderInfo(True)
-                    Dim cb As ControlBoxXCP
-                    cb = o
-                    If Not cb.Connect.IsError Then
-                        If (Not cb.GetExtendedBootloaderInfo(ebl).IsError) Then
-                            Return ebl.MultiCastSupport
+                    Dim oExtendedBLInfo = New IBootloader.StructBootloaderInfo(True)
+                    Dim oXcpControlBox As ControlBoxXCP
+                    oXcpControlBox = o
+                    If Not oXcpControlBox.Connect.IsError Then
+                        If (Not oXcpControlBox.GetExtendedBootloaderInfo(oExtendedBLInfo).IsError) Then
+                            Return oExtendedBLInfo.MultiCastSupport
                         End If
                     End If
                 End If

@@ -264,11 +264,9 @@ Public Class clsTLEFastLINFlasher
     End Function
 
     Protected Function connect() As enCommunicationErrors
-        Dim oCommError As New GarroVik.Communication.SCommunicationError(GarroVik.Communication.ECommunicationError.None)
         Dim iCommError As enCommunicationErrors = enCommunicationErrors.OK
         Try
-            oCommError = oBootloader.Connect()
-            If oCommError.IsError Then
+            If oBootloader.Connect().IsError Then
                 iCommError = enCommunicationErrors.BOOTLOADER_CONNECT_ERROR
             End If
         Catch ex As Exception
@@ -289,11 +287,9 @@ Public Class clsTLEFastLINFlasher
 
     Protected Function readBootloaderData() As enCommunicationErrors
         Dim iCommError As enCommunicationErrors = enCommunicationErrors.OK
-        Dim oCommError As GarroVik.Communication.SCommunicationError
 
         oBootloaderInfo = New Communication.IBootloader.StructBootloaderInfo
-        oCommError = oBootloader.GetBootloaderInfo(oBootloaderInfo)
-        If oCommError.IsError Then
+        If oBootloader.GetBootloaderInfo(oBootloaderInfo).IsError Then
             iCommError = enCommunicationErrors.BOOTLOADER_CMDBLINF_ERROR
         Else
             ' The cast throws if SpecificBootloaderInfo is not a StructChipID, and
