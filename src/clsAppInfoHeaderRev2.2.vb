@@ -83,31 +83,31 @@ Public Class clsAppInfoHeaderRev2
             Dim intNameAddr As Integer = 0
             Dim intMCUCoreFrequenceAddr As Integer = 0
             Dim iNo As Integer
-            Dim intConfigChannelsMemoPosAddr As Integer = 0
-            Dim intNoConfigChannesMemoPOsADdr As Integer = 0
+            Dim intProductInfoTableStartAddr As Integer = 0
+            Dim intNoProductInfoTableEntries As Integer = 0
             ' Starts as the 1-byte config buffer. It is resized to 2 bytes for the product line
             ' word, then back to 1 byte before the config bits are read.
             Dim bytConfigChannelsMemoPosByte(0 To C_PARAMRUNTIMELOCATION_EXTOSCILLATORUSED_DEFAULTPARAMETERSINCL_MEMOPOSITIONS_LENGTH - 1) As Byte
             Dim bytNumMFChannelsNumPWMChannels(0 To C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1) As Byte
             Dim bytNumMFGroupsNumPWMGroups(0 To C_NUMMFGROUPS_NUMPWMGROUPS_LENGTH - 1) As Byte
-            Dim intProductInfoPTRAddr As Integer = 0
+            Dim intVersionsAddr As Integer = 0
 
             Dim blnIsBigEndian = (Endian = IAppInfoHeader.enEndian.BigEndian)
 
             intMCUCoreFrequenceAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1, PointerLength, blnIsBigEndian, False)    'UInt32 (MCU-Frequenz)
             intMCUCoreFrequenceAddr = (intMCUCoreFrequenceAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
 
-            intProductInfoPTRAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 1), PointerLength, blnIsBigEndian, False)    'UInt32 (Versions)
-            intProductInfoPTRAddr = (intProductInfoPTRAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
+            intVersionsAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 1), PointerLength, blnIsBigEndian, False)    'UInt32 (Versions)
+            intVersionsAddr = (intVersionsAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
 
             intNameAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 2), PointerLength, blnIsBigEndian, False)    'UInt32 (Name)
             intNameAddr = (intNameAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
 
             ' Because this count is a single byte, the table pointer that follows is not aligned
             ' to PointerLength. A count of 0 leaves SupportedProductInfoList empty.
-            intNoConfigChannesMemoPOsADdr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 3), 1, blnIsBigEndian, False)    ' Number of product info table entries (8-Bit)
-            intConfigChannelsMemoPosAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 3) + 1, PointerLength, blnIsBigEndian, False)    'UInt32 (ProductInfoTable)
-            intConfigChannelsMemoPosAddr = (intConfigChannelsMemoPosAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo
+            intNoProductInfoTableEntries = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 3), 1, blnIsBigEndian, False)    ' Number of product info table entries (8-Bit)
+            intProductInfoTableStartAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, AppHeaderByteArrayAddress + MagicNumberLength + 1 + (PointerLength * 3) + 1, PointerLength, blnIsBigEndian, False)    'UInt32 (ProductInfoTable)
+            intProductInfoTableStartAddr = (intProductInfoTableStartAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo
 
             ' The MCU block is laid out as: 4-byte frequency, 2-byte product line/firmware/build
             ' word, 2-byte MCU model, pointer to the date/time pointers, then one byte each of
@@ -128,26 +128,24 @@ Public Class clsAppInfoHeaderRev2
 
             Me.MCUModel = CType(clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intMCUCoreFrequenceAddr + 4 + 2, 2, blnIsBigEndian, False), enMCUModel)
 
-            Dim intProductInfoTableAddr As Integer = 0
+            Dim intBuildTimeAddr As Integer = 0
             ' This pointer leads to two further pointers: first the build date text, then the
             ' build time text.
             Dim intConfigBUildDateProductInfoAddr As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intMCUCoreFrequenceAddr + 4 + 2 + 2, PointerLength, blnIsBigEndian, False) 'UInt32
             intConfigBUildDateProductInfoAddr = (intConfigBUildDateProductInfoAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
 
             Dim intBuildDateActAddr As Integer = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intConfigBUildDateProductInfoAddr + 0, PointerLength, blnIsBigEndian, False) 'UInt32
-            ' Despite its name, intProductInfoTableAddr receives the build time address here, not
-            ' the table address taken from the header.
-            intProductInfoTableAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intConfigBUildDateProductInfoAddr + PointerLength, PointerLength, blnIsBigEndian, False) 'UInt32
-            intProductInfoTableAddr = (intProductInfoTableAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
+            intBuildTimeAddr = clsFlashToolTools.ConvertByteArray2Int(FlashImageData, intConfigBUildDateProductInfoAddr + PointerLength, PointerLength, blnIsBigEndian, False) 'UInt32
+            intBuildTimeAddr = (intBuildTimeAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
 
             ' Overwritten only after both pointers were read through it. Reading the second
             ' pointer after this line would use the date address as its base.
             intConfigBUildDateProductInfoAddr = (intBuildDateActAddr - Me.FlashData.AdressOffset) Mod Me.FlashData.StartAddressModulo '#*0x20000000
 
             Me.BuildDateString = Me.getBuildDate(intConfigBUildDateProductInfoAddr)
-            Me.BuildTimeString = Me.getBuildTime(intProductInfoTableAddr)
+            Me.BuildTimeString = Me.getBuildTime(intBuildTimeAddr)
 
-            ReDim bytConfigChannelsMemoPosByte(0 To 1 - 1)
+            ReDim bytConfigChannelsMemoPosByte(0 To C_PARAMRUNTIMELOCATION_EXTOSCILLATORUSED_DEFAULTPARAMETERSINCL_MEMOPOSITIONS_LENGTH - 1)
             Array.Copy(Me.FlashImageData, intMCUCoreFrequenceAddr + 4 + 2 + 2 + PointerLength, bytConfigChannelsMemoPosByte, 0, bytConfigChannelsMemoPosByte.Length)
 
             ' The four config fields are passed start positions 0, 2, 3 and 4 with widths 2, 1, 1
@@ -171,10 +169,10 @@ Public Class clsAppInfoHeaderRev2
 
             ' The four versions follow one another at 4-byte steps: app, config, OS, diag. Only
             ' the diag version is read with the third argument True.
-            Me.AppVersion = Me.getVersion(intProductInfoPTRAddr, blnIsBigEndian, False, "")
-            Me.ConfigVersion = Me.getVersion(intProductInfoPTRAddr + 4, blnIsBigEndian, False, "")
-            Me.OSVersion = Me.getVersion(intProductInfoPTRAddr + 4 + 4, blnIsBigEndian, False, "")
-            Me.DiagVersion = Me.getVersion(intProductInfoPTRAddr + 4 + 8, blnIsBigEndian, True, "")
+            Me.AppVersion = Me.getVersion(intVersionsAddr, blnIsBigEndian, False, "")
+            Me.ConfigVersion = Me.getVersion(intVersionsAddr + 4, blnIsBigEndian, False, "")
+            Me.OSVersion = Me.getVersion(intVersionsAddr + 4 + 4, blnIsBigEndian, False, "")
+            Me.DiagVersion = Me.getVersion(intVersionsAddr + 4 + 8, blnIsBigEndian, True, "")
 
             Me.DeviceOrFirmwareName = Me.getName(intNameAddr, 32)
 
@@ -183,8 +181,8 @@ Public Class clsAppInfoHeaderRev2
             ' With PointerLength 4 an entry is 7 bytes, so entry 2 starts at the table address +
             ' 14.
             Dim intProductInfoTableEntryLength As Integer = 2 + PointerLength + C_MAXKNOWNHWREVISION_LENGTH
-            For iNo = 0 To intNoConfigChannesMemoPOsADdr - 1
-                Dim intTableEntry As Integer = intConfigChannelsMemoPosAddr + (iNo * intProductInfoTableEntryLength)
+            For iNo = 0 To intNoProductInfoTableEntries - 1
+                Dim intTableEntry As Integer = intProductInfoTableStartAddr + (iNo * intProductInfoTableEntryLength)
                 Me.SupportedProductInfoList.Add(Me.getProductTypeInfoTableEntry(intTableEntry))
             Next
 

@@ -105,8 +105,8 @@ Public Class clsAppInfoHeaderRev3
 
             '--- local variables ---
             Dim iEntry As Integer
-            Dim iMCUFrequencyPointer As Integer
-            Dim iMCUVersionPointer As Integer
+            Dim iStartAddressDataStructure As Integer
+            Dim iStartAddressMisc As Integer
             Dim byProductIDsByteArray() As Byte
             Dim byNumberMFChannelsPWMChannelsByteArray() As Byte
             Dim byNumberMFGroupsPWMGroupsByteArray() As Byte
@@ -167,52 +167,52 @@ Public Class clsAppInfoHeaderRev3
                                                               AppHeaderByteArrayAddress + _
                                                               MagicNumberLength + 1 + 2, 1, bBigEndian, False)
 
-            iMCUFrequencyPointer = 0
+            iStartAddressDataStructure = 0
 
             'Pointer that contains the address of the 
             'Application Header characteristical info about the application
-            iMCUFrequencyPointer = ClsFlashToolTools.ConvertByteArray2Int(FlashImageData, _
+            iStartAddressDataStructure = ClsFlashToolTools.ConvertByteArray2Int(FlashImageData, _
                                                                           AppHeaderByteArrayAddress + _
                                                                           MagicNumberLength + 1 + 2 + 1, iMCUAddressLength, bBigEndian, False)
             ' Turns a flash address into an index into FlashImageData by subtracting
             ' AdressOffset and wrapping by StartAddressModulo. If the address is below
             ' AdressOffset, VB Mod gives a negative index. The read that follows then throws,
             ' and the parse returns False.
-            iMCUFrequencyPointer = _
-            (iMCUFrequencyPointer - FlashData.AdressOffset) Mod FlashData.StartAddressModulo
+            iStartAddressDataStructure = _
+            (iStartAddressDataStructure - FlashData.AdressOffset) Mod FlashData.StartAddressModulo
 
             'Version 9.3.8 means: V09.03.008
-            AppVersion = getVersion(iMCUFrequencyPointer, bBigEndian, False)
+            AppVersion = getVersion(iStartAddressDataStructure, bBigEndian, False)
 
             ' The 2-byte patch level sits between AppVersion and DiagVersion.
             AppVersionSecretPatchLevel = ClsFlashToolTools.ConvertByteArray2Int(FlashImageData, _
-                                                        iMCUFrequencyPointer + 4, 2, bBigEndian, False)
+                                                        iStartAddressDataStructure + 4, 2, bBigEndian, False)
 
             'e.g. Version 9.3.8 means: V01.09.03.008
-            DiagVersion = getVersion(iMCUFrequencyPointer + 4 + 2, bBigEndian, True)
+            DiagVersion = getVersion(iStartAddressDataStructure + 4 + 2, bBigEndian, True)
 
             'e.g. Version 9.3.8 means: V09.03.008
-            OSVersion = getVersion(iMCUFrequencyPointer + 4 + 2 + 2, bBigEndian, False)
+            OSVersion = getVersion(iStartAddressDataStructure + 4 + 2 + 2, bBigEndian, False)
 
             'e.g. Version 9.3.8 means: V09.03.008.XX.XX
-            ConfigVersion = getVersion(iMCUFrequencyPointer + 4 + 2 + 2 + 4, bBigEndian, False)
+            ConfigVersion = getVersion(iStartAddressDataStructure + 4 + 2 + 2 + 4, bBigEndian, False)
 
             'e.g. Version 9.3.8 means: V00.09.03.008
-            CASVersion = getVersion(iMCUFrequencyPointer + 4 + 2 + 2 + 8, bBigEndian, True)
+            CASVersion = getVersion(iStartAddressDataStructure + 4 + 2 + 2 + 8, bBigEndian, True)
 
             'e.g. Version 9.3.8 means: V00.00.09.03.008.XX
-            LDPVersion = getVersion(iMCUFrequencyPointer + 4 + 2 + 2 + 8 + 2, bBigEndian, True)
+            LDPVersion = getVersion(iStartAddressDataStructure + 4 + 2 + 2 + 8 + 2, bBigEndian, True)
 
             'MCU Core Frequency
-            iMCUVersionPointer = iMCUFrequencyPointer + 4 + 2 + 2 + 8 + 4
+            iStartAddressMisc = iStartAddressDataStructure + 4 + 2 + 2 + 8 + 4
             ' The fields before this point take App 4, patch level 2, Diag 2, OS 4, Config 4,
             ' CAS 2 and LDP 2 bytes, which puts the 4-byte core frequency at +20.
             MCUCoreFrequency = ClsFlashToolTools.ConvertByteArray2Int(FlashImageData, _
-                                                                      iMCUVersionPointer, 4, bBigEndian, False)
+                                                                      iStartAddressMisc, 4, bBigEndian, False)
 
             '--- Merge 2 bytes of Product Line, Firmware Type and Build Type into one variable ---
             ReDim byProductIDsByteArray(C_PRODUCTLINE_FIRMWARETYPE_BUILDTYPE_LENGTH - 1)
-            Array.Copy(FlashImageData, iMCUVersionPointer + 4, _
+            Array.Copy(FlashImageData, iStartAddressMisc + 4, _
                        byProductIDsByteArray, 0, byProductIDsByteArray.Length)
             If bBigEndian Then
                 ProductLine = (byProductIDsByteArray(1) And &HF)
@@ -236,7 +236,7 @@ Public Class clsAppInfoHeaderRev3
             '--- Merge 1 byte of Parameter Runtime Location,  External Oscillator Used, Default Parameter Set Included --- 
             '--- and Number of Memo Positions that can be read into one byte ---
             ReDim byProductIDsByteArray(C_PARAMRUNTIMELOCATION_EXTOSCILLATORUSED_DEFAULTPARAMETERSINCL_MEMOPOSITIONS_LENGTH - 1)
-            Array.Copy(FlashImageData, iMCUVersionPointer + 4 + 2, _
+            Array.Copy(FlashImageData, iStartAddressMisc + 4 + 2, _
                        byProductIDsByteArray, 0, byProductIDsByteArray.Length)
             ParameterRuntimeLocation = ClsFlashToolTools.maskBinary(byProductIDsByteArray(0), 0, 2)
             ExternalOscillatorUsed = (ClsFlashToolTools.maskBinary(byProductIDsByteArray(0), 2, 1) <> 0)
@@ -245,7 +245,7 @@ Public Class clsAppInfoHeaderRev3
 
             '--- Merge 1 byte of Number of MF Channels, Number of MF Groups that can be read into one byte ---
             ReDim byNumberMFChannelsPWMChannelsByteArray(C_NUMMFCHANNELS_NUMPWMCHANNELS_LENGTH - 1)
-            Array.Copy(FlashImageData, iMCUVersionPointer + 4 + 2 + 1, _
+            Array.Copy(FlashImageData, iStartAddressMisc + 4 + 2 + 1, _
                        byNumberMFChannelsPWMChannelsByteArray, 0, byNumberMFChannelsPWMChannelsByteArray.Length)
             ' The PWM count is taken from bit offset 4 and the MF count from offset 0, each 4
             ' bits wide.
@@ -254,13 +254,13 @@ Public Class clsAppInfoHeaderRev3
 
             '--- Merge 1 byte of Number of MF Groups that can be read into one byte ---
             ReDim byNumberMFGroupsPWMGroupsByteArray(C_NUMMFGROUPS_NUMPWMGROUPS_LENGTH - 1)
-            Array.Copy(FlashImageData, iMCUVersionPointer + 4 + 2 + 1 + 1, _
+            Array.Copy(FlashImageData, iStartAddressMisc + 4 + 2 + 1 + 1, _
                        byNumberMFGroupsPWMGroupsByteArray, 0, byNumberMFGroupsPWMGroupsByteArray.Length)
             NumberPWMGroups = ClsFlashToolTools.maskBinary(byNumberMFGroupsPWMGroupsByteArray(0), 4, 4)
             NumberMFGroups = ClsFlashToolTools.maskBinary(byNumberMFGroupsPWMGroupsByteArray(0), 0, 4)
 
             'Pointer that contains the address of the Short Device Name
-            iProductNamePointer = iMCUVersionPointer + 4 + 2 + 1 + 2 + iMCUVersionNumberLength
+            iProductNamePointer = iStartAddressMisc + 4 + 2 + 1 + 2 + iMCUVersionNumberLength
             iActualProductName = 0
             iActualProductName = ClsFlashToolTools.ConvertByteArray2Int(FlashImageData, _
                                                                         iProductNamePointer, _

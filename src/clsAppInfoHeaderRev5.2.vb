@@ -679,13 +679,13 @@ Public Class clsAppInfoHeaderRev5
                 ' False only while the first file is written. The first entry continues the
                 ' "List of Changed Files:" line after a single tab, and later entries get
                 ' three tabs to line up under it.
-                Dim bFirstLoop As Boolean = False
+                Dim bAfterFirstFile As Boolean = False
                 ListOfChangedFiles.ForEach(Sub(s As String)
                                                ' IIf evaluates both branches and returns Object.
                                                ' Both branches are plain strings here, so either is
                                                ' harmless.
-                                               oSB.AppendLine(IIf(bFirstLoop, vbTab & vbTab & vbTab, vbTab & "") & "☆" & vbTab & s)
-                                               bFirstLoop = True
+                                               oSB.AppendLine(IIf(bAfterFirstFile, vbTab & vbTab & vbTab, vbTab & "") & "☆" & vbTab & s)
+                                               bAfterFirstFile = True
                                            End Sub)
             Else
                 oSB.AppendLine("No. of Changed Files:" & vbTab & NumberOfChangedFiles.ToString)

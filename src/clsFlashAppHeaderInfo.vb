@@ -261,7 +261,7 @@ Public Class clsFlashAppHeaderInfo
     ''' </summary>
     Private Function checkMagicNumber(ByVal iMagicNumberStartAddress As Int32, ByRef oEndian As IAppInfoHeader.enEndian) As enFlashToolErrors
         Dim oFlashToolError As enFlashToolErrors = enFlashToolErrors.OK
-        Dim HexCurrentDataByte As [String] = ""
+        Dim HexCurrentDataByte As String = ""
 
         'To want detcted both little and big endian
         Dim bMagicNumberStatus As Boolean() = {True, True}

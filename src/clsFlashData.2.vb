@@ -317,7 +317,7 @@ Public Class clsFlashData
     ''' </summary>
     Friend ReadOnly Property BlockStartAddress() As Int32
         Get
-            Return Me.FirstStartAddress - Me.FirstStartAddress Mod 524288
+            Return Me.FirstStartAddress - Me.FirstStartAddress Mod C_ADRESSMODULO
         End Get
     End Property
 

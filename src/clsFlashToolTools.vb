@@ -46,7 +46,7 @@ Public Class clsFlashToolTools
                 End If
             Else
                 If bSigned Then
-                    iReturnValue = CInt(System.BitConverter.ToInt32(bTmp, 0))
+                    iReturnValue = System.BitConverter.ToInt32(bTmp, 0)
                 Else
                     ' An unsigned value above Integer.MaxValue overflows CInt; the exception is
                     ' swallowed and 0 is returned.

@@ -410,10 +410,10 @@ Public Class clsIntelHexFileParser
         If tmpReturn = enFlashToolErrors.OK Then    ' No error?
 
             ' RECLEN = Record Length
-            intRECLEN = Int32.Parse(strRecordLine.Substring(1, 2), Globalization.NumberStyles.HexNumber)
+            intRECLEN = Int32.Parse(strRecordLine.Substring(C_STARTMARKER_LENGTH, C_RECLEN_LENGTH), Globalization.NumberStyles.HexNumber)
 
             ' OFFSET = Offset
-            intOffset = Int32.Parse(strRecordLine.Substring(3, 4), Globalization.NumberStyles.HexNumber)
+            intOffset = Int32.Parse(strRecordLine.Substring(C_STARTMARKER_LENGTH + C_RECLEN_LENGTH, C_OFFSET_LENGTH), Globalization.NumberStyles.HexNumber)
 
             ' Max length check
             If intRECLEN > C_IHEX_MAX_DATA_LEN Then
@@ -428,7 +428,7 @@ Public Class clsIntelHexFileParser
 
         If tmpReturn = enFlashToolErrors.OK Then ' No error?
             ' RECTYP = Record Types
-            intRECTYP = Int32.Parse(strRecordLine.Substring(7, 2), Globalization.NumberStyles.HexNumber)
+            intRECTYP = Int32.Parse(strRecordLine.Substring(C_STARTMARKER_LENGTH + C_RECLEN_LENGTH + C_OFFSET_LENGTH, C_RECTYP_LENGTH), Globalization.NumberStyles.HexNumber)
             ' Start address records (3 and 5) pass the check but are ignored by the parser.
             Select Case intRECTYP
                 Case enRecordType.DATA_RECORD
@@ -475,7 +475,7 @@ Public Class clsIntelHexFileParser
             ' With RECLEN 0 this gives an empty array, so EOF and zero-length data records copy
             ' nothing.
             ReDim btarData(intRECLEN - 1)
-            Dim intCurrentIndex As Integer = 9
+            Dim intCurrentIndex As Integer = C_STARTMARKER_LENGTH + C_RECLEN_LENGTH + C_OFFSET_LENGTH + C_RECTYP_LENGTH
             For intIndex As Integer = 0 To intRECLEN - 1
                 Dim bValue = Int32.Parse(strRecordLine.Substring(intCurrentIndex + (intIndex * 2), 2), Globalization.NumberStyles.HexNumber)
                 btarData(intIndex) = Byte.Parse(strRecordLine.Substring(intCurrentIndex + (intIndex * 2), 2), Globalization.NumberStyles.HexNumber)

@@ -54,16 +54,16 @@ Public Class clsLogicLinkHexFileParser
         Return readHexData(strHexData)
     End Function
     Public Function readHexFile(ByVal strPath As String) As enFlashToolErrors Implements IHexFileParser.readHexFile
-        Dim directory As String = ""
+        Dim sFullPath As String = ""
         Dim btarLogicLinkImage() As Byte
         Dim result As enFlashToolErrors
 
         FilePath = strPath
         Try
             'get file path
-            directory = System.IO.Path.GetFullPath(strPath)
+            sFullPath = System.IO.Path.GetFullPath(strPath)
             'get file content
-            btarLogicLinkImage = My.Computer.FileSystem.ReadAllBytes(directory)
+            btarLogicLinkImage = My.Computer.FileSystem.ReadAllBytes(sFullPath)
         Catch ex As Exception
             ' A missing or unreadable file returns here before FlashData is changed.
             Return enFlashToolErrors.FLASHIMAGE_READ_ERROR
@@ -168,7 +168,7 @@ Public Class clsLogicLinkHexFileParser
             strInfo &= "Device/Interface:" & vbTab & vbTab & CStr(IIf(System.Enum.IsDefined(GetType(EnumInterface), LOGIClinkAppHeader.DeviceInterface),
                              String.Concat(LOGIClinkAppHeader.DeviceInterface.ToString(), " (", CInt(LOGIClinkAppHeader.DeviceInterface).ToString(), ")"),
                             String.Concat(CInt(LOGIClinkAppHeader.DeviceInterface).ToString(), " (Enum not defined)"))) & vbNewLine
-            strInfo &= "AppVersion:" & vbTab & vbTab & CStr(If(LOGIClinkAppHeader.AppVersion IsNot Nothing, LOGIClinkAppHeader.AppVersion.ToString(), "")) & vbNewLine
+            strInfo &= "AppVersion:" & vbTab & vbTab & If(LOGIClinkAppHeader.AppVersion IsNot Nothing, LOGIClinkAppHeader.AppVersion.ToString(), "") & vbNewLine
             strInfo &= "Version:" & vbTab & vbTab & vbTab & LOGIClinkAppHeader.Version.ToString & vbNewLine
             strInfo &= "Supported HW Rev.:" & vbTab & "Rev. " & LOGIClinkAppHeader.MinHWRev.ToString & " up to Rev. " & LOGIClinkAppHeader.MaxHWRev.ToString & vbNewLine
             strInfo &= "Local Changes:" & vbTab & vbTab & LOGIClinkAppHeader.LocalChanges.ToString & vbNewLine
