@@ -257,9 +257,9 @@ Public Class HeaderTests
       If iRev = 6 Then Assert.Equal({&H8000000, &H1000, &H8001000, &HFFC}, oHeader.CRCBlockOrganization.CRCBlocks.SelectMany(Function(o) {o.BaseAddress, o.Size}))
    End Sub
 
-   ''' <summary>The worked example of the notes (§5.4), text as documented ("\t" = tab).</summary>
+   ''' <summary>The text ToString gives for the Rev3 header of HeaderImage(3) ("\t" = tab).</summary>
    <Fact>
-   Public Sub Rev3ToStringMatchesTheWorkedExample()
+   Public Sub Rev3ToStringListsEveryField()
       Dim oParser As New clsFlashAppHeaderInfoParser(HeaderImage(3))
       Assert.Equal(enCommunicationErrors.OK, oParser.findAndParseAppHeader(enTargetPlatformType.Unknown))
       Dim astrLines As String() = {
