@@ -69,7 +69,7 @@ Partial Class clsFlasherLIN
 
         Dim iCBClientController As Integer
         Dim iBootloaderController As Integer
-        Dim lngDevicesToFlash As Integer
+        Dim iDevicesToFlash As Integer
         Dim iAdditionalDevices As Integer
         Dim iBootloadersDetected As Integer
         Dim iBootloaderConnectedControllers As Integer
@@ -86,14 +86,14 @@ Partial Class clsFlasherLIN
         oBootloaderclass = Communication.Communication.EnumBootloaderClass.NONE
         iCBClientController = 0
         iBootloaderController = 0
-        lngDevicesToFlash = 1
+        iDevicesToFlash = 1
         iAdditionalDevices = 0
         iBootloadersDetected = 0
         iBootloaderConnectedControllers = 0
         iDevicesDone = 0
         iFirstMulticastIndex = -1
         ' IIf returns Object; the count is used only when a control box was found, else 0.
-        lngDevicesToFlash = IIf(enSelectedDevice <> GarroVik.Communication.Communication.EnumDevice.NONE, oComm.ControlBoxes.Count, 0)
+        iDevicesToFlash = IIf(enSelectedDevice <> GarroVik.Communication.Communication.EnumDevice.NONE, oComm.ControlBoxes.Count, 0)
         dtStart = Date.Now
 
         ' LSU_LIN is checked first, so a mask holding both bits searches the LSU-shared
@@ -185,18 +185,18 @@ Partial Class clsFlasherLIN
 
             ' No bootloader and no control box: the loop is skipped and the error is returned.
             If bOnlineRead = False And
-               lngDevicesToFlash = 0 Then
+               iDevicesToFlash = 0 Then
                 oError = enCommunicationErrors.FLASHING_INV_DEVICE_COUNT_ERROR
             End If
 
             ' Kept for the bound check in the bootloader-updater path.
-            iAdditionalDevices = lngDevicesToFlash
+            iAdditionalDevices = iDevicesToFlash
         Else
-            lngDevicesToFlash = 1
+            iDevicesToFlash = 1
         End If
 
         'beim Serialnummernflashen dürfen nur alle cb Refidentifiziert werden werden nachdem alle gecountet wurden
-        If iBootloaderConnectedControllers <> 0 AndAlso lngDevicesToFlash <> 0 Then
+        If iBootloaderConnectedControllers <> 0 AndAlso iDevicesToFlash <> 0 Then
             ' Each bootloader gets the lowest of addresses 0 to 7 not already used as a control
             ' box service address and held by no other bootloader. For example, control boxes at 0
             ' and 2 leave {1, 3, 4, 5, 6, 7}: a bootloader at 5 is moved to 1, and a next one
@@ -226,13 +226,13 @@ Partial Class clsFlasherLIN
             ' One device per iteration. The loop runs while no error is set and either control
             ' boxes remain by index or bootloaders are still online.
             While oError = enCommunicationErrors.OK And
-              (iCBClientController < lngDevicesToFlash Or bOnlineRead)
+              (iCBClientController < iDevicesToFlash Or bOnlineRead)
 
                 Dim oCBDevice As GarroVik.Communication.ControlBox = Nothing
                 Dim oBootloaderDevice As IBootloader = Nothing
                 Dim bIsMulticastDevice As Boolean = False
                 ' Progress total counts control boxes and detected bootloaders together.
-                invokeDeviceCountUpdate(iDevicesDone + 1, lngDevicesToFlash + iBootloadersDetected)
+                invokeDeviceCountUpdate(iDevicesDone + 1, iDevicesToFlash + iBootloadersDetected)
 
                 Dim bCommError As Boolean = False
 
